@@ -42,7 +42,7 @@ Public Class ExpProfessor
                 Dim NodoPrfDoc = dataEscola.Where(Function(d) d.NIF = nif1)
 
                 Dim Turmas As New List(Of EXP_Professor_IGEFE.PTl)
-                Dim ReferenciasTurma = NodoPrfDoc.Select(Function(d) New With {d.Carga, d.PK_Disciplina, d.Inicio, d.Fim, d.CodigoMisiDisciplina, d.ParametroDisciplinaMISI, d.FormacaoSecundario}).Distinct
+                Dim ReferenciasTurma = NodoPrfDoc.Select(Function(d) New With {Key d.Carga, Key d.PK_Disciplina, Key d.Inicio, Key d.Fim, Key d.CodigoMisiDisciplina, Key d.ParametroDisciplinaMISI, Key d.FormacaoSecundario}).Distinct
 
                 For Each turma In ReferenciasTurma
 
@@ -52,7 +52,7 @@ Public Class ExpProfessor
                     Dim turmasPrfDiscTurno = NodoPrfDoc.Where(Function(dtp) dtp.NIF = nif1 And dtp.PK_Disciplina = turma.PK_Disciplina And dtp.Carga = turma.Carga And dtp.Inicio = turma.Inicio And dtp.Fim = turma.Fim)
 
                     Dim l = New List(Of EXP_Professor_IGEFE.PTrmSl)
-                    Dim Referencias = turmasPrfDiscTurno.Select(Function(dtp) New With {dtp.PK_Turma, dtp.FK_NivelEnsino, dtp.PK_Curso, dtp.FK_Ano, dtp.regular, dtp.recorrente, dtp.profissional, dtp.efa}).Distinct
+                    Dim Referencias = turmasPrfDiscTurno.Select(Function(dtp) New With {Key dtp.PK_Turma, Key dtp.FK_NivelEnsino, Key dtp.PK_Curso, Key dtp.FK_Ano, Key dtp.regular, Key dtp.recorrente, Key dtp.profissional, Key dtp.efa}).Distinct
                     For Each t1 In Referencias
 
                         Dim anoExp = SharedFunctions.RetificaAnoParaExportacao(t1.FK_Ano)

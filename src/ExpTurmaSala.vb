@@ -80,35 +80,35 @@ Public Class ExpTurmaSala
     Private Function GetDataSource() As List(Of registo)
         dicNumMinutosPorTempo = New Dictionary(Of String, Integer)
 
-        Dim sql = "select e." & DALIDENT.EscolasAgrupamento.Columns.CodigoEscolaMISI
-        sql &= ", c." & Curso.Columns.Pk_Curso
-        sql &= ", t." & Turma.Columns.Pk_Turma
-        sql &= ", t." & Turma.Columns.Fk_Ano
-        sql &= ", t." & Turma.Columns.Designacao
-        sql &= ", d." & Disciplina.Columns.Pk_Disciplina
-        sql &= ", c." & Curso.Columns.Fk_NivelEnsino
+        Dim query = "select e." & DALIDENT.EscolasAgrupamento.Columns.CodigoEscolaMISI
+        query &= ", c." & Curso.Columns.Pk_Curso
+        query &= ", t." & Turma.Columns.Pk_Turma
+        query &= ", t." & Turma.Columns.Fk_Ano
+        query &= ", t." & Turma.Columns.Designacao
+        query &= ", d." & Disciplina.Columns.Pk_Disciplina
+        query &= ", c." & Curso.Columns.Fk_NivelEnsino
 
-        sql &= ", dtmisi." & DisciplinaTurmaMISI.Columns.CodigoMISI
-        sql &= ", dtmisi." & DisciplinaTurmaMISI.Columns.ParametroDisciplinaMISI
+        query &= ", dtmisi." & DisciplinaTurmaMISI.Columns.CodigoMISI
+        query &= ", dtmisi." & DisciplinaTurmaMISI.Columns.ParametroDisciplinaMISI
 
-        sql &= ", cTipoSec.Fk_TipoDisciplina, cTipo.Designacao as TipoDisciplinaSecundario"
+        query &= ", cTipoSec.Fk_TipoDisciplina, cTipo.Designacao as TipoDisciplinaSecundario"
 
-        sql &= " from " & Tables.Turma & " t"
-        sql &= " join " & Tables.OfertaCurricular & " on " & Turma.Columns.Pk_Turma & " = " & OfertaCurricular.Columns.Fk_Turma
-        sql &= " join " & Tables.MatrizCurricular & " on " & OfertaCurricular.Columns.Fk_MatrizCurricular & " = " & MatrizCurricular.Columns.Pk_MatrizCurricular
-        sql &= " join " & Tables.Curso & " c on " & MatrizCurricular.Columns.Fk_Curso & " = " & Curso.Columns.Pk_Curso
-        sql &= " join " & Tables.Disciplina & " d on " & MatrizCurricular.Columns.Fk_Disciplina & " = " & Disciplina.Columns.Pk_Disciplina
+        query &= " from " & Tables.Turma & " t"
+        query &= " join " & Tables.OfertaCurricular & " on " & Turma.Columns.Pk_Turma & " = " & OfertaCurricular.Columns.Fk_Turma
+        query &= " join " & Tables.MatrizCurricular & " on " & OfertaCurricular.Columns.Fk_MatrizCurricular & " = " & MatrizCurricular.Columns.Pk_MatrizCurricular
+        query &= " join " & Tables.Curso & " c on " & MatrizCurricular.Columns.Fk_Curso & " = " & Curso.Columns.Pk_Curso
+        query &= " join " & Tables.Disciplina & " d on " & MatrizCurricular.Columns.Fk_Disciplina & " = " & Disciplina.Columns.Pk_Disciplina
         ' Schools live in another database, which is reached by name through GetBdName.
-        sql &= " join " & SQL.GetBdName(CType(9, BdItem)) & ".dbo." & DALIDENT.Tables.EscolasAgrupamento & " e on t." & Turma.Columns.Fk_Escola & " = " & DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento
+        query &= " join " & SQL.GetBdName(CType(9, BdItem)) & ".dbo." & DALIDENT.Tables.EscolasAgrupamento & " e on t." & Turma.Columns.Fk_Escola & " = " & DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento
         ' Only subjects flagged for export per class and matrix are read (see ExportarParaMISI
         ' below).
-        sql &= " join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma"
+        query &= " join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma"
         ' Left joins keep subjects that have no secondary type. TipoDisciplinaSecundario is then
         ' null, and the read below turns it into an empty string.
-        sql &= " left join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular"
-        sql &= " left join C_TipoDisciplinaSecundario cTipo on cTipo.Pk_TipoDisciplina = cTipoSec.Fk_TipoDisciplina"
-        sql &= " where " & Turma.Columns.AnoLectivo & " = @AnoLetivo"
-        sql &= " and dtmisi.ExportarParaMISI = 1"
+        query &= " left join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular"
+        query &= " left join C_TipoDisciplinaSecundario cTipo on cTipo.Pk_TipoDisciplina = cTipoSec.Fk_TipoDisciplina"
+        query &= " where " & Turma.Columns.AnoLectivo & " = @AnoLetivo"
+        query &= " and dtmisi.ExportarParaMISI = 1"
 
         Dim dataSource As New List(Of registo)
 
@@ -122,7 +122,7 @@ Public Class ExpTurmaSala
 
         ' Regular classes are read from database item 2, vocational from item 1 and adult
         ' education from item 14.
-        For Each row As DataRow In SQL.Q(CType(2, BdItem), sql, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+        For Each row As DataRow In SQL.Q(CType(2, BdItem), query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
             Dim tmp As New registo
             Dim pkTurmaBase As Integer = Data.DataRows.Try(row, Turma.Columns.Pk_Turma, 0)
             Dim tuplo As Tuple(Of Integer, String) = dicAgrupamentosRegular(pkTurmaBase)
@@ -191,15 +191,15 @@ Public Class ExpTurmaSala
 
             Dim dicAgrupamentos As Dictionary(Of Integer, Tuple(Of Integer, String)) = (New SharedFunctions()).GetDicionarioDeAgrupacoesProfissional
 
-            sql = "select e.CodigoEscolaMISI, c.PK_Curso, t.PK_Turma, t.FK_Ano, t.Designacao, d.PK_Disciplina, c.FK_NivelEnsino, d.Cod_MISI, d.ParametroDisciplinaMISI "
-            sql &= "from M_Turma t "
-            sql &= "join M_OfertaCurricular on PK_Turma = FK_Turma "
-            sql &= "join C_DistribuicaoCurricular on FK_DistribuicaoCurricular = PK_DistribuicaoCurricular "
-            sql &= "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular "
-            sql &= "join C_Curso c on FK_Curso = PK_Curso "
-            sql &= "join C_Disciplina d on FK_Disciplina = PK_Disciplina "
-            sql &= "left join " & SQL.GetBdName(CType(9, BdItem)) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento "
-            sql &= "where AnoLectivo = @AnoLetivo and t.ExportarTurmaParaMISI = 1"
+            query = "select e.CodigoEscolaMISI, c.PK_Curso, t.PK_Turma, t.FK_Ano, t.Designacao, d.PK_Disciplina, c.FK_NivelEnsino, d.Cod_MISI, d.ParametroDisciplinaMISI "
+            query &= "from M_Turma t "
+            query &= "join M_OfertaCurricular on PK_Turma = FK_Turma "
+            query &= "join C_DistribuicaoCurricular on FK_DistribuicaoCurricular = PK_DistribuicaoCurricular "
+            query &= "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular "
+            query &= "join C_Curso c on FK_Curso = PK_Curso "
+            query &= "join C_Disciplina d on FK_Disciplina = PK_Disciplina "
+            query &= "left join " & SQL.GetBdName(CType(9, BdItem)) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento "
+            query &= "where AnoLectivo = @AnoLetivo and t.ExportarTurmaParaMISI = 1"
 
             Dim numMinutosTempo As Integer = 0
             ' The school-year value comes back as a Double. A whole number such as 50.0 prints as
@@ -215,7 +215,7 @@ Public Class ExpTurmaSala
             Dim strCodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(CType(1, BdItem),
                                                  "select top(1) Cod_Escola from D_Escola join " & SQL.GetBdName(CType(10, BdItem)) & ".dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
 
-            For Each row As DataRow In SQL.Q(CType(1, BdItem), sql, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each row As DataRow In SQL.Q(CType(1, BdItem), query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim tmp As New registo
                 Dim pkTurmaBase As Integer = Data.DataRows.Try(row, "PK_Turma", 0)
                 Dim tuplo As Tuple(Of Integer, String) = dicAgrupamentos(pkTurmaBase)
@@ -261,20 +261,20 @@ Public Class ExpTurmaSala
 
             Dim dicAgrupamentos As Dictionary(Of Integer, Tuple(Of Integer, String)) = (New SharedFunctions()).GetDicionarioDeAgrupacoesRecorrente
 
-            sql = "select c.PK_Curso, t.PK_Turma, t.FK_Ano, t.Designacao, d.PK_Disciplina, c.FK_NivelEnsino, d.Cod_MISI, d.ParametroDisciplinaMISI "
-            sql &= "from M_Turma t "
-            sql &= "join M_OfertaCurricular on PK_Turma = FK_Turma "
-            sql &= "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular "
-            sql &= "join C_Curso c on FK_Curso = PK_Curso "
-            sql &= "join C_Disciplina d on FK_Disciplina = PK_Disciplina "
-            sql &= "where AnoLectivo = @AnoLetivo and t.ExportarMISI = 1"
+            query = "select c.PK_Curso, t.PK_Turma, t.FK_Ano, t.Designacao, d.PK_Disciplina, c.FK_NivelEnsino, d.Cod_MISI, d.ParametroDisciplinaMISI "
+            query &= "from M_Turma t "
+            query &= "join M_OfertaCurricular on PK_Turma = FK_Turma "
+            query &= "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular "
+            query &= "join C_Curso c on FK_Curso = PK_Curso "
+            query &= "join C_Disciplina d on FK_Disciplina = PK_Disciplina "
+            query &= "where AnoLectivo = @AnoLetivo and t.ExportarMISI = 1"
 
             ' Adult-education rows carry no school column. Every class here is filed under this
             ' single school code, which is 0 when D_Escola is empty.
             Dim CodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(CType(14, BdItem), "select CodigoEscola from D_Escola", SQL.EmptyParam), 0)
             Dim CodigoEscolaMISI As String = CodigoEscola.ToString
 
-            For Each row As DataRow In SQL.Q(CType(14, BdItem), sql, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each row As DataRow In SQL.Q(CType(14, BdItem), query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim tmp As New registo
                 Dim pkTurmaBase As Integer = Data.DataRows.Try(row, "PK_Turma", 0)
                 Dim tuplo As Tuple(Of Integer, String) = dicAgrupamentos(pkTurmaBase)
@@ -297,7 +297,8 @@ Public Class ExpTurmaSala
                     tmp.CodigoMisiDisciplina = Data.DataRows.Try(row, "Cod_MISI", 0)
                     tmp.FK_NivelEnsino = Data.DataRows.Try(row, "FK_NivelEnsino", 0)
                     tmp.regular = False
-                    tmp.profissional = True
+                    tmp.profissional = False
+                    tmp.recorrente = True
                     tmp.efa = False
                     tmp.ParametroDisciplinaMISI = Data.DataRows.Try(Of String)(row, "ParametroDisciplinaMISI", "")
                     tmp.FormacaoSecundario = ""

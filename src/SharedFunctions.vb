@@ -273,7 +273,7 @@ Public Class SharedFunctions
                             "join " & SQL.GetBdName(BdItem.Ident) & ".dbo." & DALIDENT.Tables.EscolasAgrupamento & " e on t." & DALENSINOBASICO.Turma.Columns.Fk_Escola & " = " & DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento & " " &
                             "join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma where " & DALENSINOBASICO.Turma.Columns.AnoLectivo & " = @AnoLetivo and dtmisi.ExportarParaMISI = 1"
 
-        For Each r As DataRow In Q(BdItem.EnsinoBasico, sqlQuery, Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo)).Rows
+        For Each r As DataRow In Q(BdItem.Regular, sqlQuery, Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo)).Rows
             ret.Add(r.Try(DALIDENT.EscolasAgrupamento.Columns.CodigoEscolaMISI, 0))
         Next
 

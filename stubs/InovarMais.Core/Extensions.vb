@@ -1,0 +1,33 @@
+' Stand-in for the extension modules of InovarMais.Core.Extensions, with the members the library
+' calls.
+Imports System.Runtime.CompilerServices
+
+Namespace InovarMais.Core.Extensions
+
+    Public Module Dates
+
+        ''' <summary>Day, month and four-digit year, zero-padded, with no separator: 01011900.</summary>
+        <Extension>
+        Public Function To_ddmmyyyy_ZeroPadded(d As Date) As String
+            Return d.ToString("ddMMyyyy")
+        End Function
+
+    End Module
+
+    Public Module Collections
+
+        ''' <summary>The value under key, or [default] when the key is absent.</summary>
+        <Extension>
+        Public Function [Try](Of TKey, TValue)(d As IDictionary(Of TKey, TValue), key As TKey, [default] As TValue) As TValue
+            Dim value As TValue = Nothing
+            Return If(d.TryGetValue(key, value), value, [default])
+        End Function
+
+        <Extension>
+        Public Function IsIn(Of T)(value As T, ParamArray values() As T) As Boolean
+            Return values.Contains(value)
+        End Function
+
+    End Module
+
+End Namespace

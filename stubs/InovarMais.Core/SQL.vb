@@ -1,0 +1,92 @@
+' Stand-in for InovarMais.Core.SQL, the system's SQL runner. It runs the library's T-SQL on the
+' PostgreSQL stand-in (one schema per SQL Server database, see README), after adapting the syntax
+' PostgreSQL cannot take. The setting EXPORTACAO_DB (an Npgsql connection string) points it at the
+' database; its default is the one stubs/db/start.sh creates.
+Imports System.Data.Common
+Imports System.Text.RegularExpressions
+Imports InovarMais.Core.[Shared]
+Imports Npgsql
+Imports NpgsqlTypes
+
+Namespace InovarMais.Core
+
+    Public NotInheritable Class SQL
+
+        Public Shared ReadOnly EmptyParam As DbParameter() = {}
+
+        Public Shared ReadOnly Property ConnectionString As String
+            Get
+                Return If(Environment.GetEnvironmentVariable("EXPORTACAO_DB"), "Host=127.0.0.1;Port=55432;Username=postgres;Database=exportacao")
+            End Get
+        End Property
+
+        ''' <summary>The name spliced before ".dbo.": the schema of the database's role.</summary>
+        Public Shared Function GetBdName(bd As BdItem) As String
+            Select Case CInt(bd)
+                Case 1 : Return "profissional"
+                Case 2 : Return "regular"
+                Case 9 : Return "ident"
+                Case 10 : Return "misi"
+                Case 14 : Return "recorrente"
+            End Select
+            Throw New ArgumentException("No database for BdItem " & CInt(bd))
+        End Function
+
+        Public Shared Function Parameter(Of T)(name As String, value As T) As DbParameter
+            Return New NpgsqlParameter(name, If(CObj(value), DBNull.Value))
+        End Function
+
+        Public Shared Function Q(bd As BdItem, sql As String, ParamArray p() As DbParameter) As DataTable
+            Using cn = Open(bd), cmd = Command(cn, sql, p), rd = cmd.ExecuteReader()
+                Dim dt As New DataTable
+                dt.Load(rd)
+                Return dt
+            End Using
+        End Function
+
+        Public Shared Function X(bd As BdItem, sql As String, ParamArray p() As DbParameter) As Integer
+            Using cn = Open(bd), cmd = Command(cn, sql, p)
+                Return cmd.ExecuteNonQuery()
+            End Using
+        End Function
+
+        Public Shared Function X(bd As BdItem, sql As String, p1 As DbParameter, rest() As DbParameter) As Integer
+            Return X(bd, sql, {p1}.Concat(rest).ToArray())
+        End Function
+
+        ''' <summary>
+        ''' The one place where T-SQL is adapted: db.dbo.table becomes schema.table, top(n) becomes
+        ''' limit n, [name] becomes "name" and COLLATE database_default is dropped.
+        ''' </summary>
+        Public Shared Function Adapt(sql As String) As String
+            sql = Regex.Replace(sql, "(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\s+COLLATE\s+database_default\b", "", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\[(\w+)\]", """$1""")
+            Dim top = Regex.Match(sql, "\btop\s*(\(\s*(\d+)\s*\)|(\d+))", RegexOptions.IgnoreCase)
+            If top.Success Then
+                sql = sql.Remove(top.Index, top.Length) & " limit " & top.Groups(2).Value & top.Groups(3).Value
+            End If
+            Return sql
+        End Function
+
+        Private Shared Function Open(bd As BdItem) As NpgsqlConnection
+            Dim b As New NpgsqlConnectionStringBuilder(ConnectionString) With {.SearchPath = GetBdName(bd) & ",public"}
+            Dim cn As New NpgsqlConnection(b.ConnectionString)
+            cn.Open()
+            Return cn
+        End Function
+
+        Private Shared Function Command(cn As NpgsqlConnection, sql As String, p() As DbParameter) As NpgsqlCommand
+            Dim cmd As New NpgsqlCommand(Adapt(sql), cn)
+            For Each par In If(p, EmptyParam)
+                Dim np As New NpgsqlParameter(par.ParameterName.TrimStart("@"c), If(par.Value, DBNull.Value))
+                ' Text is sent untyped, so the server converts it as SQL Server did.
+                If TypeOf par.Value Is String Then np.NpgsqlDbType = NpgsqlDbType.Unknown
+                cmd.Parameters.Add(np)
+            Next
+            Return cmd
+        End Function
+
+    End Class
+
+End Namespace

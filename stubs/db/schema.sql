@@ -1,0 +1,102 @@
+-- Stand-in for the system's SQL Server databases: one PostgreSQL schema per database role
+-- (regular 2, profissional 1, ident 9, misi 10, recorrente 14), with the tables and columns the
+-- library's SQL reads. Names are unquoted, so they fold to lower case as SQL Server's
+-- case-insensitive names matched; "bit" flags are smallint so "= 1" works. Loading it again
+-- starts from empty tables.
+drop schema if exists regular, profissional, recorrente, ident, misi cascade;
+create schema regular;
+create schema profissional;
+create schema recorrente;
+create schema ident;
+create schema misi;
+
+-- T-SQL functions the library's SQL calls.
+create or replace function public.isnull(anycompatible, anycompatible) returns anycompatible
+    language sql immutable as 'select coalesce($1, $2)';
+
+-- Regular database.
+set search_path = regular;
+create table M_Turma (PK_Turma int primary key, FK_Escola int, FK_Ano int, Designacao varchar(50), AnoLectivo int);
+create table C_Curso (PK_Curso int primary key, FK_NivelEnsino int, Nome varchar(200), Codigo_Interno varchar(20));
+create table C_Disciplina (PK_Disciplina int primary key, NomeExtenso varchar(200));
+create table C_MatrizCurricular (PK_MatrizCurricular int primary key, FK_Curso int, FK_Disciplina int, FK_GrupoOpcaoDisciplinar int);
+create table M_OfertaCurricular (PK_OfertaCurricular int primary key, FK_Turma int, FK_MatrizCurricular int, CargaHorariaSemanal int);
+create table M_OfertaTurno (PK_OfertaTurno int primary key, FK_OfertaCurricular int);
+create table M_OfertaProfessor (FK_OfertaTurno int, FK_Professor int, Inicio date, Fim date);
+create table D_DisciplinaTurmaMISI (PK_DisciplinaTurmaMISI serial primary key, FK_MatrizCurricular int, FK_Turma int, AppItem int,
+    FK_Nivel int, Igefe text, CodigoMISI int, ParametroDisciplinaMISI varchar(100), ExportarParaMISI smallint default 0,
+    ModifiedON timestamp, ModifiedBY varchar(100));
+create table D_DisciplinaTurmaMISIAluno (FK_DisciplinaTurmaMISI int, FK_Matricula int, NomeParametro varchar(100));
+create table C_CorrespondenciaTipoDisciplinasSecundario (Fk_MatrizCurricular int, Fk_TipoDisciplina int);
+create table C_TipoDisciplinaSecundario (Pk_TipoDisciplina int primary key, Designacao varchar(100));
+create table D_TurmaAgrupadaParaMISI (FK_TurmaAgrupada int, FK_TurmaPrincipal int, Regular smallint default 0,
+    Profissional smallint default 0, Recorrente smallint default 0);
+create table D_DadosExtraTurma (FK_Turma int, Chave int, Valor text);
+create table M_Matricula (PK_Matricula int primary key, FK_Aluno int, FK_Turma int, FK_EncarregadoEducacao int, FK_Nivel int,
+    FK_SituacaoDaMatricula int, DataMatricula date, DataSituacaoDaMatricula date, AlunoComNEE smallint default 0,
+    EscalaoAse varchar(10), IDMatriculaMISI varchar(50), TransitaExtenso varchar(50), ExportaAlunoMISI smallint default 1,
+    NivelPIEF int, AlunoPIEF smallint default 0);
+create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula int, FK_OfertaTurno int, FK_SituacaoMatricula int, DataSituacao date);
+create table M_LinhaMatriculaNotas (PK_LinhaMatriculaNota int primary key, FK_LinhaMatricula int, Nota1P varchar(10), Nota2P varchar(10),
+    Nota3P varchar(10), NotaCF varchar(10));
+create table M_LinhaMatriculaNotasSecundario (Fk_LinhaMatriculaNotas int, FK_Avaliacao int, Nota_CFD varchar(10));
+
+-- Professional database.
+set search_path = profissional;
+create table M_Turma (PK_Turma int primary key, FK_Ano int, Designacao varchar(50), FK_EscolaAgrupamento int, AnoLectivo int,
+    ExportarTurmaParaMISI smallint default 1);
+create table C_Curso (PK_Curso int primary key, FK_NivelEnsino int, Nome varchar(200));
+create table C_Disciplina (PK_Disciplina int primary key, Cod_MISI int, ParametroDisciplinaMISI varchar(100), NomeExtenso varchar(200));
+create table C_MatrizCurricular (PK_MatrizCurricular int primary key, FK_Curso int, FK_Disciplina int, FK_GrupoOpcaoDisciplinar int,
+    Ordem int, FK_ComponenteFormacao int);
+create table C_DistribuicaoCurricular (PK_DistribuicaoCurricular int primary key, FK_MatrizCurricular int);
+create table M_OfertaCurricular (PK_OfertaCurricular int primary key, FK_Turma int, FK_DistribuicaoCurricular int, CargaHoraria numeric(10, 2));
+create table M_OfertaTurno (PK_OfertaTurno int primary key, FK_OfertaCurricular int);
+create table M_ProfessorTurno (FK_OfertaTurno int, FK_Professor int, Inicio date, Fim date);
+create table D_AnoLectivo (Ano int, NumMinutosTempoLetivo numeric(10, 2));
+create table D_Configuracao (NumMinutosUmTempo int);
+create table D_Escola (Cod_Escola int, FK_EscolaMISI int);
+create table C_SituacaoMatricula (PK_SituacaoMatricula int primary key, Codigo varchar(10));
+create table M_Matricula (PK_Matricula int primary key, FK_Aluno int, EncarregadoEducacao int, AlunoComNEE smallint default 0,
+    EscalaoAse varchar(10), DataMatricula date, ExportarMISI smallint default 1);
+create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula int, FK_OfertaTurno int, FK_SituacaoMatricula int,
+    DataSituacao date, ClassificacaoFinal int);
+create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
+    telemovel varchar(20), Email varchar(100), DocIdent varchar(30), Niss varchar(20), Sns varchar(20),
+    TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int);
+
+-- Recurrent database.
+set search_path = recorrente;
+create table M_Turma (PK_Turma int primary key, FK_Ano int, Designacao varchar(50), AnoLectivo int, ExportarMISI smallint default 1);
+create table C_Curso (PK_Curso int primary key, FK_NivelEnsino int, Nome varchar(200));
+create table C_Disciplina (PK_Disciplina int primary key, Cod_MISI int, ParametroDisciplinaMISI varchar(100), NomeExtenso varchar(200));
+create table C_MatrizCurricular (PK_MatrizCurricular int primary key, FK_Curso int, FK_Disciplina int);
+create table M_OfertaCurricular (PK_OfertaCurricular int primary key, FK_Turma int, FK_MatrizCurricular int, CargaHoraria int);
+create table M_OfertaTurno (PK_OfertaTurno int primary key, FK_OfertaCurricular int);
+create table M_ProfessorTurno (FK_OfertaTurno int, FK_Professor int, Inicio date, Fim date);
+create table D_Escola (CodigoEscola int);
+create table M_Matricula (PK_Matricula int primary key, FK_Aluno int, EncarregadoEducacao int, AlunoComNEE smallint default 0,
+    EscalaoAse varchar(10), DataMatricula date, ExportarAlunoMISI smallint default 1);
+create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula int, FK_OfertaTurno int, FK_SituacaoMatricula int, DataSituacao date);
+create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
+    telemovel varchar(20), Email varchar(100), IdTipoDoc int, Tipo int);
+
+-- Ident database (students, guardians, schools, teachers, year names).
+set search_path = ident;
+create table I_IdentAluno (PK_IdentAluno int primary key, NumeroProcesso int, NOME varchar(200), SEXO varchar(1), ID_Nacionalidade int,
+    ID_Codigo_Postal int, ID_TipoDocIdent int, ID_NaturalidadePais int, OutroDocIdent varchar(30), Nascimento date,
+    ValidadeDocIdent date, NFiscal int, ID_IGEFE varchar(50), N_BENEF varchar(20), SubsidioNumero varchar(20),
+    TELEFONE1 varchar(20), EMAIL varchar(100), Telemovel varchar(20), RESIDENCIA varchar(200), AnonimizarIgefe smallint default 0);
+create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
+    telemovel varchar(20), DocIdent varchar(30), Email varchar(100), niss varchar(20), sns varchar(20), IdTipoDoc int, Tipo int);
+create table D_EscolasAgrupamento (PK_EscolaAgrupamento int primary key, CodigoEscolaMISI varchar(10), CodigoEscola varchar(10));
+create table M_ParametroMega (IdLinhaMatricula int, App int, Parametro varchar(100));
+create table D_AnoLectivo (FK_Escola int, Ano int, P1DataFim date, P2DataFim date, P3DataFim date);
+create table D_Professor (PK_Professor int primary key, NumeroContribuinte varchar(9), Nome varchar(200));
+create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
+
+-- MISI database (postal codes, nationalities, ministry schools).
+set search_path = misi;
+create table T_Codigos_Postais (Id int primary key, Codigo varchar(4), CP3 varchar(3), Localidade varchar(100));
+create table Nacionalidade_Misi (PK_NacionalidadeMISI int primary key, Sigla varchar(5));
+create table Escolas_MISI (PK_EscolaMISI int primary key);
