@@ -38,8 +38,21 @@ Namespace InovarMais.Core
 
         Public Shared Function Q(bd As BdItem, sql As String, ParamArray p() As DbParameter) As DataTable
             Using cn = Open(bd), cmd = Command(cn, sql, p), rd = cmd.ExecuteReader()
+                ' Columns keep the select list's names (a repeated name gets a number, as in
+                ' ADO.NET); dates come back as Date, as SQL Server's did.
                 Dim dt As New DataTable
-                dt.Load(rd)
+                For i = 0 To rd.FieldCount - 1
+                    Dim name = rd.GetName(i), k = 0
+                    While dt.Columns.Contains(name & If(k = 0, "", k.ToString()))
+                        k += 1
+                    End While
+                    dt.Columns.Add(name & If(k = 0, "", k.ToString()), If(rd.GetFieldType(i) Is GetType(DateOnly), GetType(Date), rd.GetFieldType(i)))
+                Next
+                While rd.Read()
+                    Dim values(rd.FieldCount - 1) As Object
+                    rd.GetValues(values)
+                    dt.Rows.Add(values.Select(Function(v) If(TypeOf v Is DateOnly, CType(v, DateOnly).ToDateTime(TimeOnly.MinValue), v)).ToArray())
+                End While
                 Return dt
             End Using
         End Function

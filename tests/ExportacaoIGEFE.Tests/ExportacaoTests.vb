@@ -1,0 +1,65 @@
+Imports Newtonsoft.Json.Linq
+Imports Xunit
+
+''' <summary>The v1 exports, through Exportacao, on the rows of Dados.</summary>
+Public Class ExportacaoTests
+
+    Private Shared Function Texto(j As JToken, ParamArray chaves() As String) As String
+        Return String.Join("|", chaves.Select(Function(c) j(c)?.ToString()))
+    End Function
+
+    <Fact>
+    Public Sub GetTurmaSala_JSON_ExportaCadaEscolaComAsSuasTurmas()
+        Dim json = JObject.Parse(Dados.Exportacao().GetTurmaSala_JSON())
+
+        Assert.Equal("15012024|1.0|123456|2324", Texto(json, "dt_ext", "sw_ver", "uo", "ano_let"))
+        Dim turmas = json("p_esc").SelectMany(Function(e) e("p_trm_sl").Select(Function(t) (esc:=e("esc").ToString(), t:=t))).ToDictionary(Function(x) x.t("c_trm_sl").ToString())
+        Assert.Equal({"PRO_50-11TP", "REC_70-12R1", "REG_1-7A", "REG_3-10C", "REG_4-8D"}, turmas.Keys.OrderBy(Function(k) k))
+
+        Dim reg1 = turmas("REG_1-7A")
+        Assert.Equal("401234", reg1.esc)
+        Assert.Equal("7º A|B3|BRG|REG_CURSO_100|7|50", Texto(reg1.t, "des", "ccl", "mod", "cod_crs", "ano_esc", "drc_tl"))
+        Assert.Equal({"2001", "2002"}, reg1.t("p_dscpls").Select(Function(d) d("cod_dscpl").ToString()).OrderBy(Function(c) c))
+        Dim reg3 = turmas("REG_3-10C")
+        Assert.Equal("405678", reg3.esc)
+        Assert.Equal("S|RCH|10|45", Texto(reg3.t, "ccl", "mod", "ano_esc", "drc_tl"))
+        Assert.Equal("3001|P1|FE", Texto(reg3.t("p_dscpls")(0), "cod_dscpl", "param_misi", "formacao"))
+        Assert.Equal(("409999", "CP|60"), (turmas("PRO_50-11TP").esc, Texto(turmas("PRO_50-11TP").t, "mod", "drc_tl")))
+        Assert.Equal(("408888", "ESR|45|5001"), (turmas("REC_70-12R1").esc, Texto(turmas("REC_70-12R1").t, "mod", "drc_tl") & "|" & turmas("REC_70-12R1").t("p_dscpls")(0)("cod_dscpl").ToString()))
+    End Sub
+
+    <Fact>
+    Public Sub GetPlanoCurricular_JSON_DaOsCursosEDisciplinasDeCadaEscola()
+        Dim escolas = JObject.Parse(Dados.Exportacao().GetPlanoCurricular_JSON())("p_esc").ToDictionary(Function(e) e("esc").ToString())
+        Assert.Equal({"401234", "405678", "408888", "409999"}, escolas.Keys.OrderBy(Function(k) k))
+
+        Dim e1 = escolas("401234")
+        Assert.Equal("B3|BRG", Texto(e1("p_ccl").Single(), "ccl", "mod"))
+        Assert.Equal({"REG_CURSO_100", "REG_CURSO_102"}, e1("p_ccl")(0)("p_crs").Select(Function(c) c("cod_crs").ToString()))
+        ' Discipline 500 is reached through two matrix rows, and listed once.
+        Assert.Equal({"2001|Disciplina 500", "2002|Disciplina 501"}, e1("p_dscpls").Select(Function(d) Texto(d, "cod_dscpl", "des_dscpl")))
+        Dim anos = e1("crs_dscpls").Select(Function(c) c("cod_crs").ToString() & ":" & String.Join(";", c("p_ae").Select(Function(a) a("ae").ToString() & "=" & String.Join(",", a("dscpls_p_crs").Select(Function(d) d("cod_dscpl"))))))
+        Assert.Equal({"REG_CURSO_100:7=2001,2002", "REG_CURSO_102:8=2001"}, anos)
+
+        Assert.Equal("3001|P1|FE", Texto(escolas("405678")("p_dscpls").Single(), "cod_dscpl", "param_misi", "formacao"))
+        Assert.Equal("S|CP|PRO_CURSO_200", Texto(escolas("409999")("crs_dscpls").Single(), "ccl", "mod", "cod_crs"))
+        Assert.Equal("S|ESR|REC_CURSO_300", Texto(escolas("408888")("crs_dscpls").Single(), "ccl", "mod", "cod_crs"))
+    End Sub
+
+    <Fact>
+    Public Sub GetProfessor_JSON_DaCadaProfessorComAsSuasTurmasUmaVez()
+        Dim escolas = JObject.Parse(Dados.Exportacao().GetProfessor_JSON())("p_esc").ToDictionary(Function(e) e("esc").ToString())
+        Assert.Equal({"401234", "408888", "409999"}, escolas.Keys.OrderBy(Function(k) k))
+
+        ' Classes 1 and 2 are one grouped class, so the lesson lists it once, beside class 4.
+        Dim tl = escolas("401234")("p_prfs").Single(Function(p) p("nif").ToString() = "123456789")("p_tls").Single()
+        Assert.Equal("4|S|2001|15092023|30062024", Texto(tl, "n_tl", "let", "cod_dscpl", "dt_inicio", "dt_fim"))
+        Assert.Equal({"REG_1-7A|B3|BRG|7", "REG_4-8D|B3|BRG|8"}, tl("p_trm_sl").Select(Function(t) Texto(t, "c_trm_sl", "trm_ccl", "trm_mdl", "trm_ae")))
+
+        Dim pro = escolas("409999")("p_prfs").Single()
+        Assert.Equal("987654321|100|PRO_50-11TP|CP", Texto(pro, "nif") & "|" & Texto(pro("p_tls").Single(), "n_tl") & "|" & Texto(pro("p_tls")(0)("p_trm_sl").Single(), "c_trm_sl", "trm_mdl"))
+        Dim rec = escolas("408888")("p_prfs").Single()
+        Assert.Equal("123456789|REC_70-12R1|ESR", Texto(rec, "nif") & "|" & Texto(rec("p_tls").Single()("p_trm_sl").Single(), "c_trm_sl", "trm_mdl"))
+    End Sub
+
+End Class
