@@ -14,7 +14,7 @@ Namespace InovarMais.Core
 
         Public Shared ReadOnly EmptyParam As DbParameter() = {}
 
-        Public Shared ReadOnly Property ConnectionString As String
+        Private Shared ReadOnly Property ConnectionString As String
             Get
                 Return If(Environment.GetEnvironmentVariable("EXPORTACAO_DB"), "Host=127.0.0.1;Port=55432;Username=postgres;Database=exportacao")
             End Get
@@ -63,15 +63,11 @@ Namespace InovarMais.Core
             End Using
         End Function
 
-        Public Shared Function X(bd As BdItem, sql As String, p1 As DbParameter, rest() As DbParameter) As Integer
-            Return X(bd, sql, {p1}.Concat(rest).ToArray())
-        End Function
-
         ''' <summary>
         ''' The one place where T-SQL is adapted: db.dbo.table becomes schema.table, top(n) becomes
         ''' limit n, [name] becomes "name" and COLLATE database_default is dropped.
         ''' </summary>
-        Public Shared Function Adapt(sql As String) As String
+        Private Shared Function Adapt(sql As String) As String
             sql = Regex.Replace(sql, "(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\s+COLLATE\s+database_default\b", "", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\[(\w+)\]", """$1""")

@@ -7,12 +7,6 @@ Imports InovarMais.Core.Extensions.Data
 
 Namespace SubSonic
 
-    Public Enum Comparison
-        Equals
-        NotEquals
-        [In]
-    End Enum
-
     Public Class TableSchema
 
         Public Class Table
@@ -85,10 +79,6 @@ Namespace SubSonic
             Dim list As New TList
             CType(CObj(list), IRecordList).Fill(ExecuteDataSet().Tables(0))
             Return list
-        End Function
-
-        Public Function Execute() As Integer
-            Return SQL.X(table.Bd, BuildSqlStatement(), parameters.ToArray())
         End Function
     End Class
 

@@ -71,6 +71,33 @@ Public Module Dados
         Db.Row("recorrente.M_OfertaCurricular", "PK_OfertaCurricular, FK_Turma, FK_MatrizCurricular, CargaHoraria", 80, 70, 4000, 3)
         Db.Row("recorrente.M_OfertaTurno", "PK_OfertaTurno, FK_OfertaCurricular", 80, 80)
         Db.Row("recorrente.M_ProfessorTurno", "FK_OfertaTurno, FK_Professor, Inicio, Fim", 80, 900, New Date(2023, 10, 1), New Date(2024, 6, 30))
+
+        ' Students: Ana (regular, with a guardian, a passport and a postal code), Bruno (secondary,
+        ' with a per-student subject parameter), Duarte (regular, dropped out) and Carla (professional).
+        Db.Row("misi.T_Codigos_Postais", "Id, Codigo, CP3, Localidade", 7, "123", "45", "Lisboa")
+        Db.Row("misi.Nacionalidade_Misi", "PK_NacionalidadeMISI, Sigla", 5, "PT ")
+        Db.Row("misi.Nacionalidade_Misi", "PK_NacionalidadeMISI, Sigla", 6, "BR")
+        Const aluno = "PK_IdentAluno, NumeroProcesso, NOME, SEXO, ID_Nacionalidade, ID_Codigo_Postal, ID_TipoDocIdent, OutroDocIdent, Nascimento, NFiscal, ID_IGEFE"
+        Db.Row("ident.I_IdentAluno", aluno, 1, 1001, "Ana", "F", 5, 7, 3, "X123", New Date(2012, 3, 4), 234567890, "IG1")
+        Db.Row("ident.I_IdentAluno", aluno, 2, 1002, "Bruno", "M", 6, Nothing, 2, "C55", New Date(2008, 5, 6), Nothing, "IG2")
+        Db.Row("ident.I_IdentAluno", aluno, 3, 1003, "Carla", "F", 5, 7, 1, "0", New Date(2007, 1, 2), 245678901, Nothing)
+        Db.Row("ident.I_IdentAluno", aluno, 4, 1004, "Duarte", "M", 5, 7, 2, "C77", New Date(2011, 7, 8), 255555555, Nothing)
+        Db.Row("ident.D_EncarregadoEducacao", "PK_EncarregadoEducacao, Nome, NIF, Telefone, telemovel, DocIdent, Email", 1, "Mãe", 198765432, "212345678", "912345678", "12345678", "mae@x.pt")
+        Const matricula = "PK_Matricula, FK_Aluno, FK_Turma, FK_EncarregadoEducacao, FK_Nivel, FK_SituacaoDaMatricula, DataMatricula, DataSituacaoDaMatricula, AlunoComNEE, EscalaoAse, IDMatriculaMISI, TransitaExtenso"
+        Db.Row("regular.M_Matricula", matricula, 1, 1, 1, 1, 11, 1, New Date(2023, 9, 1), Nothing, 1, "1A", "M1", "Transita")
+        Db.Row("regular.M_Matricula", matricula, 2, 2, 3, Nothing, 14, 1, New Date(2023, 9, 2), Nothing, 0, Nothing, "M2", Nothing)
+        Db.Row("regular.M_Matricula", matricula, 3, 4, 1, Nothing, 11, 10, New Date(2023, 9, 1), New Date(2024, 2, 1), 0, "B", "M3", Nothing)
+        For Each l In {(1, 1, 1), (2, 1, 2), (3, 2, 4), (4, 3, 1)}
+            Db.Row("regular.M_LinhaMatricula", "PK_LinhaMatricula, FK_Matricula, FK_OfertaTurno, FK_SituacaoMatricula", l.Item1, l.Item2, l.Item3, 1)
+        Next
+        Db.Row("regular.M_LinhaMatriculaNotas", "PK_LinhaMatriculaNota, FK_LinhaMatricula", 1, 3)
+        Db.Row("regular.M_LinhaMatriculaNotasSecundario", "Fk_LinhaMatriculaNotas, FK_Avaliacao", 1, 3)
+        Db.Run("insert into regular.D_DisciplinaTurmaMISIAluno (FK_DisciplinaTurmaMISI, FK_Matricula, NomeParametro) " &
+               "select PK_DisciplinaTurmaMISI, @p0, @p1 from regular.D_DisciplinaTurmaMISI where FK_Turma = @p2", 2, "PARAM_ALUNO", 3)
+        Db.Row("profissional.C_SituacaoMatricula", "PK_SituacaoMatricula, Codigo", 5, "AB")
+        Db.Row("profissional.D_EncarregadoEducacao", "PK_EncarregadoEducacao, Nome, NIF, Telefone, telemovel, DocIdent, Email", 5, "Pai", 211111111, "221234567", "n/d", "AB12CD", "pai@x.pt")
+        Db.Row("profissional.M_Matricula", "PK_Matricula, FK_Aluno, EncarregadoEducacao, EscalaoAse, DataMatricula", 10, 3, 5, "C", New Date(2023, 9, 10))
+        Db.Row("profissional.M_LinhaMatricula", "PK_LinhaMatricula, FK_Matricula, FK_OfertaTurno, FK_SituacaoMatricula", 10, 10, 60, 1)
     End Sub
 
 End Module

@@ -62,4 +62,53 @@ Public Class ExportacaoTests
         Assert.Equal("123456789|REC_70-12R1|ESR", Texto(rec, "nif") & "|" & Texto(rec("p_tls").Single()("p_trm_sl").Single(), "c_trm_sl", "trm_mdl"))
     End Sub
 
+    Private Shared Function ExportarAlunos() As Dictionary(Of String, (esc As String, a As JToken))
+        Dim json = JObject.Parse(Dados.Exportacao().GetAluno_JSON())
+        Assert.Equal("15012024|1.0|SW|123456|2324", Texto(json, "dt_ext", "sw_ver", "sw", "uo", "ano_let"))
+        Return json("p_esc").SelectMany(Function(e) e("p_alns").Select(Function(a) (esc:=e("esc").ToString(), a:=a))).ToDictionary(Function(x) x.a("nome").ToString())
+    End Function
+
+    Private Shared Function Documentos(a As JToken) As String
+        Return String.Join(",", a("p_dis").Select(Function(d) Texto(d, "di", "n_di")))
+    End Function
+
+    Private Shared Function Disciplinas(a As JToken) As String
+        Return String.Join(",", a("trm_p_alu").Select(Function(t) t("c_trm_sl").ToString() & ":" & String.Join(";", t("dscpls_trm").Select(Function(d) Texto(d, "cod_dscpl", "tp_avrb", "dt_avrb", "param_misi", "formacao")))))
+    End Function
+
+    <Fact>
+    Public Sub GetAluno_JSON_DaOsAlunosDeCadaEscolaComTurmasEDisciplinas()
+        Dim alunos = ExportarAlunos()
+        Assert.Equal({"Ana", "Bruno", "Carla", "Duarte"}, alunos.Keys.OrderBy(Function(k) k))
+
+        Dim ana = alunos("Ana")
+        Assert.Equal("401234", ana.esc)
+        Assert.Equal("IG1|1001|MA|04032012|F|PT|0123|045|S|A|M1|B3|BRG|REG|REG_CURSO_100|7", Texto(ana.a, "cod_al_me", "n_proc", "sit_esc", "dt_nasc", "gen", "nac", "cp4", "cp3", "nee", "ase", "n_mtrc", "ccl", "mdl", "tp_crs", "cod_crs", "ae"))
+        Assert.Equal("NIF|234567890,PAS|X123", Documentos(ana.a))
+        Assert.Equal("BII|12345678|912345678|mae@x.pt|198765432", Texto(ana.a, "di_ee", "n_di_ee", "contato_ee", "email_ee", "nif_ee"))
+        Assert.Equal("REG_1-7A:2001|TN|31072024||;2002|TN|31072024||", Disciplinas(ana.a))
+
+        Dim bruno = alunos("Bruno")
+        Assert.Equal(("405678", "BR|0000|000|S|RCH|10"), (bruno.esc, Texto(bruno.a, "nac", "cp4", "cp3", "ccl", "mdl", "ae")))
+        Assert.Equal("REG_3-10C:3001|CO|31072024|PARAM_ALUNO|FE", Disciplinas(bruno.a))
+
+        Dim carla = alunos("Carla")
+        Assert.Equal(("409999", "S|CP|CP|PRO_CURSO_200|11"), (carla.esc, Texto(carla.a, "ccl", "mdl", "tp_crs", "cod_crs", "ae")))
+        Assert.Equal("PRO_50-11TP:4001|MA|10092023||FG", Disciplinas(carla.a))
+    End Sub
+
+    <Fact>
+    Public Sub GetAluno_JSON_EscolheDocumentosESituacao()
+        Dim alunos = ExportarAlunos()
+        ' A birth certificate (CED) is sent only when there is no NIF; a document "0" is sent empty.
+        Assert.Equal("CED|C55", Documentos(alunos("Bruno").a))
+        Assert.Equal("NIF|255555555", Documentos(alunos("Duarte").a))
+        Assert.Equal("NIF|245678901,BII|", Documentos(alunos("Carla").a))
+        ' A guardian document that is not a citizen card is sent as CAC; the landline stands in for a bad mobile.
+        Assert.Equal("CAC|AB12CD|221234567", Texto(alunos("Carla").a, "di_ee", "n_di_ee", "contato_ee"))
+        ' A dropped-out enrolment is exported as AB on its own date, and keeps it at the year's end.
+        Assert.Equal("AB", Texto(alunos("Duarte").a, "sit_esc"))
+        Assert.Equal("REG_1-7A:2001|AB|01022024||", Disciplinas(alunos("Duarte").a))
+    End Sub
+
 End Class
