@@ -6,12 +6,6 @@ Namespace ServiceStack.Text
 
     Public Module StringExtensions
 
-        ''' <summary>JSON of the value's runtime type; takes Object so the package's generic ToJson wins where both are imported.</summary>
-        <Extension>
-        Public Function ToJson(obj As Object) As String
-            Return If(obj Is Nothing, Nothing, JsonSerializer.SerializeToString(obj, obj.GetType()))
-        End Function
-
         <Extension>
         Public Function FromJson(Of T)(json As String) As T
             Return JsonSerializer.DeserializeFromString(Of T)(json)
