@@ -29,15 +29,7 @@ Namespace InovarMais.Core.Extensions.Data
         Friend Function ChangeType(value As Object, type As Type) As Object
             If value Is Nothing OrElse IsDBNull(value) Then Return Nothing
             Dim target = If(Nullable.GetUnderlyingType(type), type)
-            If target Is GetType(Object) OrElse target.IsInstanceOfType(value) Then Return value
-            If target Is GetType(String) Then
-                If TypeOf value Is TimeSpan Then Return CType(value, TimeSpan).ToString("hh\:mm")
-                Return Convert.ToString(value, CultureInfo.InvariantCulture)
-            End If
-            If target Is GetType(Boolean) AndAlso TypeOf value Is String Then
-                Return CStr(value).Trim() = "1" OrElse CStr(value).Trim().ToLower() = "true"
-            End If
-            If target.IsEnum Then Return [Enum].ToObject(target, Convert.ToInt32(value))
+            If target.IsInstanceOfType(value) Then Return value
             Return Convert.ChangeType(value, target, CultureInfo.InvariantCulture)
         End Function
 

@@ -42,11 +42,13 @@ Namespace InovarMais.Core
                 ' ADO.NET); dates come back as Date, as SQL Server's did.
                 Dim dt As New DataTable
                 For i = 0 To rd.FieldCount - 1
-                    Dim name = rd.GetName(i), k = 0
-                    While dt.Columns.Contains(name & If(k = 0, "", k.ToString()))
+                    Dim name = rd.GetName(i), unique = name, k = 0
+                    While dt.Columns.Contains(unique)
                         k += 1
+                        unique = name & k
                     End While
-                    dt.Columns.Add(name & If(k = 0, "", k.ToString()), If(rd.GetFieldType(i) Is GetType(DateOnly), GetType(Date), rd.GetFieldType(i)))
+                    Dim type = rd.GetFieldType(i)
+                    dt.Columns.Add(unique, If(type Is GetType(DateOnly), GetType(Date), type))
                 Next
                 While rd.Read()
                     Dim values(rd.FieldCount - 1) As Object

@@ -26,18 +26,23 @@ Namespace InovarServices
         ''' not flagged for export; existing rows are left as they are.
         ''' </summary>
         Public Sub VerificaDisciplinasTurmaMISI(idUtilizador As Integer, anoLetivo As Integer, origem As String, temProfissional As Boolean)
-            Dim autor = SQL.Parameter("origem", origem & " (" & idUtilizador & ")")
-            SQL.X(BdItem.Regular, "insert into D_DisciplinaTurmaMISI (FK_Turma, FK_MatrizCurricular, AppItem, ExportarParaMISI, ModifiedON, ModifiedBY) " &
-                  "select distinct t.PK_Turma, oc.FK_MatrizCurricular, 2, 0, now(), @origem from M_Turma t join M_OfertaCurricular oc on oc.FK_Turma = t.PK_Turma " &
-                  "where t.AnoLectivo = @ano and not exists (select 1 from D_DisciplinaTurmaMISI d where d.FK_Turma = t.PK_Turma and d.FK_MatrizCurricular = oc.FK_MatrizCurricular and d.AppItem = 2)",
-                  autor, SQL.Parameter("ano", anoLetivo))
+            Dim autor = origem & " (" & idUtilizador & ")"
+            InsereEmFalta(AppItem.Regular, "select t.PK_Turma, oc.FK_MatrizCurricular from M_Turma t join M_OfertaCurricular oc on oc.FK_Turma = t.PK_Turma " &
+                          "where t.AnoLectivo = @ano", anoLetivo, autor)
             If temProfissional Then
-                SQL.X(BdItem.Regular, "insert into D_DisciplinaTurmaMISI (FK_Turma, FK_MatrizCurricular, AppItem, ExportarParaMISI, ModifiedON, ModifiedBY) " &
-                      "select distinct t.PK_Turma, dc.FK_MatrizCurricular, 1, 0, now(), @origem from profissional.M_Turma t join profissional.M_OfertaCurricular oc on oc.FK_Turma = t.PK_Turma " &
-                      "join profissional.C_DistribuicaoCurricular dc on dc.PK_DistribuicaoCurricular = oc.FK_DistribuicaoCurricular " &
-                      "where t.AnoLectivo = @ano and not exists (select 1 from D_DisciplinaTurmaMISI d where d.FK_Turma = t.PK_Turma and d.FK_MatrizCurricular = dc.FK_MatrizCurricular and d.AppItem = 1)",
-                      autor, SQL.Parameter("ano", anoLetivo))
+                InsereEmFalta(AppItem.Profissional, "select t.PK_Turma, dc.FK_MatrizCurricular from profissional.M_Turma t " &
+                              "join profissional.M_OfertaCurricular oc on oc.FK_Turma = t.PK_Turma " &
+                              "join profissional.C_DistribuicaoCurricular dc on dc.PK_DistribuicaoCurricular = oc.FK_DistribuicaoCurricular " &
+                              "where t.AnoLectivo = @ano", anoLetivo, autor)
             End If
+        End Sub
+
+        ''' <summary>Inserts the (class, matrix row) pairs of the query that app has no row for yet.</summary>
+        Private Sub InsereEmFalta(app As AppItem, turmasDoAno As String, anoLetivo As Integer, autor As String)
+            SQL.X(BdItem.Regular, "insert into D_DisciplinaTurmaMISI (FK_Turma, FK_MatrizCurricular, AppItem, ExportarParaMISI, ModifiedON, ModifiedBY) " &
+                  "select distinct o.PK_Turma, o.FK_MatrizCurricular, @app, 0, now(), @origem from (" & turmasDoAno & ") o " &
+                  "where not exists (select 1 from D_DisciplinaTurmaMISI d where d.FK_Turma = o.PK_Turma and d.FK_MatrizCurricular = o.FK_MatrizCurricular and d.AppItem = @app)",
+                  SQL.Parameter("app", CInt(app)), SQL.Parameter("origem", autor), SQL.Parameter("ano", anoLetivo))
         End Sub
 
         ''' <summary>The subject parameters set per student for the given classes of one application.</summary>

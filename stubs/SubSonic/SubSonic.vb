@@ -22,8 +22,8 @@ Namespace SubSonic
     End Class
 
     Public Class SqlQuery
-        Protected ReadOnly columns As String()
-        Protected table As TableSchema.Table
+        Private ReadOnly columns As String()
+        Private table As TableSchema.Table
         Private ReadOnly conditions As New List(Of String)
         Private ReadOnly parameters As New List(Of DbParameter)
 
@@ -44,29 +44,27 @@ Namespace SubSonic
             Return New Constraint(Me, column)
         End Function
 
-        Friend Function AddCondition(column As String, op As String, value As Object) As SqlQuery
+        ''' <summary>Adds a parameter for value and returns its placeholder.</summary>
+        Private Function AddParameter(value As Object) As String
             Dim name = "p" & parameters.Count
             parameters.Add(SQL.Parameter(name, value))
-            conditions.Add(column & " " & op & " @" & name)
+            Return "@" & name
+        End Function
+
+        Friend Function AddCondition(column As String, op As String, value As Object) As SqlQuery
+            conditions.Add(column & " " & op & " " & AddParameter(value))
             Return Me
         End Function
 
         Friend Function AddIn(column As String, values As IEnumerable) As SqlQuery
-            Dim names As New List(Of String)
-            For Each v In values
-                names.Add("@p" & parameters.Count)
-                parameters.Add(SQL.Parameter("p" & parameters.Count, v))
-            Next
+            Dim names = values.Cast(Of Object)().Select(Function(v) AddParameter(v)).ToList()
             conditions.Add(If(names.Count = 0, "1 = 0", column & " IN (" & String.Join(", ", names) & ")"))
             Return Me
         End Function
 
-        Protected Function WhereClause() As String
-            Return If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions))
-        End Function
-
-        Public Overridable Function BuildSqlStatement() As String
-            Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name & WhereClause()
+        Public Function BuildSqlStatement() As String
+            Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name &
+                If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions))
         End Function
 
         Public Function ExecuteDataSet() As DataSet
