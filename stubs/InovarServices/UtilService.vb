@@ -10,6 +10,21 @@ Namespace InovarServices.GLOBAL_
 
     Public Class UtilService
 
+        ''' <summary>The list with its own parentheses, for "in " & BuildIN(...): (1, 2, 3).</summary>
+        Public Shared Function BuildIN(lista As List(Of Integer), aspas As String) As String
+            Return "(" & String.Join(", ", lista.Select(Function(i) aspas & i & aspas)) & ")"
+        End Function
+
+        ''' <summary>A date as dd-MM-yyyy.</summary>
+        Public Shared Function DateTo_ddmmyyyy_ComTracos(d As Date) As String
+            Return d.ToString("dd-MM-yyyy")
+        End Function
+
+        ''' <summary>The list cut into consecutive pieces of at most size items.</summary>
+        Public Function GetSplittedList(Of T)(lista As List(Of T), size As Integer) As List(Of List(Of T))
+            Return lista.Chunk(size).Select(Function(c) c.ToList()).ToList()
+        End Function
+
         ''' <summary>
         ''' The kind of identity document a number can be: a citizen card (8 digits, a check digit,
         ''' two letters or digits and a check digit) or an identity card (7 to 9 digits) is CC_BI;

@@ -139,4 +139,71 @@ Namespace SubSonic
         End Sub
     End Class
 
+    ''' <summary>
+    ''' A generated table class that loads one row and saves it back: New(pk) or New(column, value)
+    ''' loads the first match (IsNew when there is none), Save(user) inserts or updates the columns
+    ''' whose properties changed since the load, with the audit columns the table has.
+    ''' </summary>
+    Public MustInherit Class ActiveRecord
+        Private ReadOnly schema As TableSchema.Table
+        Private ReadOnly pkColumn As String
+        Private columns As DataColumnCollection
+        Private loaded As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+
+        Protected Sub New(schema As TableSchema.Table, pkColumn As String)
+            Me.schema = schema
+            Me.pkColumn = pkColumn
+        End Sub
+
+        Public ReadOnly Property IsNew As Boolean = True
+
+        Protected Sub LoadByKey(pk As Object)
+            LoadByParam(pkColumn, pk)
+        End Sub
+
+        Protected Sub LoadByParam(column As String, value As Object)
+            Dim dt = New [Select]().From(schema).Where(column).IsEqualTo(value).ExecuteDataSet().Tables(0)
+            columns = dt.Columns
+            If dt.Rows.Count > 0 Then
+                For Each p In Properties()
+                    If Not IsDBNull(dt.Rows(0)(p.Name)) Then p.SetValue(Me, ChangeType(dt.Rows(0)(p.Name), p.PropertyType))
+                Next
+                _IsNew = False
+            End If
+            loaded = Properties().ToDictionary(Function(p) p.Name, Function(p) p.GetValue(Me), StringComparer.OrdinalIgnoreCase)
+        End Sub
+
+        ''' <summary>The writable properties that are columns of the table.</summary>
+        Private Function Properties() As IEnumerable(Of Reflection.PropertyInfo)
+            If columns Is Nothing Then columns = SQL.Q(schema.Bd, "select * from " & schema.Name & " where 1 = 0").Columns
+            Return [GetType]().GetProperties().Where(Function(p) p.CanWrite AndAlso columns.Contains(p.Name))
+        End Function
+
+        Public Sub Save(user As String)
+            Dim values As New Dictionary(Of String, Object)
+            For Each prop In Properties()
+                Dim v = prop.GetValue(Me), before As Object = Nothing
+                If Not String.Equals(prop.Name, pkColumn, StringComparison.OrdinalIgnoreCase) AndAlso Not (loaded.TryGetValue(prop.Name, before) AndAlso Equals(v, before)) Then
+                    values(prop.Name) = If(TypeOf v Is Boolean, CShort(If(CBool(v), 1, 0)), v)
+                End If
+            Next
+            Dim audit = If(IsNew, {"CreatedOn", "CreatedBy"}, {"ModifiedOn", "ModifiedBy"})
+            If columns.Contains(audit(0)) Then values(audit(0)) = Now
+            If columns.Contains(audit(1)) Then values(audit(1)) = user
+            Dim names = values.Keys.ToList()
+            Dim p = names.Select(Function(n, i) SQL.Parameter("v" & i, values(n))).ToArray()
+            Dim pk = [GetType]().GetProperty(pkColumn, Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance Or Reflection.BindingFlags.IgnoreCase)
+            If IsNew Then
+                Dim id = SQL.Q(schema.Bd, "insert into " & schema.Name & " (" & String.Join(", ", names) & ") values (" &
+                               String.Join(", ", names.Select(Function(n, i) "@v" & i)) & ") returning " & pkColumn, p).FirstCell(0)
+                pk.SetValue(Me, id)
+                _IsNew = False
+            ElseIf names.Count > 0 Then
+                SQL.X(schema.Bd, "update " & schema.Name & " set " & String.Join(", ", names.Select(Function(n, i) n & " = @v" & i)) &
+                      " where " & pkColumn & " = @pk", p.Append(SQL.Parameter("pk", pk.GetValue(Me))).ToArray())
+            End If
+            loaded = Properties().ToDictionary(Function(x) x.Name, Function(x) x.GetValue(Me), StringComparer.OrdinalIgnoreCase)
+        End Sub
+    End Class
+
 End Namespace

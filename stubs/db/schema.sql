@@ -32,6 +32,8 @@ create table C_TipoDisciplinaSecundario (Pk_TipoDisciplina int primary key, Desi
 create table D_TurmaAgrupadaParaMISI (FK_TurmaAgrupada int, FK_TurmaPrincipal int, Regular smallint default 0,
     Profissional smallint default 0, Recorrente smallint default 0);
 create table D_DadosExtraTurma (FK_Turma int, Chave int, Valor text);
+create table D_Log (PK_Log serial primary key, Utilizador varchar(255), IP varchar(50), Accao varchar(255), Texto text, Dados text,
+    Extra text, CreatedOn timestamp);
 create table M_Matricula (PK_Matricula int primary key, FK_Aluno int, FK_Turma int, FK_EncarregadoEducacao int, FK_Nivel int,
     FK_SituacaoDaMatricula int, DataMatricula date, DataSituacaoDaMatricula date, AlunoComNEE smallint default 0,
     EscalaoAse varchar(10), IDMatriculaMISI varchar(50), TransitaExtenso varchar(50), ExportaAlunoMISI smallint default 1,
@@ -86,12 +88,18 @@ set search_path = ident;
 create table I_IdentAluno (PK_IdentAluno int primary key, NumeroProcesso int, NOME varchar(200), SEXO varchar(1), ID_Nacionalidade int,
     ID_Codigo_Postal int, ID_TipoDocIdent int, ID_NaturalidadePais int, OutroDocIdent varchar(30), Nascimento date,
     ValidadeDocIdent date, NFiscal int, ID_IGEFE varchar(50), N_BENEF varchar(20), SubsidioNumero varchar(20),
-    TELEFONE1 varchar(20), EMAIL varchar(100), Telemovel varchar(20), RESIDENCIA varchar(200), AnonimizarIgefe smallint default 0);
-create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
-    telemovel varchar(20), DocIdent varchar(30), Email varchar(100), niss varchar(20), sns varchar(20), IdTipoDoc int, Tipo int);
+    TELEFONE1 varchar(20), EMAIL varchar(100), Telemovel varchar(20), RESIDENCIA varchar(200), AnonimizarIgefe smallint default 0,
+    IdTipoDocPai int, IdTipoDocMae int, DocIdent_Pai varchar(30), DocIdent_Mae varchar(30), NFiscalPAI int, NFiscalMAE int,
+    NissPai varchar(20), NissMae varchar(20), SnsPai varchar(20), SnsMae varchar(20), ModifiedOn timestamp, ModifiedBy varchar(255));
+create table D_EncarregadoEducacao (PK_EncarregadoEducacao serial primary key, Nome varchar(200), NIF int, Telefone varchar(20),
+    telemovel varchar(20), DocIdent varchar(30), Email varchar(100), niss varchar(20), sns varchar(20), IdTipoDoc int, Tipo int,
+    Sexo varchar(1), DataNascimento date, Residencia varchar(200), Fk_CodigoPostal int, Fk_Naturalidade int, Fk_Nacionalidade int,
+    CodigoEnquadramento varchar(20), PlataformaConsentimento varchar(50), CreatedOn timestamp, CreatedBy varchar(255),
+    ModifiedOn timestamp, ModifiedBy varchar(255));
 create table D_EscolasAgrupamento (PK_EscolaAgrupamento int primary key, CodigoEscolaMISI varchar(10), CodigoEscola varchar(10));
 create table M_ParametroMega (IdLinhaMatricula int, App int, Parametro varchar(100));
-create table D_AnoLectivo (FK_Escola int, Ano int, P1DataFim date, P2DataFim date, P3DataFim date);
+create table D_AnoLectivo (PK_AnoLectivo serial primary key, FK_Escola int, Ano int, P1DataFim date, P2DataFim date, P3DataFim date);
+create table D_Escola (PK_Escola serial primary key, Nif int, CodigoEscola varchar(10), UsaSemestres smallint default 0, AnoInicialSemestres int);
 create table D_Professor (PK_Professor int primary key, NumeroContribuinte varchar(9), Nome varchar(200));
 create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
 
