@@ -85,4 +85,22 @@ Namespace InovarDal.DALENSINOBASICO
         End Sub
     End Class
 
+    ''' <summary>A module (its UFCD code in Cod) of a vocational course's subject.</summary>
+    Public Class MatrizModuloVocacional
+        Public Shared ReadOnly Schema As New TableSchema.Table("C_MatrizModuloVocacional", BdItem.Regular)
+        Public Class Columns
+            Public Const Pk_MatrizModuloVocacional As String = "PK_MatrizModuloVocacional"
+        End Class
+        Public Property Pk_MatrizModuloVocacional As Integer
+        Public Property Fk_MatrizCurricular As Integer
+        Public Property Cod As String
+    End Class
+
+    Public Class MatrizModuloVocacionalCollection
+        Inherits ActiveList(Of MatrizModuloVocacional, MatrizModuloVocacionalCollection)
+        Public Sub New()
+            MyBase.New(MatrizModuloVocacional.Schema)
+        End Sub
+    End Class
+
 End Namespace

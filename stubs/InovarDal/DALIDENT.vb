@@ -28,10 +28,13 @@ Namespace InovarDal.DALIDENT
     End Class
 
     Public Class EscolasAgrupamento
+        Public Shared ReadOnly Schema As New TableSchema.Table(Tables.EscolasAgrupamento, BdItem.Ident)
         Public Class Columns
             Public Const Pk_EscolaAgrupamento As String = "PK_EscolaAgrupamento"
             Public Const CodigoEscolaMISI As String = "CodigoEscolaMISI"
         End Class
+        Public Property Pk_EscolaAgrupamento As Integer
+        Public Property CodigoEscolaMISI As String
     End Class
 
     ''' <summary>A student's identity record.</summary>

@@ -1,5 +1,8 @@
 ' Stand-in for InovarDal.DALMISI, the generated SubSonic DAL of the MISI database (postal codes,
 ' nationalities), with the members the library uses.
+Imports InovarMais.Core.[Shared]
+Imports SubSonic
+
 Namespace InovarDal.DALMISI
 
     Public Class Tables
@@ -8,11 +11,16 @@ Namespace InovarDal.DALMISI
     End Class
 
     Public Class T_Codigos_Postai
+        Public Shared ReadOnly Schema As New TableSchema.Table(Tables.T_Codigos_Postai, BdItem.MISI)
         Public Class Columns
             Public Const Id As String = "Id"
             Public Const Codigo As String = "Codigo"
             Public Const CP3 As String = "CP3"
         End Class
+        Public Property Id As Integer
+        Public Property Codigo As String
+        Public Property CP3 As String
+        Public Property Localidade As String
     End Class
 
     Public Class Nacionalidade_Misi

@@ -4,6 +4,13 @@ Namespace InovarDal.IdentOrmModel
 
     ''' <summary>One assessment period of a school year's organisation.</summary>
     Public Class OrganizacaoPeriodo
+        Public Property Id As Integer
+        ''' <summary>An interim assessment moment rather than one of the year's periods.</summary>
+        Public Property Intercalar As Boolean
+        ''' <summary>The classic period (1, 2 or 3) it stands for.</summary>
+        Public Property PeriodoClassico As Integer
+        Public Property Inicio As Date
+        Public Property Fim As Date
     End Class
 
 End Namespace

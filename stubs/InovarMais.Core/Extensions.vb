@@ -30,4 +30,14 @@ Namespace InovarMais.Core.Extensions
 
     End Module
 
+    Public Module Numbers
+
+        ''' <summary>Whether lo &lt;= value &lt;= hi.</summary>
+        <Extension>
+        Public Function Between(value As Integer, lo As Integer, hi As Integer) As Boolean
+            Return value >= lo AndAlso value <= hi
+        End Function
+
+    End Module
+
 End Namespace

@@ -12,11 +12,12 @@ Namespace InovarServices.DALDTOs
         Public Property _FKMatricula As Integer
         Public Property _PKMatriz As Integer
         Public Property _NomeParametro As String
+        Public Property _Igefe As String
     End Class
 
 End Namespace
 
-Namespace InovarServices
+Namespace InovarServices.GLOBAL_
 
     Public Class MISIService
 
@@ -47,11 +48,11 @@ Namespace InovarServices
 
         ''' <summary>The subject parameters set per student for the given classes of one application.</summary>
         Public Function GetParametroDisciplinaTurmaMISIAluno(turmas As List(Of Integer), app As AppItem) As List(Of DTODisciplinaTurmaMISIAluno_Simple)
-            Dim dt = SQL.Q(BdItem.Regular, "select d.FK_Turma, a.FK_Matricula, d.FK_MatrizCurricular, a.NomeParametro from D_DisciplinaTurmaMISIAluno a " &
+            Dim dt = SQL.Q(BdItem.Regular, "select d.FK_Turma, a.FK_Matricula, d.FK_MatrizCurricular, a.NomeParametro, a.Igefe from D_DisciplinaTurmaMISIAluno a " &
                            "join D_DisciplinaTurmaMISI d on d.PK_DisciplinaTurmaMISI = a.FK_DisciplinaTurmaMISI where d.AppItem = @app and d.FK_Turma = any(@turmas)",
                            SQL.Parameter("app", CInt(app)), SQL.Parameter("turmas", turmas.ToArray()))
             Return dt.Rows.Cast(Of DataRow)().Select(Function(r) New DTODisciplinaTurmaMISIAluno_Simple With {
-                ._FKTurma = r.Try("FK_Turma", 0), ._FKMatricula = r.Try("FK_Matricula", 0), ._PKMatriz = r.Try("FK_MatrizCurricular", 0), ._NomeParametro = r.Try("NomeParametro")}).ToList()
+                ._FKTurma = r.Try("FK_Turma", 0), ._FKMatricula = r.Try("FK_Matricula", 0), ._PKMatriz = r.Try("FK_MatrizCurricular", 0), ._NomeParametro = r.Try("NomeParametro"), ._Igefe = r.Try("Igefe")}).ToList()
         End Function
 
     End Class

@@ -19,11 +19,29 @@ Namespace SubSonic
             End Sub
         End Class
 
+        ''' <summary>A column of a table; QualifiedName is "table.column".</summary>
+        Public Class TableColumn
+            Public ReadOnly Property Table As Table
+            Public ReadOnly Property ColumnName As String
+
+            Public Sub New(table As Table, columnName As String)
+                Me.Table = table
+                Me.ColumnName = columnName
+            End Sub
+
+            Public ReadOnly Property QualifiedName As String
+                Get
+                    Return Table.Name & "." & ColumnName
+                End Get
+            End Property
+        End Class
+
     End Class
 
     Public Class SqlQuery
         Private ReadOnly columns As String()
         Private table As TableSchema.Table
+        Private ReadOnly joins As New List(Of String)
         Private ReadOnly conditions As New List(Of String)
         Private ReadOnly parameters As New List(Of DbParameter)
 
@@ -33,6 +51,12 @@ Namespace SubSonic
 
         Public Function From(table As TableSchema.Table) As SqlQuery
             Me.table = table
+            Return Me
+        End Function
+
+        ''' <summary>Joins fromColumn's table on toColumn = fromColumn.</summary>
+        Public Function InnerJoin(fromColumn As TableSchema.TableColumn, toColumn As TableSchema.TableColumn) As SqlQuery
+            joins.Add(" INNER JOIN " & fromColumn.Table.Name & " ON " & toColumn.QualifiedName & " = " & fromColumn.QualifiedName)
             Return Me
         End Function
 
@@ -63,7 +87,7 @@ Namespace SubSonic
         End Function
 
         Public Function BuildSqlStatement() As String
-            Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name &
+            Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name & String.Concat(joins) &
                 If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions))
         End Function
 
@@ -110,6 +134,11 @@ Namespace SubSonic
         End Function
     End Class
 
+    ''' <summary>How a collection's Where compares its column; the library uses In only.</summary>
+    Public Enum Comparison
+        [In]
+    End Enum
+
     Friend Interface IRecordList
         Sub Fill(dt As DataTable)
     End Interface
@@ -119,14 +148,20 @@ Namespace SubSonic
         Inherits List(Of T)
         Implements IRecordList
 
-        Private ReadOnly schema As TableSchema.Table
+        Private ReadOnly query As SqlQuery
 
         Protected Sub New(schema As TableSchema.Table)
-            Me.schema = schema
+            query = New [Select]().From(schema)
         End Sub
 
+        ''' <summary>Limits the rows Load reads to those whose column is in values (Comparison.In).</summary>
+        Public Function Where(column As String, comparison As Comparison, values As Object) As TList
+            query.Where(column).In(CType(values, IEnumerable))
+            Return CType(Me, TList)
+        End Function
+
         Public Function Load() As TList
-            Fill(New [Select]().From(schema).ExecuteDataSet().Tables(0))
+            Fill(query.ExecuteDataSet().Tables(0))
             Return CType(Me, TList)
         End Function
 

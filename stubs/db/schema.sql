@@ -26,7 +26,7 @@ create table M_OfertaProfessor (FK_OfertaTurno int, FK_Professor int, Inicio dat
 create table D_DisciplinaTurmaMISI (PK_DisciplinaTurmaMISI serial primary key, FK_MatrizCurricular int, FK_Turma int, AppItem int,
     FK_Nivel int, Igefe text, CodigoMISI int, ParametroDisciplinaMISI varchar(100), ExportarParaMISI smallint default 0,
     ModifiedON timestamp, ModifiedBY varchar(100));
-create table D_DisciplinaTurmaMISIAluno (FK_DisciplinaTurmaMISI int, FK_Matricula int, NomeParametro varchar(100));
+create table D_DisciplinaTurmaMISIAluno (FK_DisciplinaTurmaMISI int, FK_Matricula int, NomeParametro varchar(100), Igefe text);
 create table C_CorrespondenciaTipoDisciplinasSecundario (Fk_MatrizCurricular int, Fk_TipoDisciplina int);
 create table C_TipoDisciplinaSecundario (Pk_TipoDisciplina int primary key, Designacao varchar(100));
 create table D_TurmaAgrupadaParaMISI (FK_TurmaAgrupada int, FK_TurmaPrincipal int, Regular smallint default 0,
@@ -42,6 +42,13 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
 create table M_LinhaMatriculaNotas (PK_LinhaMatriculaNota int primary key, FK_LinhaMatricula int, Nota1P varchar(10), Nota2P varchar(10),
     Nota3P varchar(10), NotaCF varchar(10));
 create table M_LinhaMatriculaNotasSecundario (Fk_LinhaMatriculaNotas int, FK_Avaliacao int, Nota_CFD varchar(10));
+create table Avaliacao (NotaId int, Disciplina varchar(100), Modulo varchar(20), Turma varchar(20), Momento int, Data date,
+    Actividade varchar(50), AnoLectivo int, AplicacaoOrigem int);
+create table AvaliacaoNotas (Id int primary key, Aluno varchar(20), Valor varchar(10));
+create table C_MatrizModuloVocacional (PK_MatrizModuloVocacional int primary key, FK_MatrizCurricular int, Cod varchar(20));
+create table V_LinhaMatriculaModuloVocacional (FK_LinhaMatricula int, FK_MatrizModuloVocacional int);
+create table M_Exame (FK_Matricula int, FK_Disciplina int, NotaFinal varchar(10));
+create table D_TurmaIgefe (IdTurma int, AppItem int, Codigo varchar(20));
 
 -- Professional database.
 set search_path = profissional;
@@ -65,7 +72,11 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
     DataSituacao date, ClassificacaoFinal int);
 create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
     telemovel varchar(20), Email varchar(100), DocIdent varchar(30), Niss varchar(20), Sns varchar(20),
-    TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int);
+    TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int, Sexo varchar(1), DataNascimento date, Residencia varchar(200),
+    Fk_CodigoPostal int, Fk_Naturalidade int, Fk_Nacionalidade int, CodigoEnquadramento varchar(20), PlataformaConsentimento varchar(50));
+create table M_DistribuicaoModulo (PK_DistribuicaoModulo int primary key, FK_ModuloCurricular int, CargaHoraria int);
+create table C_ModuloCurricular (PK_ModuloCurricular int primary key, Codigo varchar(20), Designacao varchar(200));
+create table M_LinhaMatriculaModulo (FK_LinhaMatricula int, FK_DistribuicaoModulo int, Nota varchar(10), DataNota date, FK_SituacaoModulo int);
 
 -- Recurrent database.
 set search_path = recorrente;
@@ -102,9 +113,13 @@ create table D_AnoLectivo (PK_AnoLectivo serial primary key, FK_Escola int, Ano 
 create table D_Escola (PK_Escola serial primary key, Nif int, CodigoEscola varchar(10), UsaSemestres smallint default 0, AnoInicialSemestres int);
 create table D_Professor (PK_Professor int primary key, NumeroContribuinte varchar(9), Nome varchar(200));
 create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
+create table D_ConsentimentoEE (IdEE int, AppItem int, CodigoConsentimento varchar(20));
+create table D_OrganizacaoPeriodo (Id serial primary key, IdOrganizacao int, AnoLetivo int, Intercalar smallint default 0, PeriodoClassico int,
+    Inicio date, Fim date);
 
 -- MISI database (postal codes, nationalities, ministry schools).
 set search_path = misi;
 create table T_Codigos_Postais (Id int primary key, Codigo varchar(4), CP3 varchar(3), Localidade varchar(100));
 create table Nacionalidade_Misi (PK_NacionalidadeMISI int primary key, Sigla varchar(5));
 create table Escolas_MISI (PK_EscolaMISI int primary key);
+create table Disciplinas_Igefe (cod_disciplina varchar(20) primary key, des_disciplina varchar(200));
