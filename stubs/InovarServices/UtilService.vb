@@ -35,6 +35,24 @@ Namespace InovarServices.GLOBAL_
             Return If(Regex.IsMatch(n, "^(\d{7,9}|\d{9}[A-Z0-9]{2}\d)$"), TipoIdentificacaoEnum.CC_BI, TipoIdentificacaoEnum.OADI)
         End Function
 
+        ''' <summary>
+        ''' Whether a citizen-card document number is right: the 8 digits of the civil number, its
+        ''' check digit, two version characters and a last check digit ("00000000 0 ZZ4"; spaces are
+        ''' ignored). From the right, every second character's value (digits 0-9, letters A = 10 to
+        ''' Z = 35) is doubled, less 9 when above 9; all the values must add up to a multiple of 10.
+        ''' </summary>
+        Public Function VerificaCCValido(numeroDocumento As String) As Boolean
+            Dim n = Regex.Replace(If(numeroDocumento, ""), "\s", "").ToUpper()
+            If Not Regex.IsMatch(n, "^\d{9}[A-Z0-9]{2}\d$") Then Return False
+            Dim soma = 0
+            For i = 0 To n.Length - 1
+                Dim v = If(Char.IsDigit(n(i)), AscW(n(i)) - AscW("0"c), AscW(n(i)) - AscW("A"c) + 10)
+                If (n.Length - i) Mod 2 = 0 Then v = If(v * 2 > 9, v * 2 - 9, v * 2)
+                soma += v
+            Next
+            Return soma Mod 10 = 0
+        End Function
+
     End Class
 
 End Namespace

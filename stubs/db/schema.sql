@@ -102,6 +102,8 @@ create table D_AnoLectivo (PK_AnoLectivo serial primary key, FK_Escola int, Ano 
 create table D_Escola (PK_Escola serial primary key, Nif int, CodigoEscola varchar(10), UsaSemestres smallint default 0, AnoInicialSemestres int);
 create table D_Professor (PK_Professor int primary key, NumeroContribuinte varchar(9), Nome varchar(200));
 create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
+create table D_LogIdentificacao (PK_LogIdentificacao serial primary key, FK_IdentAluno int, Registo varchar(100), Campo varchar(100),
+    ValorAntes text, ValorDepois text, IdUtilizador int, IP varchar(50), CreatedOn timestamp);
 
 -- MISI database (postal codes, nationalities, ministry schools).
 set search_path = misi;
