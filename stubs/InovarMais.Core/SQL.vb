@@ -98,6 +98,11 @@ Namespace InovarMais.Core
             Return cmd
         End Function
 
+        ''' <summary>Runs a statement given its first parameter apart from the others.</summary>
+        Public Shared Function X(bd As BdItem, sql As String, p1 As DbParameter, outros() As DbParameter) As Integer
+            Return X(bd, sql, {p1}.Concat(outros).ToArray())
+        End Function
+
     End Class
 
 End Namespace

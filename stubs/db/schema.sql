@@ -13,6 +13,7 @@ create schema misi;
 -- T-SQL functions the library's SQL calls.
 create or replace function public.isnull(anycompatible, anycompatible) returns anycompatible
     language sql immutable as 'select coalesce($1, $2)';
+create or replace function public.getdate() returns timestamp language sql as 'select localtimestamp';
 
 -- Regular database.
 set search_path = regular;

@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>The identity-number validations, on the students of DadosValidacao.</summary>
+''' <summary>The identity-number validations, on the students of DadosValidacao, and the class-code check.</summary>
 Public Class ValidacaoTests
 
     Private Shared ReadOnly Anos As New List(Of Integer) From {2023}
@@ -71,6 +71,66 @@ Public Class ValidacaoTests
         Assert.Equal({True, True, False, False, False, False}, {123456789, 100000070, 123456780, 111111111, 12345678, 0}.Select(Function(n) ValidacaoNIFs.ValidaNIF(n)))
         Assert.Equal({True, True, True, False, False, False}, {"00000000 0 ZZ4", "154203556zx9", "123456789ZZ1", "123456789ZZ2", "00000000 0 ZZ", Nothing}.Select(Function(n) ValidacaoNID.ValidaCC(n)))
         Assert.Equal({True, True, False, False, False}, {"12345678", " 123456789 ", "1234567", "1234567890", "1234567A"}.Select(Function(n) ValidacaoNID.ValidaBI(n)))
+    End Sub
+
+    <Fact>
+    Public Sub NISS_AnalisesListamOsInvalidosEAsAtualizacoesGravamNosENoPaiOuMae()
+        DadosValidacao.Carregar()
+        Dim bruno = ValidacaoNISS.AnalisaNISSs(Anos, True).Single()
+        Dim carla = ValidacaoNISS.AnalisaNISSs(Anos, False).Single()
+        ' Only numbers under document type 5 are checked: Bruno's mother's "1" (type 1) is not listed.
+        Assert.Equal((102, 103), (bruno.Processo, carla.Processo))
+
+        ValidacaoNISS.UpdateNISSAluno("12345678902", bruno, 7, "ana", "10.0.0.1", "g")
+        ValidacaoNISS.UpdateNISS("12345678903", bruno, 7, "ana", "10.0.0.1", "g")
+        ValidacaoNISS.UpdateNISS("12345678904", carla, 7, "ana", "10.0.0.1", "g")
+
+        Assert.Equal("12345678902|12345678903|12345678903", Ler("select SubsidioNumero, NissMae, (select niss from ident.D_EncarregadoEducacao where PK_EncarregadoEducacao = 2) from ident.I_IdentAluno where PK_IdentAluno = 2"))
+        Assert.Equal("12345678904|12345678904", Ler("select NissPai, (select Niss from profissional.D_EncarregadoEducacao) from ident.I_IdentAluno where PK_IdentAluno = 3"))
+        Assert.Empty(ValidacaoNISS.AnalisaNISSs(Anos, True).Concat(ValidacaoNISS.AnalisaNISSs(Anos, False)))
+    End Sub
+
+    <Fact>
+    Public Sub SNS_AnalisesListamOsInvalidosEAsAtualizacoesGravamNosENoPaiOuMae()
+        DadosValidacao.Carregar()
+        ' Bruno's number starts with eight zeros, Carla's father's with seven.
+        Dim bruno = ValidacaoSNS.AnalisaSNSs(Anos, True).Single()
+        Dim carla = ValidacaoSNS.AnalisaSNSs(Anos, False).Single()
+        Assert.Equal((102, 103), (bruno.Processo, carla.Processo))
+
+        ValidacaoSNS.UpdateSNSAluno("223456789", bruno, 7, "ana", "10.0.0.1", "g")
+        ValidacaoSNS.UpdateSNS("323456789", bruno, 7, "ana", "10.0.0.1", "g")
+        ValidacaoSNS.UpdateSNS("423456789", carla, 7, "ana", "10.0.0.1", "g")
+
+        Assert.Equal("223456789|323456789|323456789", Ler("select N_BENEF, SnsMae, (select sns from ident.D_EncarregadoEducacao where PK_EncarregadoEducacao = 2) from ident.I_IdentAluno where PK_IdentAluno = 2"))
+        Assert.Equal("423456789|423456789", Ler("select SnsPai, (select Sns from profissional.D_EncarregadoEducacao) from ident.I_IdentAluno where PK_IdentAluno = 3"))
+        Assert.Empty(ValidacaoSNS.AnalisaSNSs(Anos, True).Concat(ValidacaoSNS.AnalisaSNSs(Anos, False)))
+    End Sub
+
+    <Fact>
+    Public Sub Turmas_ListaAsTurmasSemCodigoIgefeESoltaAsLinhasSemCodigoRepetidas()
+        Db.Reset()
+        SharedVars.temProfissional = True
+        ' Regular: 1 coded, 2 uncoded, 3 with no row, 4 uncoded only at level 0 beside a coded level, 5 of another year.
+        For Each t In {1, 2, 3, 4, 5}
+            Db.Row("regular.M_Turma", "PK_Turma, AnoLectivo", t, If(t = 5, 2022, 2023))
+        Next
+        Const misi = "FK_Turma, FK_MatrizCurricular, AppItem, FK_Nivel, Igefe, ExportarParaMISI"
+        For Each r In {(1, 0, 2, 5, "{""c"":1}"), (2, 0, 2, 5, Nothing), (4, 0, 2, Nothing, "{}"), (4, 0, 2, 5, "{""c"":4}"),
+                       (50, 2000, 1, 0, "{""c"":50}"), (50, 2000, 1, 0, ""), (51, 2001, 1, 0, "{}")}
+            Db.Row("regular.D_DisciplinaTurmaMISI", misi, r.Item1, r.Item2, r.Item3, r.Item4, r.Item5, 1)
+        Next
+        ' Professional: 50 coded with an uncoded twin, 51 uncoded, 52 with no row, 53 with no hours.
+        For Each t In {50, 51, 52, 53}
+            Db.Row("profissional.M_Turma", "PK_Turma, AnoLectivo", t, 2023)
+            Db.Row("profissional.C_DistribuicaoCurricular", "PK_DistribuicaoCurricular, FK_MatrizCurricular", t, t + 1950)
+            Db.Row("profissional.M_OfertaCurricular", "PK_OfertaCurricular, FK_Turma, FK_DistribuicaoCurricular, CargaHoraria", t, t, t, If(t = 53, 0, 100))
+        Next
+
+        Dim turmas = ValidacaoTurmas.Analisa(New List(Of Integer) From {2023})
+
+        Assert.Equal({"2:2", "3:2", "51:1", "52:1"}, turmas.Select(Function(x) $"{x.IdTurma}:{CInt(x.App)}").OrderBy(Function(x) x))
+        Assert.Equal("50|-50|51|ValidacaoTurmas - Analisa", Ler("select string_agg(FK_Turma::text, '|' order by PK_DisciplinaTurmaMISI), max(ModifiedBY) from regular.D_DisciplinaTurmaMISI where AppItem = 1"))
     End Sub
 
 End Class
