@@ -13,6 +13,7 @@ create schema misi;
 -- T-SQL functions the library's SQL calls.
 create or replace function public.isnull(anycompatible, anycompatible) returns anycompatible
     language sql immutable as 'select coalesce($1, $2)';
+create or replace function public.getdate() returns timestamp language sql as 'select localtimestamp';
 
 -- Regular database.
 set search_path = regular;
@@ -116,6 +117,8 @@ create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao var
 create table D_ConsentimentoEE (IdEE int, AppItem int, CodigoConsentimento varchar(20));
 create table D_OrganizacaoPeriodo (Id serial primary key, IdOrganizacao int, AnoLetivo int, Intercalar smallint default 0, PeriodoClassico int,
     Inicio date, Fim date);
+create table D_LogIdentificacao (PK_LogIdentificacao serial primary key, FK_IdentAluno int, Registo varchar(100), Campo varchar(100),
+    ValorAntes text, ValorDepois text, IdUtilizador int, IP varchar(50), CreatedOn timestamp);
 
 -- MISI database (postal codes, nationalities, ministry schools).
 set search_path = misi;
