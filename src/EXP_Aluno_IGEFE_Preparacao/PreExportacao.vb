@@ -1,12 +1,12 @@
 Imports ExportacaoIGEFE.EXP_Aluno_IGEFE
 Imports RestSharp
 Imports ServiceStack.Text
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.Shared
-Imports GalmelioMais.Core.Extensions
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioServices.GLOBAL_
-Imports GalmelioDal.DALMISI
+Imports InovarMais.Core
+Imports InovarMais.Core.Shared
+Imports InovarMais.Core.Extensions
+Imports InovarMais.Core.Extensions.Data
+Imports InovarServices.GLOBAL_
+Imports InovarDal.DALMISI
 
 Namespace EXP_Aluno_IGEFE_Preparacao
 
@@ -30,7 +30,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
             Dim pedido As RestSharp.RestRequest
             Dim RX As IRestResponse
 
-            cliente = New RestClient("https://ws.igefe.mec.pt/")
+            cliente = New RestClient(If(Environment.GetEnvironmentVariable("IGEFE_URL"), "https://ws.igefe.mec.pt/"))
             pedido = New RestRequest($"ords/igefe/ent/registo_alunos", Method.POST)
             pedido.AddHeader("username", "<IGEFE_USERNAME>")
             pedido.AddHeader("password", "<IGEFE_PASSWORD>")
@@ -44,7 +44,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 ' This runs when there is no response, or when the body parses neither as a result
                 ' nor as an error. The same body goes to the relay, and its reply is used without
                 ' the same check.
-                cliente = New RestClient("https://services.fornecedor.example/")
+                cliente = New RestClient(If(Environment.GetEnvironmentVariable("IGEFE_URL"), "https://services.fornecedor.example/"))
 
                 pedido = New RestRequest($"igefe/registo_alunos", Method.POST)
                 pedido.AddHeader("username", "<IGEFE_USERNAME>")
@@ -85,11 +85,11 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                             If _alunosComID IsNot Nothing AndAlso _alunosComID.Count > 0 Then
                                 '***Select com todos os id IGEFE já inseridos
                                 Dim listIDProcessos = _alunosComID.Select(Function(x) CType(x.num_al_ext, Integer)).ToList
-                                Dim strSQL As String = "select numeroprocesso, id_igefe from i_identaluno where numeroprocesso in " & GalmelioServices.GLOBAL_.UtilService.BuildIN(listIDProcessos, "")
+                                Dim strSQL As String = "select numeroprocesso, id_igefe from i_identaluno where numeroprocesso in " & InovarServices.GLOBAL_.UtilService.BuildIN(listIDProcessos, "")
                                 dt = SQL.Q(BdItem.I_ALUNO, strSQL, SQL.EmptyParam)
                             End If
                         Catch ex As Exception
-                            Dim log As New GalmelioServices.EnsinoBasico.LogService("Igefe-PreExportacao-SendNewStudents", "")
+                            Dim log As New InovarServices.EnsinoBasico.LogService("Igefe-PreExportacao-SendNewStudents", "")
                             log.SetLog("Igefe-PreExportacao-SendNewStudents", ex.ToString, Nothing, "")
                         End Try
 

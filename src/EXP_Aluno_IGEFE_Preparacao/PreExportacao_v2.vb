@@ -1,11 +1,11 @@
 Imports ExportacaoIGEFE.EXP_Aluno_IGEFE
-Imports GalmelioDal
-Imports GalmelioDal.DALMISI
-Imports GalmelioMais.Core
-Imports GalmelioMais.Core.[Shared]
-Imports GalmelioMais.Core.Extensions
-Imports GalmelioMais.Core.Extensions.Data
-Imports GalmelioServices.GLOBAL_
+Imports InovarDal
+Imports InovarDal.DALMISI
+Imports InovarMais.Core
+Imports InovarMais.Core.[Shared]
+Imports InovarMais.Core.Extensions
+Imports InovarMais.Core.Extensions.Data
+Imports InovarServices.GLOBAL_
 Imports RestSharp
 Imports ServiceStack.Text.StringExtensions
 
@@ -18,7 +18,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
 
         Public Shared Function SendNewStudents(data As JS_Aluno_v2, testes As Boolean) As ResultadoPreExp_v2
 
-            Dim sLink As String = If(testes, "https://itetp23.igefe.mec.pt/", "https://ws.igefe.mec.pt/")
+            Dim sLink As String = If(Environment.GetEnvironmentVariable("IGEFE_URL"), If(testes, "https://itetp23.igefe.mec.pt/", "https://ws.igefe.mec.pt/"))
 
             Dim cc = New RestClient(sLink)
             Dim request = New RestRequest("ords/igefe/alunos/registo_aluno", Method.post)
@@ -31,7 +31,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
 
             If (response Is Nothing OrElse Not (SharedFunctions.IsValidJson(Of InClass_v2)(response.Content) OrElse SharedFunctions.IsValidJson(Of ErrorClass_v2)(response.Content))) AndAlso Not testes Then
 
-                Dim c2 = New RestClient("http://services.exportrelay.example/")
+                Dim c2 = New RestClient(If(Environment.GetEnvironmentVariable("IGEFE_URL"), "http://services.exportrelay.example/"))
                 request = New RestRequest("igefe/registo_alunos", Method.post)
                 request.AddHeader("username", "USERNAME_PLACEHOLDER")
                 request.AddHeader("password", "PASSWORD_PLACEHOLDER")
