@@ -312,7 +312,7 @@ Public Class IGEFEAlunosService
                         For Each key In dict.Keys
                             If listDup.Contains(dict(key)) Then
                                 Dim schoolsList = dict.Where(Function(x) x.Value = dict(key)).ToList()
-                                For Each x In schoolsList
+                                For Each x As KeyValuePair(Of String, String) In schoolsList
                                     listDupSchools.Add(x.Key & " » " & x.Value)
                                 Next
                             End If

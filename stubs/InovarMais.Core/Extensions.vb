@@ -12,6 +12,12 @@ Namespace InovarMais.Core.Extensions
             Return d.ToString("ddMMyyyy")
         End Function
 
+        ''' <summary>A date and time as shown to the user: 15/01/2024 10:30:00.</summary>
+        <Extension>
+        Public Function To_ddmmyyyyhhmmss(d As Date) As String
+            Return d.ToString("dd/MM/yyyy HH:mm:ss")
+        End Function
+
     End Module
 
     Public Module Collections

@@ -80,14 +80,14 @@ Namespace InovarMais.Core
             Return sql
         End Function
 
-        Private Shared Function Open(bd As BdItem) As NpgsqlConnection
+        Friend Shared Function Open(bd As BdItem) As NpgsqlConnection
             Dim b As New NpgsqlConnectionStringBuilder(ConnectionString) With {.SearchPath = GetBdName(bd) & ",public"}
             Dim cn As New NpgsqlConnection(b.ConnectionString)
             cn.Open()
             Return cn
         End Function
 
-        Private Shared Function Command(cn As NpgsqlConnection, sql As String, p() As DbParameter) As NpgsqlCommand
+        Friend Shared Function Command(cn As NpgsqlConnection, sql As String, p() As DbParameter) As NpgsqlCommand
             Dim cmd As New NpgsqlCommand(Adapt(sql), cn)
             For Each par In If(p, EmptyParam)
                 Dim np As New NpgsqlParameter(par.ParameterName.TrimStart("@"c), If(par.Value, DBNull.Value))

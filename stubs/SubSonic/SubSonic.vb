@@ -26,6 +26,7 @@ Namespace SubSonic
         Private table As TableSchema.Table
         Private ReadOnly conditions As New List(Of String)
         Private ReadOnly parameters As New List(Of DbParameter)
+        Private ordem As String = ""
 
         Public Sub New(ParamArray columns() As String)
             Me.columns = columns
@@ -45,7 +46,7 @@ Namespace SubSonic
         End Function
 
         ''' <summary>Adds a parameter for value and returns its placeholder.</summary>
-        Private Function AddParameter(value As Object) As String
+        Protected Function AddParameter(value As Object) As String
             Dim name = "p" & parameters.Count
             parameters.Add(SQL.Parameter(name, value))
             Return "@" & name
@@ -62,9 +63,9 @@ Namespace SubSonic
             Return Me
         End Function
 
-        Public Function BuildSqlStatement() As String
+        Public Overridable Function BuildSqlStatement() As String
             Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name &
-                If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions))
+                If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions)) & ordem
         End Function
 
         Public Function ExecuteDataSet() As DataSet
@@ -77,6 +78,21 @@ Namespace SubSonic
             Dim list As New TList
             CType(CObj(list), IRecordList).Fill(ExecuteDataSet().Tables(0))
             Return list
+        End Function
+
+        Public Function OrderDesc(ParamArray columns() As String) As SqlQuery
+            ordem = " ORDER BY " & String.Join(", ", columns.Select(Function(c) c & " DESC"))
+            Return Me
+        End Function
+
+        ''' <summary>The first column of the first row; Nothing when there is none or it is NULL.</summary>
+        Public Function ExecuteScalar(Of T)() As T
+            Return ExecuteDataSet().Tables(0).FirstCell(Of T)(Nothing)
+        End Function
+
+        ''' <summary>Runs the statement (an update); the number of rows it changed.</summary>
+        Public Function Execute() As Integer
+            Return SQL.X(table.Bd, BuildSqlStatement(), parameters.ToArray())
         End Function
     End Class
 
@@ -107,6 +123,45 @@ Namespace SubSonic
 
         Public Function [In](values As IEnumerable) As SqlQuery
             Return query.AddIn(column, values)
+        End Function
+    End Class
+
+    ''' <summary>An update of a table: Set(column).EqualTo(value) for each column, then Where.</summary>
+    Public Class Update
+        Inherits SqlQuery
+        Private ReadOnly schema As TableSchema.Table
+        Private ReadOnly sets As New List(Of String)
+
+        Public Sub New(schema As TableSchema.Table)
+            Me.schema = schema
+            From(schema)
+        End Sub
+
+        Public Function [Set](column As String) As Setting
+            Return New Setting(Me, column)
+        End Function
+
+        Friend Function AddSet(column As String, value As Object) As Update
+            sets.Add(column & " = " & AddParameter(value))
+            Return Me
+        End Function
+
+        Public Overrides Function BuildSqlStatement() As String
+            Return "UPDATE " & schema.Name & " SET " & String.Join(", ", sets) & MyBase.BuildSqlStatement().Substring(("SELECT * FROM " & schema.Name).Length)
+        End Function
+    End Class
+
+    Public Class Setting
+        Private ReadOnly consulta As Update
+        Private ReadOnly column As String
+
+        Friend Sub New(update As Update, column As String)
+            consulta = update
+            Me.column = column
+        End Sub
+
+        Public Function EqualTo(value As Object) As Update
+            Return consulta.AddSet(column, value)
         End Function
     End Class
 

@@ -42,6 +42,18 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
 create table M_LinhaMatriculaNotas (PK_LinhaMatriculaNota int primary key, FK_LinhaMatricula int, Nota1P varchar(10), Nota2P varchar(10),
     Nota3P varchar(10), NotaCF varchar(10));
 create table M_LinhaMatriculaNotasSecundario (Fk_LinhaMatriculaNotas int, FK_Avaliacao int, Nota_CFD varchar(10));
+create table M_AvaliacaoMatriculaTurma (FK_Turma int, FK_Matricula int, FK_AvaliacaoMatricula int);
+create table D_SubSistema (Codigo varchar(20) primary key, Activo smallint default 1);
+create table D_ModelPersistence (Chave varchar(100) primary key, Modelo text, ModifiedOn timestamp);
+create table ExportacaoIGEFE (Pk_ExportacaoIGEFE serial primary key, Fk_Escola int, Ano int, CodigoEscolaAgrupamento varchar(20),
+    CreatedOn timestamp, CreatedBy varchar(255), ModifiedOn timestamp, ModifiedBy varchar(255));
+create table ExportacaoIGEFELog (Pk_ExportacaoIGEFELog serial primary key, Fk_ExportacaoIGEFE int, VersaoSoftware varchar(50),
+    NomeFicheiro varchar(255), EnderecoIP varchar(50), Utilizador varchar(255), RelatorioEnvioFicheiro text,
+    EnviouFicheiro smallint default 0, EnvioComSucesso smallint default 0, Ficheiro bytea, RelatorioErros bytea,
+    CreatedOn timestamp, CreatedBy varchar(255));
+create table ExportacaoFinalistasIGEFELog (Id serial primary key, IdEscola int, AnoLetivo int, VersaoSoftware varchar(50),
+    Enviou smallint default 0, EnviouComSucesso smallint default 0, RelatorioEnvioFicheiro text, Erro text, Dados bytea,
+    RelatorioEnvio bytea, Utilizador varchar(255), IP varchar(50), CreatedOn timestamp, CreatedBy varchar(255), DeletedOn timestamp);
 
 -- Professional database.
 set search_path = profissional;
@@ -59,6 +71,7 @@ create table D_AnoLectivo (Ano int, NumMinutosTempoLetivo numeric(10, 2));
 create table D_Configuracao (NumMinutosUmTempo int);
 create table D_Escola (Cod_Escola int, FK_EscolaMISI int);
 create table C_SituacaoMatricula (PK_SituacaoMatricula int primary key, Codigo varchar(10));
+create table M_Habilitacao (FK_Matricula int, MediaCurso numeric(5, 2));
 create table M_Matricula (PK_Matricula int primary key, FK_Aluno int, EncarregadoEducacao int, AlunoComNEE smallint default 0,
     EscalaoAse varchar(10), DataMatricula date, ExportarMISI smallint default 1);
 create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula int, FK_OfertaTurno int, FK_SituacaoMatricula int,
