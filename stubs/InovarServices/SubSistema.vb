@@ -1,5 +1,5 @@
-' Stand-in for InovarServices.SubSistema: which teaching subsystems the installation runs besides
-' the regular one, seen from the databases that hold their classes.
+' Stand-in for InovarServices.SubSistema: which teaching subsystems the school group runs, as set
+' in D_SubSistema of the regular database (one row per subsystem, Activo = 1 when it runs).
 Imports InovarMais.Core
 Imports InovarMais.Core.[Shared]
 Imports InovarMais.Core.Extensions.Data
@@ -8,22 +8,20 @@ Namespace InovarServices
 
     Public Class SubSistema
 
-        ''' <summary>The professional database holds classes (only those exported to the ministry, when asked).</summary>
-        Public Shared Function TemProfissional(soExportadas As Boolean) As Boolean
-            Return TemTurmas(BdItem.Profissional, If(soExportadas, " where ExportarTurmaParaMISI = 1", ""))
+        Public Shared Function TemProfissional(cache As Boolean) As Boolean
+            Return Activo("PROFISSIONAL")
         End Function
 
         Public Shared Function TemRecorrente() As Boolean
-            Return TemTurmas(BdItem.Recorrente, "")
+            Return Activo("RECORRENTE")
         End Function
 
-        ''' <summary>No database of the system holds EFA (adult education) classes, so there is no such subsystem.</summary>
         Public Shared Function TemEfa() As Boolean
-            Return False
+            Return Activo("EFA")
         End Function
 
-        Private Shared Function TemTurmas(bd As BdItem, filtro As String) As Boolean
-            Return SQL.Q(bd, "select count(*) from M_Turma" & filtro).FirstCell(0) > 0
+        Private Shared Function Activo(codigo As String) As Boolean
+            Return SQL.Q(BdItem.Regular, "select Activo from D_SubSistema where Codigo = @codigo", SQL.Parameter("codigo", codigo)).FirstCell(0) = 1
         End Function
 
     End Class
