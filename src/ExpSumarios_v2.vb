@@ -221,7 +221,7 @@ Public Class ExpSumarios_v2
                     Dim pSum As New EXP_Aluno_IGEFE.JS_Aulas_v2.PSum_v2(sumario.DescricaoSumario, "")
 
                     Dim pAln As New List(Of EXP_Aluno_IGEFE.JS_Aulas_v2.PAln_v2)
-                    For Each item In reg.Select(Function(l) New With {l.ID_IGEFE, l.pk_linhamatricula}).Distinct
+                    For Each item In reg.Select(Function(l) New With {Key l.ID_IGEFE, Key l.pk_linhamatricula}).Distinct
                         Dim TipoFalta = 0
                         ' Pupils without ID_IGEFE are left out of p_aln. If no pupil of the
                         ' summary has one, pAln stays empty and the lesson is dropped at 211.

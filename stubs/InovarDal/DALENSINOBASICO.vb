@@ -60,9 +60,23 @@ Namespace InovarDal.DALENSINOBASICO
     End Class
 
     Public Class DisciplinaTurmaMISI
+        Public Shared ReadOnly Schema As New TableSchema.Table("D_DisciplinaTurmaMISI", BdItem.Regular)
         Public Class Columns
             Public Const CodigoMISI As String = "CodigoMISI"
             Public Const ParametroDisciplinaMISI As String = "ParametroDisciplinaMISI"
+            Public Const Fk_MatrizCurricular As String = "FK_MatrizCurricular"
+            Public Const Fk_Turma As String = "FK_Turma"
+            Public Const AppItem As String = "AppItem"
+            Public Const Igefe As String = "Igefe"
+            Public Const ExportarParaMISI As String = "ExportarParaMISI"
+        End Class
+    End Class
+
+    Public Class TipoDisciplinaSecundario
+        Public Shared ReadOnly Schema As New TableSchema.Table("C_TipoDisciplinaSecundario", BdItem.Regular)
+        Public Class Columns
+            Public Const Pk_TipoDisciplina As String = "Pk_TipoDisciplina"
+            Public Const Designacao As String = "Designacao"
         End Class
     End Class
 

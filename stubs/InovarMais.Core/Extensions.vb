@@ -12,6 +12,18 @@ Namespace InovarMais.Core.Extensions
             Return d.ToString("ddMMyyyy")
         End Function
 
+        ''' <summary>The day as a SQL date literal's text: yyyy-MM-dd.</summary>
+        <Extension>
+        Public Function ToSqlDate(d As Date) As String
+            Return d.ToString("yyyy-MM-dd")
+        End Function
+
+        ''' <summary>The date with a time of day given as text ("10:50") added to it.</summary>
+        <Extension>
+        Public Function AddTime(d As Date, hora As String) As Date
+            Return d.Add(TimeSpan.Parse(hora, Globalization.CultureInfo.InvariantCulture))
+        End Function
+
     End Module
 
     Public Module Collections

@@ -34,6 +34,12 @@ Namespace InovarServices.EnsinoBasico
             Return Left(utilizador & " (" & ip & ")", maxLength)
         End Function
 
+        ''' <summary>A number written as text (a NIF) as an Integer; 0 when it is not one.</summary>
+        Public Shared Function CInteger(valor As String) As Integer
+            Dim n As Integer
+            Return If(Integer.TryParse(valor, n), n, 0)
+        End Function
+
     End Class
 
 End Namespace

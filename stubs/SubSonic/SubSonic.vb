@@ -78,6 +78,11 @@ Namespace SubSonic
             CType(CObj(list), IRecordList).Fill(ExecuteDataSet().Tables(0))
             Return list
         End Function
+
+        ''' <summary>One T per row, columns matched to properties by name as in ToTypedList.</summary>
+        Public Function ExecuteTypedList(Of T As New)() As List(Of T)
+            Return ExecuteDataSet().Tables(0).ToTypedList(Of T)()
+        End Function
     End Class
 
     Public Class [Select]

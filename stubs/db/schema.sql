@@ -13,6 +13,8 @@ create schema misi;
 -- T-SQL functions the library's SQL calls.
 create or replace function public.isnull(anycompatible, anycompatible) returns anycompatible
     language sql immutable as 'select coalesce($1, $2)';
+create or replace function public.year(timestamp) returns int language sql immutable as 'select extract(year from $1)::int';
+create or replace function public.month(timestamp) returns int language sql immutable as 'select extract(month from $1)::int';
 
 -- Regular database.
 set search_path = regular;
@@ -42,6 +44,12 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
 create table M_LinhaMatriculaNotas (PK_LinhaMatriculaNota int primary key, FK_LinhaMatricula int, Nota1P varchar(10), Nota2P varchar(10),
     Nota3P varchar(10), NotaCF varchar(10));
 create table M_LinhaMatriculaNotasSecundario (Fk_LinhaMatriculaNotas int, FK_Avaliacao int, Nota_CFD varchar(10));
+-- Lessons: the dated timetable slots of each shift and teacher, the teachers' summaries (with the
+-- flag of the lesson's attendance being taken) and the pupils' absences per lesson.
+create table M_Horario (FK_OfertaTurno int, FK_Professor int, Dia date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table p_professorsumario (pk_professorsumario int primary key, FK_Professor int, FK_OfertaTurno int, DataSumario date,
+    HoraInicio varchar(5), HoraTermo varchar(5), DescricaoSumario text, DataGravacao timestamp, PresencasRegistadas smallint default 0);
+create table M_MatriculaFalta (fk_linhamatricula int, fk_tipofalta int, datafalta date, horainicio varchar(5), HoraTermo varchar(5));
 
 -- Professional database.
 set search_path = profissional;
@@ -66,6 +74,16 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
 create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
     telemovel varchar(20), Email varchar(100), DocIdent varchar(30), Niss varchar(20), Sns varchar(20),
     TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int);
+create table M_DistribuicaoModulo (PK_DistribuicaoModulo int primary key, FK_ModuloCurricular int, CargaHoraria numeric(10, 2));
+create table C_ModuloCurricular (PK_ModuloCurricular int primary key, Codigo varchar(20), Designacao varchar(200));
+-- Lessons as in the regular database; a summary is of one module. An enrolment line's absence sheet
+-- (keyed by the line) holds its absent lesson times.
+create table M_Horario (FK_OfertaTurno int, FK_Professor int, Dia date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table p_professorsumario (pk_professorsumario int primary key, FK_Professor int, FK_OfertaTurno int, FK_DistribuicaoModulo int,
+    DataSumario date, HoraInicio varchar(5), HoraFim varchar(5), DescricaoSumario text, DataGravacao timestamp,
+    PresencasRegistadas smallint default 0);
+create table M_LinhaMatriculaFalta (PK_LinhaMatriculaFalta int primary key);
+create table m_tempotipofalta (FK_LinhaMatricula int, FK_tipofalta int, DataFalta date, HoraInicio varchar(5), HoraTermo varchar(5));
 
 -- Recurrent database.
 set search_path = recorrente;
