@@ -85,7 +85,7 @@ Public Class ExpInstrumentos_v2
 
             Dim ptrmLst As New List(Of EXP_Aluno_IGEFE.JS_Instrumento.ptrm)
 
-            For Each gy In gx.GroupBy(Function(x) New With {x.AplicacaoOrigem, x.PK_Turma, x.FK_Ano})
+            For Each gy In gx.GroupBy(Function(x) New With {Key x.AplicacaoOrigem, Key x.PK_Turma, Key x.FK_Ano})
 
                 Dim turmaEI = ""
                 Dim turmaME = TurmaLookup.GetCodigoTurmaME(gy.Key.PK_Turma, gy.Key.AplicacaoOrigem)
@@ -116,7 +116,7 @@ Public Class ExpInstrumentos_v2
                 End If
 
                 Dim pdscplLst As New List(Of EXP_Aluno_IGEFE.JS_Instrumento.pdscpl)
-                For Each gz In gy.GroupBy(Function(x) New With {x.Igefe, x.NumeroContribuinte})
+                For Each gz In gy.GroupBy(Function(x) New With {Key x.Igefe, Key x.NumeroContribuinte})
                     ' Subjects with no Igefe mapping (empty or "{}") are not exported, so their
                     ' instruments are left out.
                     If String.IsNullOrEmpty(gz.Key.Igefe) Then Continue For

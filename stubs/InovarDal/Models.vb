@@ -15,4 +15,20 @@ Namespace InovarDal.DataStructRegular
         Public Property NumMinutos As Integer
     End Class
 
+    ''' <summary>A class's assessment settings in three periods: the start and end of each.</summary>
+    Public Class ConfigTurmaAvaliacao
+        Public Property Inicio1P As Date
+        Public Property Fim1P As Date
+        Public Property Inicio2P As Date
+        Public Property Fim2P As Date
+        Public Property Inicio3P As Date
+        Public Property Fim3P As Date
+    End Class
+
+    ''' <summary>A class's assessment settings under a configurable organisation of the year's periods.</summary>
+    Public Class ConfigTurmaAvaliacaoSemestres
+        Public Property IdOrganizacao As Integer
+        Public Property Periodos As List(Of IdentOrmModel.OrganizacaoPeriodo)
+    End Class
+
 End Namespace

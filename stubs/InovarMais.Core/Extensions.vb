@@ -30,4 +30,14 @@ Namespace InovarMais.Core.Extensions
 
     End Module
 
+    Public Module Strings
+
+        ''' <summary>The text without its accents: "apresentação" gives "apresentacao".</summary>
+        <Extension>
+        Public Function StripAccents(s As String) As String
+            Return New String(s.Normalize(System.Text.NormalizationForm.FormD).Where(Function(c) System.Globalization.CharUnicodeInfo.GetUnicodeCategory(c) <> System.Globalization.UnicodeCategory.NonSpacingMark).ToArray()).Normalize()
+        End Function
+
+    End Module
+
 End Namespace

@@ -42,6 +42,8 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
 create table M_LinhaMatriculaNotas (PK_LinhaMatriculaNota int primary key, FK_LinhaMatricula int, Nota1P varchar(10), Nota2P varchar(10),
     Nota3P varchar(10), NotaCF varchar(10));
 create table M_LinhaMatriculaNotasSecundario (Fk_LinhaMatriculaNotas int, FK_Avaliacao int, Nota_CFD varchar(10));
+create table p_professorteste (FK_Turma int, FK_Disciplina int, FK_GrupoOpcaoDisciplinar int, FK_TipoDisciplina int, AplicacaoOrigem int,
+    FK_Professor int, Data date, DescricaoInstrumento varchar(200));
 
 -- Professional database.
 set search_path = profissional;
@@ -66,6 +68,7 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
 create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
     telemovel varchar(20), Email varchar(100), DocIdent varchar(30), Niss varchar(20), Sns varchar(20),
     TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int);
+create table D_DadosExtraTurma (FK_Turma int, Chave int, Valor text);
 
 -- Recurrent database.
 set search_path = recorrente;
@@ -102,6 +105,9 @@ create table D_AnoLectivo (PK_AnoLectivo serial primary key, FK_Escola int, Ano 
 create table D_Escola (PK_Escola serial primary key, Nif int, CodigoEscola varchar(10), UsaSemestres smallint default 0, AnoInicialSemestres int);
 create table D_Professor (PK_Professor int primary key, NumeroContribuinte varchar(9), Nome varchar(200));
 create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
+create table D_CriteriosAvalV2Avaliacao (IdTurma int, IdDisciplina int, IdGrupo int, IdTipo int, IdProfessor int, Data date, IdInstrumento int);
+create table D_CriteriosAvalV2Instrumentos (Id int primary key, Instrumento varchar(200));
+create table Organizacao (Id int primary key, AnoLetivo int, Tipo int);
 
 -- MISI database (postal codes, nationalities, ministry schools).
 set search_path = misi;
