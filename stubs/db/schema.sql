@@ -63,6 +63,8 @@ create table M_Horario (FK_OfertaTurno int, FK_Professor int, Dia date, HoraInic
 create table p_professorsumario (pk_professorsumario int primary key, FK_Professor int, FK_OfertaTurno int, DataSumario date,
     HoraInicio varchar(5), HoraTermo varchar(5), DescricaoSumario text, DataGravacao timestamp, PresencasRegistadas smallint default 0);
 create table M_MatriculaFalta (fk_linhamatricula int, fk_tipofalta int, datafalta date, horainicio varchar(5), HoraTermo varchar(5));
+create table p_professorteste (FK_Turma int, FK_Disciplina int, FK_GrupoOpcaoDisciplinar int, FK_TipoDisciplina int, AplicacaoOrigem int,
+    FK_Professor int, Data date, DescricaoInstrumento varchar(200));
 
 -- Professional database.
 set search_path = profissional;
@@ -98,6 +100,7 @@ create table p_professorsumario (pk_professorsumario int primary key, FK_Profess
     PresencasRegistadas smallint default 0);
 create table M_LinhaMatriculaFalta (PK_LinhaMatriculaFalta int primary key);
 create table m_tempotipofalta (FK_LinhaMatricula int, FK_tipofalta int, DataFalta date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table D_DadosExtraTurma (FK_Turma int, Chave int, Valor text);
 
 -- Recurrent database.
 set search_path = recorrente;
@@ -136,6 +139,9 @@ create table D_Professor (PK_Professor int primary key, NumeroContribuinte varch
 create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
 create table D_LogIdentificacao (PK_LogIdentificacao serial primary key, FK_IdentAluno int, Registo varchar(100), Campo varchar(100),
     ValorAntes text, ValorDepois text, IdUtilizador int, IP varchar(50), CreatedOn timestamp);
+create table D_CriteriosAvalV2Avaliacao (IdTurma int, IdDisciplina int, IdGrupo int, IdTipo int, IdProfessor int, Data date, IdInstrumento int);
+create table D_CriteriosAvalV2Instrumentos (Id int primary key, Instrumento varchar(200));
+create table Organizacao (Id int primary key, AnoLetivo int, Tipo int);
 
 -- MISI database (postal codes, nationalities, ministry schools).
 set search_path = misi;
