@@ -18,6 +18,18 @@ Namespace InovarMais.Core.Extensions
             Return d.ToString("dd/MM/yyyy HH:mm:ss")
         End Function
 
+        ''' <summary>The day as a SQL date literal's text: yyyy-MM-dd.</summary>
+        <Extension>
+        Public Function ToSqlDate(d As Date) As String
+            Return d.ToString("yyyy-MM-dd")
+        End Function
+
+        ''' <summary>The date with a time of day given as text ("10:50") added to it.</summary>
+        <Extension>
+        Public Function AddTime(d As Date, hora As String) As Date
+            Return d.Add(TimeSpan.Parse(hora, Globalization.CultureInfo.InvariantCulture))
+        End Function
+
     End Module
 
     Public Module Collections
@@ -32,6 +44,16 @@ Namespace InovarMais.Core.Extensions
         <Extension>
         Public Function IsIn(Of T)(value As T, ParamArray values() As T) As Boolean
             Return values.Contains(value)
+        End Function
+
+    End Module
+
+    Public Module Strings
+
+        ''' <summary>The text without its accents: "apresentação" gives "apresentacao".</summary>
+        <Extension>
+        Public Function StripAccents(s As String) As String
+            Return New String(s.Normalize(System.Text.NormalizationForm.FormD).Where(Function(c) System.Globalization.CharUnicodeInfo.GetUnicodeCategory(c) <> System.Globalization.UnicodeCategory.NonSpacingMark).ToArray()).Normalize()
         End Function
 
     End Module

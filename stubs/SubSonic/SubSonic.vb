@@ -118,6 +118,11 @@ Namespace SubSonic
         Public Function Execute() As Integer
             Return SQL.X(table.Bd, BuildSqlStatement(), parameters.ToArray())
         End Function
+
+        ''' <summary>One T per row, columns matched to properties by name as in ToTypedList.</summary>
+        Public Function ExecuteTypedList(Of T As New)() As List(Of T)
+            Return ExecuteDataSet().Tables(0).ToTypedList(Of T)()
+        End Function
     End Class
 
     Public Class [Select]

@@ -14,6 +14,8 @@ create schema misi;
 create or replace function public.isnull(anycompatible, anycompatible) returns anycompatible
     language sql immutable as 'select coalesce($1, $2)';
 create or replace function public.getdate() returns timestamp language sql as 'select localtimestamp';
+create or replace function public.year(timestamp) returns int language sql immutable as 'select extract(year from $1)::int';
+create or replace function public.month(timestamp) returns int language sql immutable as 'select extract(month from $1)::int';
 
 -- Regular database.
 set search_path = regular;
@@ -62,6 +64,14 @@ create table ExportacaoIGEFELog (Pk_ExportacaoIGEFELog serial primary key, Fk_Ex
 create table ExportacaoFinalistasIGEFELog (Id serial primary key, IdEscola int, AnoLetivo int, VersaoSoftware varchar(50),
     Enviou smallint default 0, EnviouComSucesso smallint default 0, RelatorioEnvioFicheiro text, Erro text, Dados bytea,
     RelatorioEnvio bytea, Utilizador varchar(255), IP varchar(50), CreatedOn timestamp, CreatedBy varchar(255), DeletedOn timestamp);
+-- Lessons: the dated timetable slots of each shift and teacher, the teachers' summaries (with the
+-- flag of the lesson's attendance being taken) and the pupils' absences per lesson.
+create table M_Horario (FK_OfertaTurno int, FK_Professor int, Dia date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table p_professorsumario (pk_professorsumario int primary key, FK_Professor int, FK_OfertaTurno int, DataSumario date,
+    HoraInicio varchar(5), HoraTermo varchar(5), DescricaoSumario text, DataGravacao timestamp, PresencasRegistadas smallint default 0);
+create table M_MatriculaFalta (fk_linhamatricula int, fk_tipofalta int, datafalta date, horainicio varchar(5), HoraTermo varchar(5));
+create table p_professorteste (FK_Turma int, FK_Disciplina int, FK_GrupoOpcaoDisciplinar int, FK_TipoDisciplina int, AplicacaoOrigem int,
+    FK_Professor int, Data date, DescricaoInstrumento varchar(200));
 
 -- Professional database.
 set search_path = profissional;
@@ -88,8 +98,17 @@ create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome
     telemovel varchar(20), Email varchar(100), DocIdent varchar(30), Niss varchar(20), Sns varchar(20),
     TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int, Sexo varchar(1), DataNascimento date, Residencia varchar(200),
     Fk_CodigoPostal int, Fk_Naturalidade int, Fk_Nacionalidade int, CodigoEnquadramento varchar(20), PlataformaConsentimento varchar(50));
-create table M_DistribuicaoModulo (PK_DistribuicaoModulo int primary key, FK_ModuloCurricular int, CargaHoraria int);
+create table M_DistribuicaoModulo (PK_DistribuicaoModulo int primary key, FK_ModuloCurricular int, CargaHoraria numeric(10, 2));
 create table C_ModuloCurricular (PK_ModuloCurricular int primary key, Codigo varchar(20), Designacao varchar(200));
+-- Lessons as in the regular database; a summary is of one module. An enrolment line's absence sheet
+-- (keyed by the line) holds its absent lesson times.
+create table M_Horario (FK_OfertaTurno int, FK_Professor int, Dia date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table p_professorsumario (pk_professorsumario int primary key, FK_Professor int, FK_OfertaTurno int, FK_DistribuicaoModulo int,
+    DataSumario date, HoraInicio varchar(5), HoraFim varchar(5), DescricaoSumario text, DataGravacao timestamp,
+    PresencasRegistadas smallint default 0);
+create table M_LinhaMatriculaFalta (PK_LinhaMatriculaFalta int primary key);
+create table m_tempotipofalta (FK_LinhaMatricula int, FK_tipofalta int, DataFalta date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table D_DadosExtraTurma (FK_Turma int, Chave int, Valor text);
 create table M_LinhaMatriculaModulo (FK_LinhaMatricula int, FK_DistribuicaoModulo int, Nota varchar(10), DataNota date, FK_SituacaoModulo int);
 
 -- Recurrent database.
@@ -132,6 +151,9 @@ create table D_OrganizacaoPeriodo (Id serial primary key, IdOrganizacao int, Ano
     Inicio date, Fim date);
 create table D_LogIdentificacao (PK_LogIdentificacao serial primary key, FK_IdentAluno int, Registo varchar(100), Campo varchar(100),
     ValorAntes text, ValorDepois text, IdUtilizador int, IP varchar(50), CreatedOn timestamp);
+create table D_CriteriosAvalV2Avaliacao (IdTurma int, IdDisciplina int, IdGrupo int, IdTipo int, IdProfessor int, Data date, IdInstrumento int);
+create table D_CriteriosAvalV2Instrumentos (Id int primary key, Instrumento varchar(200));
+create table Organizacao (Id int primary key, AnoLetivo int, Tipo int);
 
 -- MISI database (postal codes, nationalities, ministry schools).
 set search_path = misi;
