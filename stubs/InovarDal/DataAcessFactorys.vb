@@ -45,12 +45,13 @@ Namespace InovarDal.DataAcessFactorys
 
     End Class
 
-    ''' <summary>The period organisations of each school year (D_OrganizacaoPeriodo).</summary>
+    ''' <summary>The periods (D_OrganizacaoPeriodo) of each school year's organisations (Organizacao).</summary>
     Public Class OrganizacaoFactory
 
         ''' <summary>Every period of the year's organisations, in date order.</summary>
         Public Shared Function GetAllPeriodosOrganizacoesDisponiveis(anoLetivo As Integer) As List(Of OrganizacaoPeriodo)
-            Return SQL.Q(BdItem.Ident, "select Id, Intercalar, PeriodoClassico, Inicio, Fim from D_OrganizacaoPeriodo where AnoLetivo = @ano order by Inicio, Id",
+            Return SQL.Q(BdItem.Ident, "select p.Id, Intercalar, PeriodoClassico, Inicio, Fim from D_OrganizacaoPeriodo p join Organizacao o on o.Id = p.IdOrganizacao " &
+                         "where o.AnoLetivo = @ano order by Inicio, p.Id",
                          SQL.Parameter("ano", anoLetivo)).ToTypedList(Of OrganizacaoPeriodo)()
         End Function
 

@@ -147,7 +147,7 @@ create table D_Escola (PK_Escola serial primary key, Nif int, CodigoEscola varch
 create table D_Professor (PK_Professor int primary key, NumeroContribuinte varchar(9), Nome varchar(200));
 create table D_NomeAnoEscolar (PK_NomeAnoEscolar int primary key, Designacao varchar(20), NomeAbreviadoParaTurma varchar(20));
 create table D_ConsentimentoEE (IdEE int, AppItem int, CodigoConsentimento varchar(20));
-create table D_OrganizacaoPeriodo (Id serial primary key, IdOrganizacao int, AnoLetivo int, Intercalar smallint default 0, PeriodoClassico int,
+create table D_OrganizacaoPeriodo (Id serial primary key, IdOrganizacao int, Intercalar smallint default 0, PeriodoClassico int,
     Inicio date, Fim date);
 create table D_LogIdentificacao (PK_LogIdentificacao serial primary key, FK_IdentAluno int, Registo varchar(100), Campo varchar(100),
     ValorAntes text, ValorDepois text, IdUtilizador int, IP varchar(50), CreatedOn timestamp);

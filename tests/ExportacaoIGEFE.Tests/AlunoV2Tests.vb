@@ -16,10 +16,10 @@ Public Class AlunoV2Tests
         Return String.Join("|", chaves.Select(Function(c) j(c)?.ToString()))
     End Function
 
-    ''' <summary>Each subject of each class: class code and ministry code, then subject, state, date and grades.</summary>
+    ''' <summary>Each subject (by code) of each class: class code and ministry code, then subject, state, date and grades.</summary>
     Private Shared Function Turmas(a As JToken) As String
         Return String.Join(" ", a("trm_p_alu").Select(Function(t) Texto(t, "trm_cod", "trm_cod_me", "dt_ini_trm", "dt_fim_trm") & ":" &
-            String.Join(";", t("dscpls_trm").Select(Function(d) Texto(d, "cod_dscpl", "tp_avrb", "dt_avrb", "formacao") & "=" &
+            String.Join(";", t("dscpls_trm").OrderBy(Function(d) d("cod_dscpl").ToString()).Select(Function(d) Texto(d, "cod_dscpl", "tp_avrb", "dt_avrb", "formacao") & "=" &
                 String.Join(",", If(d("dscpls_trm_avl"), New JArray()).Select(Function(v) Texto(v, "val_avl", "tp_avl", "dt_avl")))))))
     End Function
 
@@ -32,8 +32,9 @@ Public Class AlunoV2Tests
         Next
         Db.Row("ident.D_AnoLectivo", "FK_Escola, Ano, P3DataFim", 1, 2023, Fim3P)
         For Each p In {(1, 0, 1, New Date(2023, 9, 12), New Date(2024, 1, 26)), (2, 1, 0, New Date(2023, 11, 6), New Date(2023, 11, 10)), (3, 0, 3, New Date(2024, 1, 29), Fim3P)}
-            Db.Row("ident.D_OrganizacaoPeriodo", "Id, AnoLetivo, Intercalar, PeriodoClassico, Inicio, Fim", p.Item1, 2023, CShort(p.Item2), p.Item3, p.Item4, p.Item5)
+            Db.Row("ident.D_OrganizacaoPeriodo", "Id, IdOrganizacao, Intercalar, PeriodoClassico, Inicio, Fim", p.Item1, 1, CShort(p.Item2), p.Item3, p.Item4, p.Item5)
         Next
+        Db.Row("ident.Organizacao", "Id, AnoLetivo, Tipo", 1, 2023, 1)
         Db.Row("misi.Nacionalidade_Misi", "PK_NacionalidadeMISI, Sigla", 5, "PT ")
         Db.Row("misi.Nacionalidade_Misi", "PK_NacionalidadeMISI, Sigla", 6, "BR")
         Db.Row("misi.T_Codigos_Postais", "Id, Codigo, CP3, Localidade", 7, "1000", "1", "Lisboa")
@@ -164,6 +165,17 @@ Public Class AlunoV2Tests
         ' Bruno moves out, Ana's second subject is annulled, and the school uses semesters.
         Db.Run("update regular.M_Matricula set FK_SituacaoDaMatricula = 3 where PK_Matricula = 2")
         Db.Run("update regular.M_LinhaMatricula set FK_SituacaoMatricula = 2, DataSituacao = @p0 where PK_LinhaMatricula = 2", New Date(2024, 1, 10))
+        ' Ana also takes a subject taught by training units (UFCD), graded per module.
+        Db.Row("regular.C_Disciplina", "PK_Disciplina", 503)
+        Db.Row("regular.C_MatrizCurricular", "PK_MatrizCurricular, FK_Curso, FK_Disciplina, FK_GrupoOpcaoDisciplinar", 1003, 100, 503, 0)
+        Db.Row("regular.M_OfertaCurricular", "PK_OfertaCurricular, FK_Turma, FK_MatrizCurricular", 4, 1, 1003)
+        Db.Row("regular.M_OfertaTurno", "PK_OfertaTurno, FK_OfertaCurricular", 4, 4)
+        Db.Row("regular.D_DisciplinaTurmaMISI", "FK_Turma, FK_MatrizCurricular, AppItem, Igefe, ExportarParaMISI", 1, 1003, 2, "{""cod_disciplina"":""--""}", 1)
+        Db.Row("regular.M_LinhaMatricula", "PK_LinhaMatricula, FK_Matricula, FK_OfertaTurno, FK_SituacaoMatricula", 6, 1, 4, 1)
+        Db.Row("regular.C_MatrizModuloVocacional", "PK_MatrizModuloVocacional, FK_MatrizCurricular, Cod", 900, 1003, "0349")
+        Db.Row("regular.V_LinhaMatriculaModuloVocacional", "FK_LinhaMatricula, FK_MatrizModuloVocacional", 6, 900)
+        Db.Row("regular.Avaliacao", "NotaId, Disciplina, Modulo, Data, Actividade, AnoLectivo, AplicacaoOrigem", 3, "1003", "900", New Date(2024, 2, 2), "Modulo", 2023, 2)
+        Db.Row("regular.AvaliacaoNotas", "Id, Aluno, Valor", 3, "1", "12")
         Dim r = Exportacao(semestres:=True).GetAlunoEMatriculas()
 
         ' A student with no document the ministry takes (an identity card) is left out of both files.
@@ -171,7 +183,8 @@ Public Class AlunoV2Tests
         Assert.DoesNotContain(r.Item2.p_esc.SelectMany(Function(e) e.p_alns), Function(a) a.cod_al_me = "IG5")
         Dim matriculas = JObject.Parse(Global.ServiceStack.Text.StringExtensions.ToJson(r.Item2))("p_esc").SelectMany(Function(e) e("p_alns")).ToDictionary(Function(a) a("cod_al_me").ToString())
         ' Semester grades on each moment's end (the interim one left out), the last on the year's end; the annulled subject on its own date.
-        Assert.Equal("REG_1-7A|DGE1|01092023|31082024:91|CO|31072024|=2|QTA|26012024,5|QTA|14062024;92|AM|10012024|=", Turmas(matriculas("IG1")))
+        ' The subject by training units is sent as each unit's IGEFE subject, with its module grade.
+        Assert.Equal("REG_1-7A|DGE1|01092023|31082024:5349|CO|31072024|=12|QTA|02022024;91|CO|31072024|=2|QTA|26012024,5|QTA|14062024;92|AM|10012024|=", Turmas(matriculas("IG1")))
         ' A transferred student is sent with no classes.
         Assert.Equal("TR|", Texto(matriculas("IG2"), "sit_esc", "trm_p_alu"))
     End Sub
