@@ -23,6 +23,8 @@ Public Class SumariosV2Tests
                                Lista(a("p_doc"), "nif_doc", "nome_doc", "min_doc") & " " & Lista(a("p_alns"), "cod_al_me", "alu_pres", "tp_falta", "just_falta") & " " & Lista(a("p_sum"), "desc_sum")).
             OrderBy(Function(s) s).ToList()
 
+        ' The 5th has no summary: sent without pupils or summary, and its second teacher, the school
+        ' itself (600000000), is not listed. The 6th's summary is the school's own: no teacher, "N".
         Assert.Equal({
             "04032024 10:00|2001|P1|FG|50|S REG_1-7A:DGE1 123456789:Professora A:50 AL1:S::,AL2:N:2:14 Frações",
             "05032024 11:00|2002||FE|90|S REG_1-7A:DGE1 987654321:Professor B:90 - -",
