@@ -23,7 +23,7 @@ Public Class AlunoV2Tests
                 String.Join(",", If(d("dscpls_trm_avl"), New JArray()).Select(Function(v) Texto(v, "val_avl", "tp_avl", "dt_avl")))))))
     End Function
 
-    Private Shared Sub Carregar()
+    Friend Shared Sub Carregar()
         Db.Reset()
         Db.Row("ident.D_EscolasAgrupamento", "PK_EscolaAgrupamento, CodigoEscolaMISI", 10, "401234")
         Db.Row("ident.D_EscolasAgrupamento", "PK_EscolaAgrupamento, CodigoEscolaMISI", 20, "405678")
