@@ -19,6 +19,8 @@ Public Class IgefeService
         "ords/igefe/alunos/matricula_aluno", "ords/igefe/alunos/aulas_escola", "ords/igefe/alunos/instrumentos_avaliacao"}
     ''' <summary>The fields a student's registration cannot go without.</summary>
     Private Shared ReadOnly Obrigatorios As String() = {"num_al_ext", "nome", "dt_nasc", "nac"}
+    ''' <summary>A v2 registration (JS_Aluno_v2) also needs the student's sex and country of birth.</summary>
+    Private Shared ReadOnly ObrigatoriosV2 As String() = {"sexo", "pais_nasc"}
 
     Private ReadOnly listener As New HttpListener
     ''' <summary>The code of each registered student, by school (uo) and process number.</summary>
@@ -60,7 +62,7 @@ Public Class IgefeService
                 corpo = JsonNode.Parse(New IO.StreamReader(ctx.Request.InputStream, Encoding.UTF8).ReadToEnd())
             Catch ex As JsonException
             End Try
-            Dim resposta = If(Registos.Contains(caminho), Registar(corpo), If(Ficheiros.Contains(caminho), Receber(caminho, corpo), (404, "")))
+            Dim resposta = If(Registos.Contains(caminho), Registar(corpo, If(caminho = Registos(1), Obrigatorios.Concat(ObrigatoriosV2), Obrigatorios)), If(Ficheiros.Contains(caminho), Receber(caminho, corpo), (404, "")))
             Dim bytes = Encoding.UTF8.GetBytes(resposta.Item2)
             ctx.Response.StatusCode = resposta.Item1
             ctx.Response.ContentType = If(resposta.Item2.StartsWith("{"), "application/json", "text/plain") & "; charset=utf-8"
@@ -73,7 +75,7 @@ Public Class IgefeService
     ''' A registration: per student, its code (the one it was registered with, or a new one) or the
     ''' fields it lacks; an error reply for a body that is not a list of students.
     ''' </summary>
-    Private Function Registar(corpo As JsonNode) As (Integer, String)
+    Private Function Registar(corpo As JsonNode, campos As IEnumerable(Of String)) As (Integer, String)
         If TypeOf corpo?("p_alns") IsNot JsonArray Then
             Return (400, New JsonObject From {{"ws_id", 1}, {"messages", New JsonArray(New JsonObject From {{"cod_msg", "400"}, {"msg", "JSON inválido: falta a lista p_alns"}})}}.ToJsonString())
         End If
@@ -81,7 +83,7 @@ Public Class IgefeService
         For Each a In corpo("p_alns").AsArray()
             Dim num = Texto(a, "num_al_ext"), dado = Texto(a, "cod_al_me")
             Dim aluno As New JsonObject From {{"seq", alunos.Count + 1}, {"num_al_ext", num}, {"nome", Texto(a, "nome")}}
-            Dim emFalta = Obrigatorios.Where(Function(c) Texto(a, c) = "").ToList()
+            Dim emFalta = campos.Where(Function(c) Texto(a, c) = "").ToList()
             If emFalta.Any() Then
                 aluno("res") = 1
                 aluno("msg1") = "Campos obrigatórios em falta: " & String.Join(", ", emFalta)

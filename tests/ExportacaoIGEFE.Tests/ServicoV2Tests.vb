@@ -1,3 +1,6 @@
+Imports System.Data
+Imports InovarMais.Core
+Imports InovarMais.Core.[Shared]
 Imports Xunit
 
 ''' <summary>The v2 service (IGEFEAlunosService_v2): the zip of the export files and their sending.</summary>
@@ -21,19 +24,21 @@ Public Class ServicoV2Tests
                1, 500, 0, 2, 7, New Date(2024, 2, 5), "Teste")
     End Sub
 
+    ''' <summary>The five files as Exportacao_v2 gives them on the rows, by their names in the zip.</summary>
+    Private Shared Function Ficheiros() As Dictionary(Of String, String)
+        Dim momentos = InovarDal.DataAcessFactorys.OrganizacaoFactory.GetAllPeriodosOrganizacoesDisponiveis(2023)
+        momentos.RemoveAll(Function(m) m.Intercalar)
+        Dim exp As New Exportacao_v2(2023, "123456", Now, "2.0", True, False, False, "SW", New Date(2023, 12, 15), New Date(2024, 3, 22), New Date(2024, 6, 14), False, momentos, "500100200")
+        Return New Dictionary(Of String, String) From {{"AlunosV25.json", exp.GetAluno_JSON()}, {"MatriculasV25.json", exp.GetMatricula_JSON()},
+            {"SumariosV25.json", exp.GetSumarios_JSON(New Date(2024, 1, 15))}, {"CalendariosV25.json", exp.GetCalendario_JSON()}, {"InstrumentosV25.json", exp.GetInstrumentos_JSON()}}
+    End Function
+
     <Fact>
     Public Sub GerarZip_CadaEntradaEOFicheiroDaExportacao()
         Carregar()
         Dim zip = ServicoV1Tests.Entradas(IGEFEAlunosService_v2.GerarZip(1, Now, "2.0", 123456, 2023, "2023-24", True, True, True, True, True, New Date(2024, 1, 15), "ana", "SW"))
-        Dim momentos = InovarDal.DataAcessFactorys.OrganizacaoFactory.GetAllPeriodosOrganizacoesDisponiveis(2023)
-        momentos.RemoveAll(Function(m) m.Intercalar)
-        Dim exp As New Exportacao_v2(2023, "123456", Now, "2.0", True, False, False, "SW", New Date(2023, 12, 15), New Date(2024, 3, 22), New Date(2024, 6, 14), False, momentos, "500100200")
 
-        Assert.Equal(exp.GetAluno_JSON(), zip("AlunosV25.json"))
-        Assert.Equal(exp.GetMatricula_JSON(), zip("MatriculasV25.json"))
-        Assert.Equal(exp.GetSumarios_JSON(New Date(2024, 1, 15)), zip("SumariosV25.json"))
-        Assert.Equal(exp.GetCalendario_JSON(), zip("CalendariosV25.json"))
-        Assert.Equal(exp.GetInstrumentos_JSON(), zip("InstrumentosV25.json"))
+        Assert.Equal(Ficheiros(), zip)
         ' Each file holds the rows: the students, and school 401234's enrolments, lesson, periods and test.
         Assert.Contains("""nome"":""Ana""", zip("AlunosV25.json"))
         Assert.All(zip.Keys.Skip(1), Sub(k) Assert.Contains("""esc"":""401234""", zip(k)))
@@ -44,6 +49,55 @@ Public Class ServicoV2Tests
         Carregar()
         Dim zip = ServicoV1Tests.Entradas(IGEFEAlunosService_v2.GerarZip(1, Now, "2.0", 123456, 2023, "2023-24", False, True, False, True, False, New Date(2024, 1, 15), "ana", "SW"))
         Assert.Equal({"CalendariosV25.json", "MatriculasV25.json"}, zip.Keys.OrderBy(Function(k) k))
+    End Sub
+
+    ''' <summary>Sends every file to the service stand-in, on a free port.</summary>
+    Private Shared Function Enviar() As Tuple(Of String, Boolean, Byte())
+        Using servico = IgefeService.Start()
+            Environment.SetEnvironmentVariable("IGEFE_URL", servico.Url)
+            Try
+                Return IGEFEAlunosService_v2.EnviarFicheiros(1, Now, "2.0", 123456, 2023, "2023-24", True, True, True, True, True, New Date(2024, 1, 15), "f.zip", "ana", "SW")
+            Finally
+                Environment.SetEnvironmentVariable("IGEFE_URL", Nothing)
+            End Try
+        End Using
+    End Function
+
+    Private Shared Function IdIgefe() As String
+        Return String.Join(",", SQL.Q(BdItem.Ident, "select NumeroProcesso, ID_IGEFE from I_IdentAluno order by 1").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "=" & r(1).ToString()))
+    End Function
+
+    <Fact>
+    Public Sub EnviarFicheiros_RegistaOsAlunosSemCodigoEEnviaCadaFicheiro()
+        Carregar()
+        Db.Run("update ident.I_IdentAluno set ID_IGEFE = null where NumeroProcesso in (1001, 1003)")
+        Dim r = Enviar()
+
+        ' Ana and Carla get a code, stored with their identity; Eva (identity card only) is not sent.
+        Assert.Matches("^1001=ME\d{8},1002=IG2,1003=ME\d{8},1004=IG4,1005=IG5$", IdIgefe())
+        For Each linha In {"calendário gerado.", "alunos gerado com 4 registos.", "matriculas gerado com 4 registos.", "sumários gerado com 1 registos de aula.", "instrumentos de avaliação gerado."}
+            Assert.Contains("Ficheiro de " & linha, r.Item1)
+        Next
+        Assert.True(r.Item2)
+        ' What was sent, with the new codes, is each file as the export now gives it.
+        Assert.Equal(Ficheiros(), ServicoV1Tests.Entradas(r.Item3))
+    End Sub
+
+    <Fact>
+    Public Sub EnviarFicheiros_AlunoRecusadoFicaDeFora()
+        Carregar()
+        Db.Run("update ident.I_IdentAluno set ID_IGEFE = null, SEXO = null where NumeroProcesso = 1003")
+        Dim r = Enviar()
+
+        Assert.Contains(String.Join(Environment.NewLine, "Erros de preparação de envio de alunos:", "1003 - Carla", "Campos obrigatórios em falta: sexo"), r.Item1)
+        Assert.False(r.Item2)
+        ' Carla, still with no code, is left out of the students and enrolments sent.
+        Assert.Equal("1003=", IdIgefe().Split(","c)(2))
+        Assert.Contains("Ficheiro de alunos gerado com 3 registos.", r.Item1)
+        Assert.Contains("Ficheiro de matriculas gerado com 3 registos.", r.Item1)
+        Dim zip = ServicoV1Tests.Entradas(r.Item3)
+        Assert.DoesNotContain("Carla", zip("AlunosV25.json"))
+        Assert.DoesNotContain("""cod_al_me"":""""", zip("MatriculasV25.json"))
     End Sub
 
 End Class
