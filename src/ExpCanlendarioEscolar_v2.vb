@@ -92,7 +92,7 @@ Public Class ExpCanlendarioEscolar_v2
                                     ' class whose organisation is in neither list adds nothing.
                                     If ListIdOrganizacao_Semestre.Contains(periodo.IdOrganizacao) Then
                                         Dim fk_cal_temp = $"{perio.PeriodoClassico}_PER"
-                                        listapcaltemp.Add(New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcaltemp(fk_cal_temp, anoAExportar, modelo, perio.Inicio.To_ddmmyyyy_ZeroPadded, perio.Fim.To_ddmmyyyy_ZeroPadded))
+                                        listapcaltemp.Add(New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcaltemp(fk_cal_temp, anoAExportar, modelo, perio.Inicio, perio.Fim))
                                     End If
 
                                     ' Only classic periods 1 and 3 are given semester codes: 1
@@ -106,7 +106,7 @@ Public Class ExpCanlendarioEscolar_v2
                                         If perio.PeriodoClassico = 3 Then
                                             fk_cal_temp = "2_SEM"
                                         End If
-                                        listapcaltempsemestre.Add(New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcaltemp(fk_cal_temp, anoAExportar, modelo, perio.Inicio.To_ddmmyyyy_ZeroPadded, perio.Fim.To_ddmmyyyy_ZeroPadded))
+                                        listapcaltempsemestre.Add(New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcaltemp(fk_cal_temp, anoAExportar, modelo, perio.Inicio, perio.Fim))
                                     End If
 
                                 End If

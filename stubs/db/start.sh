@@ -14,8 +14,9 @@ if [ ! -s "$DATA/PG_VERSION" ]; then
     [ "$(id -u)" = 0 ] && chown postgres "$DATA"
     as_postgres "$BIN/initdb -D $DATA -U postgres -A trust" >/dev/null
 fi
+# Autovacuum is off so no statistics gather mid-run: plans, and the order of unordered rows, stay the same.
 if ! as_postgres "$BIN/pg_ctl -D $DATA status" >/dev/null 2>&1; then
-    as_postgres "$BIN/pg_ctl -D $DATA -l $DATA/server.log -w -o '-p $PORT -k /tmp -c listen_addresses=127.0.0.1' start" >/dev/null
+    as_postgres "$BIN/pg_ctl -D $DATA -l $DATA/server.log -w -o '-p $PORT -k /tmp -c listen_addresses=127.0.0.1 -c autovacuum=off' start" >/dev/null
 fi
 PSQL="psql -h 127.0.0.1 -p $PORT -U postgres -v ON_ERROR_STOP=1 -q"
 $PSQL -d postgres -tAc "select 1 from pg_database where datname = 'exportacao'" | grep -q 1 || $PSQL -d postgres -c "create database exportacao"
