@@ -88,8 +88,12 @@ Namespace SubSonic
         End Function
 
         Public Overridable Function BuildSqlStatement() As String
-            Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name & String.Concat(joins) &
-                If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions)) & ordem
+            Return "SELECT " & If(columns.Length = 0, "*", String.Join(", ", columns)) & " FROM " & table.Name & Clauses()
+        End Function
+
+        ''' <summary>What follows the table: the joins, the conditions and the order.</summary>
+        Protected Function Clauses() As String
+            Return String.Concat(joins) & If(conditions.Count = 0, "", " WHERE " & String.Join(" AND ", conditions)) & ordem
         End Function
 
         Public Function ExecuteDataSet() As DataSet
@@ -176,7 +180,7 @@ Namespace SubSonic
         End Function
 
         Public Overrides Function BuildSqlStatement() As String
-            Return "UPDATE " & schema.Name & " SET " & String.Join(", ", sets) & MyBase.BuildSqlStatement().Substring(("SELECT * FROM " & schema.Name).Length)
+            Return "UPDATE " & schema.Name & " SET " & String.Join(", ", sets) & Clauses()
         End Function
     End Class
 
@@ -265,8 +269,13 @@ Namespace SubSonic
                 Next
                 _IsNew = False
             End If
-            loaded = Properties().ToDictionary(Function(p) p.Name, Function(p) p.GetValue(Me), StringComparer.OrdinalIgnoreCase)
+            loaded = Valores()
         End Sub
+
+        ''' <summary>The values of the column properties now, by name: what Save compares against.</summary>
+        Private Function Valores() As Dictionary(Of String, Object)
+            Return Properties().ToDictionary(Function(p) p.Name, Function(p) p.GetValue(Me), StringComparer.OrdinalIgnoreCase)
+        End Function
 
         ''' <summary>The writable properties that are columns of the table.</summary>
         Private Function Properties() As IEnumerable(Of Reflection.PropertyInfo)
@@ -297,7 +306,7 @@ Namespace SubSonic
                 SQL.X(schema.Bd, "update " & schema.Name & " set " & String.Join(", ", names.Select(Function(n, i) n & " = @v" & i)) &
                       " where " & pkColumn & " = @pk", p.Append(SQL.Parameter("pk", pk.GetValue(Me))).ToArray())
             End If
-            loaded = Properties().ToDictionary(Function(x) x.Name, Function(x) x.GetValue(Me), StringComparer.OrdinalIgnoreCase)
+            loaded = Valores()
         End Sub
     End Class
 
