@@ -12,15 +12,11 @@ Public Class AlunoV2Tests
         Return New Exportacao_v2(2023, "123456", New Date(2024, 1, 15), "2.0", True, False, False, "SW", Fim1P, Fim2P, Fim3P, semestres, momentos, "500100200")
     End Function
 
-    Private Shared Function Texto(j As JToken, ParamArray chaves() As String) As String
-        Return String.Join("|", chaves.Select(Function(c) j(c)?.ToString()))
-    End Function
-
     ''' <summary>Each subject (by code) of each class: class code and ministry code, then subject, state, date and grades.</summary>
     Private Shared Function Turmas(a As JToken) As String
-        Return String.Join(" ", a("trm_p_alu").Select(Function(t) Texto(t, "trm_cod", "trm_cod_me", "dt_ini_trm", "dt_fim_trm") & ":" &
-            String.Join(";", t("dscpls_trm").OrderBy(Function(d) d("cod_dscpl").ToString()).Select(Function(d) Texto(d, "cod_dscpl", "tp_avrb", "dt_avrb", "formacao") & "=" &
-                String.Join(",", If(d("dscpls_trm_avl"), New JArray()).Select(Function(v) Texto(v, "val_avl", "tp_avl", "dt_avl")))))))
+        Return String.Join(" ", a("trm_p_alu").Select(Function(t) ExportacaoTests.Texto(t, "trm_cod", "trm_cod_me", "dt_ini_trm", "dt_fim_trm") & ":" &
+            String.Join(";", t("dscpls_trm").OrderBy(Function(d) d("cod_dscpl").ToString()).Select(Function(d) ExportacaoTests.Texto(d, "cod_dscpl", "tp_avrb", "dt_avrb", "formacao") & "=" &
+                String.Join(",", If(d("dscpls_trm_avl"), New JArray()).Select(Function(v) ExportacaoTests.Texto(v, "val_avl", "tp_avl", "dt_avl")))))))
     End Function
 
     Friend Shared Sub Carregar()
@@ -117,45 +113,45 @@ Public Class AlunoV2Tests
         Carregar()
         Dim exp = Exportacao()
         Dim alunos = JObject.Parse(exp.GetAluno_JSON())
-        Assert.Equal("15012024|SW|2.0|123456|2324", Texto(alunos, "dt_ext", "sw", "sw_ver", "uo", "ano_let"))
+        Assert.Equal("15012024|SW|2.0|123456|2324", ExportacaoTests.Texto(alunos, "dt_ext", "sw", "sw_ver", "uo", "ano_let"))
         Dim porNome = alunos("p_alns").ToDictionary(Function(a) a("nome").ToString())
         Assert.Equal({"Ana", "Bruno", "Carla", "Duarte"}, porNome.Keys.OrderBy(Function(k) k))
 
         Dim ana = porNome("Ana")
-        Assert.Equal("IG1|1001|04032012|F|BR|PT|N", Texto(ana, "cod_al_me", "num_al_ext", "dt_nasc", "sexo", "pais_nasc", "nac", "anonimizacao"))
-        Assert.Equal("CAC|11111111|1ZZ2|234567890|SS1|SNS1|01012030|PT", Texto(ana("p_dis").Single(), "tp_di", "n_di", "n_di_cd", "nif", "niss", "sns", "dt_val_di", "pais_emi_di"))
-        Assert.Equal("1|PT|Rua A|1000|001|Lisboa", Texto(ana("p_mor").Single(), "tp_mor", "pais_mor", "morada", "cp4", "cp3", "local_mor"))
-        Assert.Equal({"TLF_RES|213000000", "EML|ana@x.pt"}, ana("p_con").Select(Function(c) Texto(c, "tp_con", "val_con")))
+        Assert.Equal("IG1|1001|04032012|F|BR|PT|N", ExportacaoTests.Texto(ana, "cod_al_me", "num_al_ext", "dt_nasc", "sexo", "pais_nasc", "nac", "anonimizacao"))
+        Assert.Equal("CAC|11111111|1ZZ2|234567890|SS1|SNS1|01012030|PT", ExportacaoTests.Texto(ana("p_dis").Single(), "tp_di", "n_di", "n_di_cd", "nif", "niss", "sns", "dt_val_di", "pais_emi_di"))
+        Assert.Equal("1|PT|Rua A|1000|001|Lisboa", ExportacaoTests.Texto(ana("p_mor").Single(), "tp_mor", "pais_mor", "morada", "cp4", "cp3", "local_mor"))
+        Assert.Equal({"TLF_RES|213000000", "EML|ana@x.pt"}, ana("p_con").Select(Function(c) ExportacaoTests.Texto(c, "tp_con", "val_con")))
         Dim mae = ana("p_ee").Single()
-        Assert.Equal("Maria|06051980|F|BR|PT|01092023|31082024|MAE", Texto(mae, "nome_ee", "dt_nasc_ee", "sexo_ee", "pais_nasc_ee", "nac_ee", "dt_ini_ee", "dt_fim_ee", "tp_rel_ee"))
-        Assert.Equal("CAC|22222222|3XY4|198765432", Texto(mae("p_dis_ee").Single(), "tp_di_ee", "n_di_ee", "n_di_ee_cd", "nif_ee"))
-        Assert.Equal("Rua A|1000|001|Lisboa", Texto(mae("p_mor_ee").Single(), "morada_ee", "cp4_ee", "cp3_ee", "local_mor_ee"))
+        Assert.Equal("Maria|06051980|F|BR|PT|01092023|31082024|MAE", ExportacaoTests.Texto(mae, "nome_ee", "dt_nasc_ee", "sexo_ee", "pais_nasc_ee", "nac_ee", "dt_ini_ee", "dt_fim_ee", "tp_rel_ee"))
+        Assert.Equal("CAC|22222222|3XY4|198765432", ExportacaoTests.Texto(mae("p_dis_ee").Single(), "tp_di_ee", "n_di_ee", "n_di_ee_cd", "nif_ee"))
+        Assert.Equal("Rua A|1000|001|Lisboa", ExportacaoTests.Texto(mae("p_mor_ee").Single(), "morada_ee", "cp4_ee", "cp3_ee", "local_mor_ee"))
         ' The mobile stands in for the landline; the consent is on the default platform from the enrolment to the year's end.
-        Assert.Equal("TLM|912345678", Texto(mae("p_con_ee").Single(), "tp_con_ee", "val_con_ee"))
-        Assert.Equal("INOVARALUNOS|IMG|01092023|31082024", Texto(mae("p_cns_ee").Single(), "plf_cns", "tp_cns", "dt_ini_cns", "dt_fim_cns"))
+        Assert.Equal("TLM|912345678", ExportacaoTests.Texto(mae("p_con_ee").Single(), "tp_con_ee", "val_con_ee"))
+        Assert.Equal("INOVARALUNOS|IMG|01092023|31082024", ExportacaoTests.Texto(mae("p_cns_ee").Single(), "plf_cns", "tp_cns", "dt_ini_cns", "dt_fim_cns"))
         Dim pai = porNome("Carla")("p_ee").Single()
-        Assert.Equal("Pai|PAI|PAS|PX1|TLF_RES|221234567|SMS", Texto(pai, "nome_ee", "tp_rel_ee") & "|" & Texto(pai("p_dis_ee").Single(), "tp_di_ee", "n_di_ee") & "|" &
-                     Texto(pai("p_con_ee").Single(), "tp_con_ee", "val_con_ee") & "|" & pai("p_cns_ee").Single()("tp_cns").ToString())
+        Assert.Equal("Pai|PAI|PAS|PX1|TLF_RES|221234567|SMS", ExportacaoTests.Texto(pai, "nome_ee", "tp_rel_ee") & "|" & ExportacaoTests.Texto(pai("p_dis_ee").Single(), "tp_di_ee", "n_di_ee") & "|" &
+                     ExportacaoTests.Texto(pai("p_con_ee").Single(), "tp_con_ee", "val_con_ee") & "|" & pai("p_cns_ee").Single()("tp_cns").ToString())
 
         Dim matriculas = JObject.Parse(exp.GetMatricula_JSON())
-        Assert.Equal("15012024|SW|2.0|123456|2324", Texto(matriculas, "dt_ext", "sw", "sw_ver", "uo", "ano_let"))
+        Assert.Equal("15012024|SW|2.0|123456|2324", ExportacaoTests.Texto(matriculas, "dt_ext", "sw", "sw_ver", "uo", "ano_let"))
         Dim escolas = matriculas("p_esc").ToDictionary(Function(e) e("esc").ToString(), Function(e) e("p_alns").ToDictionary(Function(a) a("cod_al_me").ToString()))
         Assert.Equal({"401234", "405678", "409999"}, escolas.Keys.OrderBy(Function(k) k))
         Assert.Equal({"IG1", "IG4"}, escolas("401234").Keys.OrderBy(Function(k) k))
 
         Dim mAna = escolas("401234")("IG1")
-        Assert.Equal("MA|01092023|31082024|B3|7|BRG|REG|ASE|ASE_A", Texto(mAna, "sit_esc", "dt_ini_al_esc", "dt_fim_al_esc", "ccl", "ae", "mdl", "cod_crs") & "|" & Texto(mAna("prf_p_alu").Single(), "tp_prf_alu", "val_prl_alu"))
-        Assert.Equal("B3|7|BRG|REG|REG_CURSO_100", Texto(mAna("trm_p_alu")(0)("trm_p_crs").Single(), "trm_ccl", "trm_ae", "trm_mdl", "trm_tp_crs", "trm_cod_crs"))
+        Assert.Equal("MA|01092023|31082024|B3|7|BRG|REG|ASE|ASE_A", ExportacaoTests.Texto(mAna, "sit_esc", "dt_ini_al_esc", "dt_fim_al_esc", "ccl", "ae", "mdl", "cod_crs") & "|" & ExportacaoTests.Texto(mAna("prf_p_alu").Single(), "tp_prf_alu", "val_prl_alu"))
+        Assert.Equal("B3|7|BRG|REG|REG_CURSO_100", ExportacaoTests.Texto(mAna("trm_p_alu")(0)("trm_p_crs").Single(), "trm_ccl", "trm_ae", "trm_mdl", "trm_tp_crs", "trm_cod_crs"))
         ' Period grades on each period's end, the year's end as a transition; a negative exam grade fails the subject.
         Assert.Equal("REG_1-7A|DGE1|01092023|31082024:91|CO|31072024|=3|QTA|15122023,Sat|QLA|22032024,4|QTA|14062024;92|NC|31072024|=2|QTA|15062024", Turmas(mAna))
         ' Duarte dropped out: his enrolment's state and date reach the class and its subjects.
-        Assert.Equal("EF|REG_1-7A|DGE1|01092023|01022024:91|EF|01022024|=", Texto(escolas("401234")("IG4"), "sit_esc") & "|" & Turmas(escolas("401234")("IG4")))
+        Assert.Equal("EF|REG_1-7A|DGE1|01092023|01022024:91|EF|01022024|=", ExportacaoTests.Texto(escolas("401234")("IG4"), "sit_esc") & "|" & Turmas(escolas("401234")("IG4")))
         Dim mBruno = escolas("405678")("IG2")
-        Assert.Equal("S|10|RCH|CT", Texto(mBruno, "ccl", "ae", "mdl", "area_rch"))
+        Assert.Equal("S|10|RCH|CT", ExportacaoTests.Texto(mBruno, "ccl", "ae", "mdl", "area_rch"))
         Assert.Equal("REG_3-10C||14092023|31082024:93|CO|31072024|FE=14|QTA|15122023,17|QTA|14062024", Turmas(mBruno))
         ' The professional class has no school group, so it takes the school's own code; its module grades go to the module's IGEFE subject.
         Dim mCarla = escolas("409999")("IG3")
-        Assert.Equal("S|11|CP|CP|PRO_CURSO_200", Texto(mCarla, "ccl", "ae", "mdl", "cod_crs") & "|" & mCarla("trm_p_alu")(0)("trm_p_crs")(0)("trm_cod_crs").ToString())
+        Assert.Equal("S|11|CP|CP|PRO_CURSO_200", ExportacaoTests.Texto(mCarla, "ccl", "ae", "mdl", "cod_crs") & "|" & mCarla("trm_p_alu")(0)("trm_p_crs")(0)("trm_cod_crs").ToString())
         Assert.Equal("PRO_50-11TP||10092023|31082024:5349|MA|10092023|FG=15|QTA|20012024,14|QTA|14062024", Turmas(mCarla))
     End Sub
 
@@ -186,7 +182,7 @@ Public Class AlunoV2Tests
         ' The subject by training units is sent as each unit's IGEFE subject, with its module grade.
         Assert.Equal("REG_1-7A|DGE1|01092023|31082024:5349|CO|31072024|=12|QTA|02022024;91|CO|31072024|=2|QTA|26012024,5|QTA|14062024;92|AM|10012024|=", Turmas(matriculas("IG1")))
         ' A transferred student is sent with no classes.
-        Assert.Equal("TR|", Texto(matriculas("IG2"), "sit_esc", "trm_p_alu"))
+        Assert.Equal("TR|", ExportacaoTests.Texto(matriculas("IG2"), "sit_esc", "trm_p_alu"))
     End Sub
 
 End Class

@@ -4,7 +4,8 @@ Imports Xunit
 ''' <summary>The v1 exports, through Exportacao, on the rows of Dados.</summary>
 Public Class ExportacaoTests
 
-    Private Shared Function Texto(j As JToken, ParamArray chaves() As String) As String
+    ''' <summary>The given fields of a JSON object, joined with "|".</summary>
+    Friend Shared Function Texto(j As JToken, ParamArray chaves() As String) As String
         Return String.Join("|", chaves.Select(Function(c) j(c)?.ToString()))
     End Function
 

@@ -4,10 +4,6 @@ Imports Xunit
 ''' <summary>The v2 lessons export, through Exportacao_v2, on one month's rows (March 2024).</summary>
 Public Class SumariosV2Tests
 
-    Private Shared Function Texto(j As JToken, ParamArray chaves() As String) As String
-        Return String.Join("|", chaves.Select(Function(c) j(c)?.ToString()))
-    End Function
-
     Private Shared Function Lista(j As JToken, ParamArray chaves() As String) As String
         Return If(j Is Nothing, "-", String.Join(",", j.Select(Function(x) String.Join(":", chaves.Select(Function(c) x(c)?.ToString()))).OrderBy(Function(s) s)))
     End Function
@@ -17,9 +13,9 @@ Public Class SumariosV2Tests
         Carregar()
         Dim exp As New Exportacao_v2(2023, "123456", New Date(2024, 4, 2), "1.0", True, False, False, "SW", Nothing, Nothing, Nothing, False, Nothing, "600000000")
         Dim json = JObject.Parse(exp.GetSumarios_JSON(New Date(2024, 3, 15)))
-        Assert.Equal("02042024|SW|123456|2324|3", Texto(json, "dt_ext", "sw", "uo", "ano_let", "mes"))
+        Assert.Equal("02042024|SW|123456|2324|3", ExportacaoTests.Texto(json, "dt_ext", "sw", "uo", "ano_let", "mes"))
         Dim aulas = json("p_esc").Single(Function(e) e("esc").ToString() = "401234")("p_aula").
-            Select(Function(a) Texto(a, "dt_aula", "cod_dscpl", "param_dscpl", "formacao", "dur_aula", "doc_atrib") & " " & Lista(a("p_trm"), "trm_cod", "trm_cod_me") & " " &
+            Select(Function(a) ExportacaoTests.Texto(a, "dt_aula", "cod_dscpl", "param_dscpl", "formacao", "dur_aula", "doc_atrib") & " " & Lista(a("p_trm"), "trm_cod", "trm_cod_me") & " " &
                                Lista(a("p_doc"), "nif_doc", "nome_doc", "min_doc") & " " & Lista(a("p_alns"), "cod_al_me", "alu_pres", "tp_falta", "just_falta") & " " & Lista(a("p_sum"), "desc_sum")).
             OrderBy(Function(s) s).ToList()
 
