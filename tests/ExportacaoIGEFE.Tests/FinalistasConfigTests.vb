@@ -54,15 +54,8 @@ Public Class FinalistasConfigTests
         Carregar()
         Db.Row("regular.ExportacaoFinalistasIGEFELog", "IdEscola, AnoLetivo, DeletedOn", 10, 2023, Now)
         Db.Row("regular.ExportacaoFinalistasIGEFELog", "IdEscola, AnoLetivo", 10, 2022)
-        Using servico = IgefeService.Start()
-            Environment.SetEnvironmentVariable("IGEFE_URL", servico.Url)
-            Try
-                Dim r = IGEFEAlunosService.EnviarFinalistasSecundario(10, "401234", 2023, "SW", "1.0", "Ana", "ana", "1.2.3.4")
-                Assert.Equal((True, "Operação concluída com sucesso"), (r.IsValid, r.Message))
-            Finally
-                Environment.SetEnvironmentVariable("IGEFE_URL", Nothing)
-            End Try
-        End Using
+        Dim r = ServicoV1Tests.ComServico(Function() IGEFEAlunosService.EnviarFinalistasSecundario(10, "401234", 2023, "SW", "1.0", "Ana", "ana", "1.2.3.4"))
+        Assert.Equal((True, "Operação concluída com sucesso"), (r.IsValid, r.Message))
 
         ' The deleted send and the other year's are left out.
         Dim log = IGEFEAlunosService.GetLogEnvioFinalistasSecundario(10, 2023).Single()

@@ -23,7 +23,19 @@ Public Class ServicoV1Tests
         End Using
     End Function
 
-    Private Shared Function IdIgefe() As String
+    ''' <summary>The call's result, made with IGEFE_URL pointing at the service stand-in on a free port.</summary>
+    Friend Shared Function ComServico(Of T)(chamada As Func(Of T)) As T
+        Using servico = IgefeService.Start()
+            Environment.SetEnvironmentVariable("IGEFE_URL", servico.Url)
+            Try
+                Return chamada()
+            Finally
+                Environment.SetEnvironmentVariable("IGEFE_URL", Nothing)
+            End Try
+        End Using
+    End Function
+
+    Friend Shared Function IdIgefe() As String
         Return String.Join(",", SQL.Q(BdItem.Ident, "select NumeroProcesso, ID_IGEFE from I_IdentAluno order by 1").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "=" & r(1).ToString()))
     End Function
 
@@ -72,26 +84,19 @@ Public Class ServicoV1Tests
     Public Sub EnviarFicheiros_RegistaOsAlunosEEnviaCadaFicheiro()
         Exportacao()
         Db.Run("update ident.I_IdentAluno set NOME = null where NumeroProcesso = 1004")
-        Using servico = IgefeService.Start()
-            Environment.SetEnvironmentVariable("IGEFE_URL", servico.Url)
-            Try
-                Dim r = IGEFEAlunosService.EnviarFicheiros(10, Now, "1.0", 123456, 2023, "2023-24", True, True, True, True, False, "f.zip", "ana", "SW")
+        Dim r = ComServico(Function() IGEFEAlunosService.EnviarFicheiros(10, Now, "1.0", 123456, 2023, "2023-24", True, True, True, True, False, "f.zip", "ana", "SW"))
 
-                ' Carla gets a new code; Ana and Bruno keep theirs; Duarte, with no name, is refused and not sent.
-                Assert.Matches("^1001=IG1,1002=IG2,1003=ME\d{8},1004=$", IdIgefe())
-                Assert.Contains("1004 - : Campos obrigatórios em falta: nome", r.Item1)
-                Assert.Contains("Ficheiro gerado com 3 alunos.", r.Item1)
-                For Each f In {"alunos", "planos_curriculares", "professores", "turmas_salas"}
-                    Assert.Contains($"STATUS: OK - {f} da UO 123456 recebido", r.Item1)
-                Next
-                Assert.True(r.Item2)
-                Dim zip = Entradas(r.Item3)
-                Assert.Equal({"Alunos.json", "PlanoCurricular.json", "Professor.json", "TurmaSala.json"}, zip.Keys.OrderBy(Function(k) k))
-                Assert.Equal({"1001", "1002", "1003"}, JObject.Parse(zip("Alunos.json"))("p_esc").SelectMany(Function(e) e("p_alns")).Select(Function(a) a("n_proc").ToString()).OrderBy(Function(n) n))
-            Finally
-                Environment.SetEnvironmentVariable("IGEFE_URL", Nothing)
-            End Try
-        End Using
+        ' Carla gets a new code; Ana and Bruno keep theirs; Duarte, with no name, is refused and not sent.
+        Assert.Matches("^1001=IG1,1002=IG2,1003=ME\d{8},1004=$", IdIgefe())
+        Assert.Contains("1004 - : Campos obrigatórios em falta: nome", r.Item1)
+        Assert.Contains("Ficheiro gerado com 3 alunos.", r.Item1)
+        For Each f In {"alunos", "planos_curriculares", "professores", "turmas_salas"}
+            Assert.Contains($"STATUS: OK - {f} da UO 123456 recebido", r.Item1)
+        Next
+        Assert.True(r.Item2)
+        Dim zip = Entradas(r.Item3)
+        Assert.Equal({"Alunos.json", "PlanoCurricular.json", "Professor.json", "TurmaSala.json"}, zip.Keys.OrderBy(Function(k) k))
+        Assert.Equal({"1001", "1002", "1003"}, JObject.Parse(zip("Alunos.json"))("p_esc").SelectMany(Function(e) e("p_alns")).Select(Function(a) a("n_proc").ToString()).OrderBy(Function(n) n))
     End Sub
 
     <Fact>

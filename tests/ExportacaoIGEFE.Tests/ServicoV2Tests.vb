@@ -53,18 +53,7 @@ Public Class ServicoV2Tests
 
     ''' <summary>Sends every file to the service stand-in, on a free port.</summary>
     Private Shared Function Enviar() As Tuple(Of String, Boolean, Byte())
-        Using servico = IgefeService.Start()
-            Environment.SetEnvironmentVariable("IGEFE_URL", servico.Url)
-            Try
-                Return IGEFEAlunosService_v2.EnviarFicheiros(1, Now, "2.0", 123456, 2023, "2023-24", True, True, True, True, True, New Date(2024, 1, 15), "f.zip", "ana", "SW")
-            Finally
-                Environment.SetEnvironmentVariable("IGEFE_URL", Nothing)
-            End Try
-        End Using
-    End Function
-
-    Private Shared Function IdIgefe() As String
-        Return String.Join(",", SQL.Q(BdItem.Ident, "select NumeroProcesso, ID_IGEFE from I_IdentAluno order by 1").Rows.Cast(Of DataRow)().Select(Function(r) r(0) & "=" & r(1).ToString()))
+        Return ServicoV1Tests.ComServico(Function() IGEFEAlunosService_v2.EnviarFicheiros(1, Now, "2.0", 123456, 2023, "2023-24", True, True, True, True, True, New Date(2024, 1, 15), "f.zip", "ana", "SW"))
     End Function
 
     <Fact>
@@ -74,7 +63,7 @@ Public Class ServicoV2Tests
         Dim r = Enviar()
 
         ' Ana and Carla get a code, stored with their identity; Eva (identity card only) is not sent.
-        Assert.Matches("^1001=ME\d{8},1002=IG2,1003=ME\d{8},1004=IG4,1005=IG5$", IdIgefe())
+        Assert.Matches("^1001=ME\d{8},1002=IG2,1003=ME\d{8},1004=IG4,1005=IG5$", ServicoV1Tests.IdIgefe())
         For Each linha In {"calendário gerado.", "alunos gerado com 4 registos.", "matriculas gerado com 4 registos.", "sumários gerado com 1 registos de aula.", "instrumentos de avaliação gerado."}
             Assert.Contains("Ficheiro de " & linha, r.Item1)
         Next
@@ -92,7 +81,7 @@ Public Class ServicoV2Tests
         Assert.Contains(String.Join(Environment.NewLine, "Erros de preparação de envio de alunos:", "1003 - Carla", "Campos obrigatórios em falta: sexo"), r.Item1)
         Assert.False(r.Item2)
         ' Carla, still with no code, is left out of the students and enrolments sent.
-        Assert.Equal("1003=", IdIgefe().Split(","c)(2))
+        Assert.Equal("1003=", ServicoV1Tests.IdIgefe().Split(","c)(2))
         Assert.Contains("Ficheiro de alunos gerado com 3 registos.", r.Item1)
         Assert.Contains("Ficheiro de matriculas gerado com 3 registos.", r.Item1)
         Dim zip = ServicoV1Tests.Entradas(r.Item3)
