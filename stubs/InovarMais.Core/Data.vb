@@ -14,11 +14,15 @@ Namespace InovarMais.Core.Extensions.Data
             Return [Try](row, column, "")
         End Function
 
-        ''' <summary>The column converted to T; [default] for NULL or a column the row does not have.</summary>
+        ''' <summary>The column converted to T; [default] for NULL, a value that does not convert or a column the row does not have.</summary>
         <Extension>
         Public Function [Try](Of T)(row As DataRow, column As String, [default] As T) As T
             If Not row.Table.Columns.Contains(column) Then Return [default]
-            Return ConvertTo(row(column), [default])
+            Try
+                Return ConvertTo(row(column), [default])
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException OrElse TypeOf ex Is OverflowException
+                Return [default]
+            End Try
         End Function
 
         Friend Function ConvertTo(Of T)(value As Object, [default] As T) As T

@@ -67,12 +67,14 @@ Namespace InovarMais.Core
 
         ''' <summary>
         ''' The one place where T-SQL is adapted: db.dbo.table becomes schema.table, top(n) becomes
-        ''' limit n, [name] becomes "name" and COLLATE database_default is dropped.
+        ''' limit n, [name] becomes "name", COLLATE database_default is dropped and cast(x as int)
+        ''' gives 0 for a blank x, as SQL Server's did.
         ''' </summary>
         Private Shared Function Adapt(sql As String) As String
             sql = Regex.Replace(sql, "(\w+)\.dbo\.", "$1.", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\s+COLLATE\s+database_default\b", "", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\[(\w+)\]", """$1""")
+            sql = Regex.Replace(sql, "\bcast\(\s*([\w.]+)\s+as\s+int\s*\)", "cast(case when trim($1::text) = '' then '0' else $1::text end as int)", RegexOptions.IgnoreCase)
             Dim top = Regex.Match(sql, "\btop\s*(\(\s*(\d+)\s*\)|(\d+))", RegexOptions.IgnoreCase)
             If top.Success Then
                 sql = sql.Remove(top.Index, top.Length) & " limit " & top.Groups(2).Value & top.Groups(3).Value

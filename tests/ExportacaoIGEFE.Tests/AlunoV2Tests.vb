@@ -160,6 +160,8 @@ Public Class AlunoV2Tests
         Carregar()
         ' Bruno moves out, Ana's second subject is annulled, and the school uses semesters.
         Db.Run("update regular.M_Matricula set FK_SituacaoDaMatricula = 3 where PK_Matricula = 2")
+        ' Bruno's secondary course has a text internal code, which names no area.
+        Db.Run("update regular.C_Curso set Codigo_Interno = 'CSE' where PK_Curso = 101")
         Db.Run("update regular.M_LinhaMatricula set FK_SituacaoMatricula = 2, DataSituacao = @p0 where PK_LinhaMatricula = 2", New Date(2024, 1, 10))
         ' Ana also takes a subject taught by training units (UFCD), graded per module.
         Db.Row("regular.C_Disciplina", "PK_Disciplina", 503)
@@ -181,8 +183,8 @@ Public Class AlunoV2Tests
         ' Semester grades on each moment's end (the interim one left out), the last on the year's end; the annulled subject on its own date.
         ' The subject by training units is sent as each unit's IGEFE subject, with its module grade.
         Assert.Equal("REG_1-7A|DGE1|01092023|31082024:5349|CO|31072024|=12|QTA|02022024;91|CO|31072024|=2|QTA|26012024,5|QTA|14062024;92|AM|10012024|=", Turmas(matriculas("IG1")))
-        ' A transferred student is sent with no classes.
-        Assert.Equal("TR|", ExportacaoTests.Texto(matriculas("IG2"), "sit_esc", "trm_p_alu"))
+        ' A transferred student is sent with no classes, and with no area.
+        Assert.Equal("TR||", ExportacaoTests.Texto(matriculas("IG2"), "sit_esc", "trm_p_alu", "area_rch"))
     End Sub
 
 End Class

@@ -20,12 +20,14 @@ Public Class SumariosV2Tests
             OrderBy(Function(s) s).ToList()
 
         ' The 5th has no summary: sent without pupils or summary, and its second teacher, the school
-        ' itself (600000000), is not listed. The 6th's summary is the school's own: no teacher, "N".
+        ' itself (600000000), is not listed. The 6th's summary is the school's own: no teacher, "N". The 8th's
+        ' teacher has a blank NIF, sent as 0.
         Assert.Equal({
             "04032024 10:00|2001|P1|FG|50|S REG_1-7A:DGE1 123456789:Professora A:50 AL1:S::,AL2:N:2:14 Frações",
             "05032024 11:00|2002||FE|90|S REG_1-7A:DGE1 987654321:Professor B:90 - -",
             "06032024 10:00|2001|P1|FG|50|N REG_1-7A:DGE1 :: AL1:S::,AL2:S:: Revisões",
-            "07032024 14:00|9123||FG|100|S PRO_50-11TP:DGE50 987654321:Professor B:100 AL3:N:1: Redes locais"}, aulas)
+            "07032024 14:00|9123||FG|100|S PRO_50-11TP:DGE50 987654321:Professor B:100 AL3:N:1: Redes locais",
+            "08032024 10:00|2001|P1|FG|50|S REG_1-7A:DGE1 0:Professor C:50 AL1:S::,AL2:S:: Sem NIF"}, aulas)
     End Sub
 
     ''' <summary>
@@ -41,7 +43,7 @@ Public Class SumariosV2Tests
         Db.Row("regular.D_TurmaIgefe", "IdTurma, AppItem, Codigo", 1, 2, "DGE1")
         Db.Row("regular.D_TurmaIgefe", "IdTurma, AppItem, Codigo", 50, 1, "DGE50")
         Db.Row("ident.D_NomeAnoEscolar", "PK_NomeAnoEscolar, Designacao, NomeAbreviadoParaTurma", 11, "7", "7ºano")
-        For Each p In {(900, "123456789", "Professora A"), (901, "987654321", "Professor B"), (902, "600000000", "Escola")}
+        For Each p In {(900, "123456789", "Professora A"), (901, "987654321", "Professor B"), (902, "600000000", "Escola"), (903, "", "Professor C")}
             Db.Row("ident.D_Professor", "PK_Professor, NumeroContribuinte, Nome", p.Item1, p.Item2, p.Item3)
         Next
         For Each a In {1, 2, 3}
@@ -70,6 +72,8 @@ Public Class SumariosV2Tests
         Dim sumario = "pk_professorsumario, FK_Professor, FK_OfertaTurno, DataSumario, HoraInicio, HoraTermo, DescricaoSumario, DataGravacao, PresencasRegistadas"
         Db.Row("regular.p_professorsumario", sumario, 1, 900, 1, New Date(2024, 3, 4), "10:00", "10:50", "Frações", New Date(2024, 3, 4, 12, 0, 0), 1)
         Db.Row("regular.p_professorsumario", sumario, 2, 902, 1, New Date(2024, 3, 6), "10:00", "10:50", "Revisões", New Date(2024, 3, 6, 12, 0, 0), 1)
+        ' Summary 3's teacher has a blank NIF: the lesson is still exported.
+        Db.Row("regular.p_professorsumario", sumario, 3, 903, 1, New Date(2024, 3, 8), "10:00", "10:50", "Sem NIF", New Date(2024, 3, 8, 12, 0, 0), 1)
         Db.Row("regular.M_MatriculaFalta", "fk_linhamatricula, fk_tipofalta, datafalta, horainicio, HoraTermo", 12, 4, New Date(2024, 3, 4), "10:00", "10:50")
         For Each h In {(1, 900, 4, "10:00", "10:50"), (2, 901, 5, "11:00", "12:30"), (2, 902, 5, "11:00", "12:30")}
             Db.Row("regular.M_Horario", "FK_OfertaTurno, FK_Professor, Dia, HoraInicio, HoraTermo", h.Item1, h.Item2, New Date(2024, 3, h.Item3), h.Item4, h.Item5)
