@@ -647,7 +647,7 @@ Public Class ExpAluno
                         reg.tp_crs = "CP"
                         reg.ParametroDisciplinaMISI = reg_Prof.Try("ParametroDisciplinaMISI", "")
                         Dim pkMatrizCurricular As Integer = reg_Prof.Try("PK_MatrizCurricular", 0)
-                        Dim paramMisiDisciplinaTurma As DTODisciplinaTurmaMISIAluno_Simple = listaParamMISIDisciplinaTurma.FirstOrDefault(Function(x) x._FKTurma = insertTermaEEscola.Item1 AndAlso x._FKMatricula = pkMatricula AndAlso x._PKMatriz = pkMatrizCurricular)
+                        Dim paramMisiDisciplinaTurma As DTODisciplinaTurmaMISIAluno_Simple = listaParamMISIDisciplinaTurma.FirstOrDefault(Function(x) x._FKTurma = CInt(reg_Prof.Try("PK_Turma")) AndAlso x._FKMatricula = pkMatricula AndAlso x._PKMatriz = pkMatrizCurricular)
 
                         If paramMisiDisciplinaTurma IsNot Nothing AndAlso Trim(paramMisiDisciplinaTurma._NomeParametro).Length > 3 Then
                             reg.ParametroDisciplinaMISI = paramMisiDisciplinaTurma._NomeParametro

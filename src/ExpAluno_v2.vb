@@ -544,7 +544,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                     obj.DataMatriculaSituacaoGlobal = DataMatricula
 
                     If DataSituacaoMatricula.Year > 1900 Then
-                        obj.DataSituacaoGlobal = DataSituacao
+                        obj.DataSituacaoGlobal = DataSituacaoMatricula
                     End If
 
 
@@ -871,7 +871,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                             Dim IdMatrizCurricular As Integer = Data.DataRows.Try(r, "PK_MatrizCurricular", 0)
 
                             Dim p As DTODisciplinaTurmaMISIAluno_Simple = Nothing
-                            HashParametroDisciplinaTurma.TryGetValue(Tuple.Create(codigoTurma, IdMatricula, IdMatrizCurricular), p)
+                            HashParametroDisciplinaTurma.TryGetValue(Tuple.Create(idt, IdMatricula, IdMatrizCurricular), p)
 
                             If p IsNot Nothing AndAlso Trim(p._NomeParametro).Length > 3 Then
                                 obj.ParametroDisciplinaMISI = p._NomeParametro

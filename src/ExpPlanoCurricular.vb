@@ -77,10 +77,9 @@ Public Class ExpPlanoCurricular
 
             For Each ne In cursos
                 Dim crs As New List(Of EXP_PlanoCurricular_IGEFE.PCr)
-                ' Courses are matched on teaching level alone, not on the type flags of this
-                ' entry.
+                ' Courses are matched on teaching level and on the type flags of this entry.
                 For Each cr In (From c In dadosEscola
-                                Where c.FK_NivelEnsino = ne.FK_NivelEnsino
+                                Where c.FK_NivelEnsino = ne.FK_NivelEnsino And c.regular = ne.regular And c.profissional = ne.profissional And c.recorrente = ne.recorrente And c.efa = ne.efa
                                 Select c.PK_Curso, c.Nome Distinct)
                     crs.Add(New EXP_PlanoCurricular_IGEFE.PCr(cr.PK_Curso, cr.Nome))
                 Next

@@ -148,7 +148,7 @@ Public Class ExpSumarios_v2
         If SubSistema.TemProfissional(False) Then
             ' The literal App column tags each absence with its database, matching
             ' registo.App, since enrolment line ids can repeat across databases.
-            faltas.AddRange(SQL.Q(BdItem.Profissional, $"SELECT FK_LinhaMatricula, FK_tipofalta, DataFalta, HoraInicio, HoraTermo, 1 App FROM M_LinhaMatriculaFalta join m_tempotipofalta on PK_LinhaMatriculaFalta = FK_LinhaMatricula where DataFalta IN ({val})").ToTypedList(Of Falta))
+            faltas.AddRange(SQL.Q(BdItem.Profissional, $"SELECT FK_LinhaMatricula, FK_tipofalta, DataFalta, HoraInicio, HoraTermo, 1 App FROM M_LinhaMatriculaFalta join m_tempotipofalta on PK_LinhaMatriculaFalta = FK_LinhaMatriculaFalta where DataFalta IN ({val})").ToTypedList(Of Falta))
         End If
         Return faltas
     End Function

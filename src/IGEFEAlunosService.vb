@@ -520,7 +520,7 @@ Public Class IGEFEAlunosService
         Dim relatorio As New List(Of String)
 
         'CONSTROEM O FICHEIRO JSON
-        Dim finalistasJs As New IgefeLIB.Models.AlunosFinalistas(Now, nomeSoftware, versaoSoftware, codEscola, anoLetivoTxt, finalistas)
+        Dim finalistasJs As New IgefeLIB.Models.AlunosFinalistas(Now, versaoSoftware, nomeSoftware, codEscola, anoLetivoTxt, finalistas)
 
         'ENVIO DOS DADOS PARA A IGEFE
         Try
@@ -613,13 +613,13 @@ Public Class IGEFEAlunosService
             Dim finalistas As List(Of PAln) = New List(Of PAln)
             Dim escola As String = g.FirstOrDefault().CodigoEscola
             Dim aprovNProcRanking As New List(Of String)
-            For Each a In g
+            For Each a In g.OrderByDescending(Function(x) x.Concluiu)
                 Dim codIgefe As String = a.IdIgefe
                 ' Skips students whose IGEFE id was cleared to an empty string.
                 If codIgefe = "" Then Continue For
                 Dim concluiu As Boolean = a.Concluiu = 1
-                ' Only a concluded row blocks later rows for the same id. For example, rows
-                ' (X,0),(X,1),(X,0) give two entries, and the third row is skipped.
+                ' Concluded rows come first, and only a concluded row blocks later rows for the
+                ' same id. For example, rows (X,0),(X,1),(X,0) give one concluded entry.
                 If aprovNProcRanking.Contains(codIgefe) Then Continue For
                 If concluiu Then aprovNProcRanking.Add(codIgefe)
                 finalistas.Add(New PAln(codIgefe, concluiu))

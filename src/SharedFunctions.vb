@@ -154,8 +154,6 @@ Public Class SharedFunctions
                         Return "BRG"
                     ElseIf {14, 15, 16, 17, 23, 24, 25}.Contains(idNivel) Then
                         Return "CEF"
-                    ElseIf {28, 29, 30, 31, 32, 33, 34, 35}.Contains(idNivel) Then
-                        Return "CEF"
                     ElseIf {28, 29, 30, 31, 32}.Contains(idNivel) Then
                         Return "EBV"
                     ElseIf {33, 34, 35}.Contains(idNivel) Then
@@ -236,8 +234,6 @@ Public Class SharedFunctions
                     ElseIf {2, 3, 4}.Contains(idNivel) Then
                         Return "BRG"
                     ElseIf {14, 15, 16, 17, 23, 24, 25}.Contains(idNivel) Then
-                        Return "CEF"
-                    ElseIf {28, 29, 30, 31, 32, 33, 34, 35}.Contains(idNivel) Then
                         Return "CEF"
                     ElseIf {28, 29, 30, 31, 32}.Contains(idNivel) Then
                         Return "EBV"

@@ -148,8 +148,8 @@ Public Class ValidacaoNID
         Next
 
         ' The second source is read only when SharedVars.temProfissional is set. Its query is
-        ' limited to SharedVars.AnoLetivo rather than lAnos, and it uses different column names
-        ' for the enrolment situation and the guardian document type.
+        ' limited to the same years, and it uses different column names for the enrolment
+        ' situation and the guardian document type.
         If SharedVars.temProfissional Then
             query = "select distinct pk_identaluno, i.numeroprocesso, i.nome, outrodocident, ID_TipoDocIdent, FK_SituacaoMatricula, AnoLectivo, t.PK_Turma, EE.TipoDocumentoIdentificacao, EE.DocIdent, EE.Nome NomeEE, Pk_EncarregadoEducacao IdEE, EE.NIF " +
             " from M_Matricula m " +
@@ -157,9 +157,9 @@ Public Class ValidacaoNID
             " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " +
             " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " +
             " join M_Turma t on oc.FK_Turma = PK_Turma join " + SQL.GetBdName([Shared].BdItem.Migration) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
-            " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo = @AnoLetivo"
+            " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo IN (" + String.Join(", ", lAnos) + ")"
 
-            Dim dtProfissional = SQL.Q([Shared].BdItem.InovarPlusProfissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+            Dim dtProfissional = SQL.Q([Shared].BdItem.InovarPlusProfissional, query)
             For Each dr As DataRow In dtProfissional.Rows
                 Dim SituacaoMatricula As Integer = dr.Try("FK_SituacaoMatricula", 0)
                 If {1, 3, 4}.Contains(SituacaoMatricula) Then
@@ -215,7 +215,7 @@ Public Class ValidacaoNID
         End If
 
         If obj.App = [Shared].AppItem.InovarProfissional Then
-            SQL.X([Shared].BdItem.InovarPlusProfissional, "update D_EncarregadoEducacao set IdTipoDoc = @IdTipoDoc, DocIdent = @DocIdent  where PK_EncarregadoEducacao = @IdEE",
+            SQL.X([Shared].BdItem.InovarPlusProfissional, "update D_EncarregadoEducacao set TipoDocumentoIdentificacao = @IdTipoDoc, DocIdent = @DocIdent  where PK_EncarregadoEducacao = @IdEE",
                   SQL.Parameter("DocIdent", novoDocIdent), SQL.Parameter("IdTipoDoc", idTipo), SQL.Parameter("IdEE", obj.IdEE))
             ' Tipo is read back after the update to decide which parent fields on the student are
             ' changed too.

@@ -104,10 +104,9 @@ Public Class ValidacaoNIFs
         If SharedVars.temProfissional Then
             sqlText = "select distinct i.numeroprocesso, i.nome, ee.nome NomeEE, ee.NIF, ee.TipoDocumentoIdentificacao, FK_SituacaoMatricula, PK_EncarregadoEducacao, AnoLectivo, t.PK_Turma, i.NFiscal " &
                 "from M_Matricula m  join M_LinhaMatricula lm on PK_Matricula = FK_Matricula  join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno  join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular  join M_Turma t on oc.FK_Turma = PK_Turma " &
-                "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno  left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo = @AnoLetivo  order by anolectivo desc"
-            ' This source is filtered by SharedVars.AnoLetivo only, not by the years passed in
-            ' lAnos.
-            For Each r As DataRow In SQL.Q(BdItem.Igefe, sqlText, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+                "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno  left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo IN (" & String.Join(", ", lAnos) & ")  order by anolectivo desc"
+            ' This source is filtered by the same years, passed in lAnos.
+            For Each r As DataRow In SQL.Q(BdItem.Igefe, sqlText, SQL.EmptyParam).Rows
                 Dim sitMat As Integer = DataRows.Try(r, "FK_SituacaoMatricula", 0)
                 If {1, 6, 3, 4}.Contains(sitMat) Then
                     Dim obj As New ObjValidacaoNif
@@ -139,11 +138,11 @@ Public Class ValidacaoNIFs
                 " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                 " join M_Turma t on oc.FK_Turma = PK_Turma " &
                 " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
-                " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo = @AnoLetivo  order by anolectivo desc"
+                " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo IN (" & String.Join(", ", lAnos) & ")  order by anolectivo desc"
 
             Dim codigoEscola As Integer = SQL.Q(BdItem.Igefe14, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(Of Integer)(0)
             codigoEscola.ToString()
-            For Each r As DataRow In SQL.Q(BdItem.Igefe14, sqlText, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each r As DataRow In SQL.Q(BdItem.Igefe14, sqlText, SQL.EmptyParam).Rows
                 Dim sitMat As Integer = DataRows.Try(r, "FK_SituacaoMatricula", 0)
                 If {1, 10, 3, 4, 6, 7}.Contains(sitMat) Then
                     Dim obj As New ObjValidacaoNif

@@ -112,9 +112,9 @@ Public Class ValidacaoNISS
                     " join M_Turma t on oc.FK_Turma = PK_Turma " +
                     "join " + SQL.GetBdName([Shared].BdItem.BdIdent) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
                     " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao " +
-                    "where AnoLectivo = @AnoLetivo " +
+                    "where AnoLectivo IN (" + String.Join(", ", lAnos) + ") " +
                     " order by anolectivo desc"
-            For Each Item As DataRow In SQL.Q([Shared].BdItem.BdProfissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each Item As DataRow In SQL.Q([Shared].BdItem.BdProfissional, query, SQL.EmptyParam).Rows
                 Dim SituMat = Item.Try("FK_SituacaoMatricula", 0)
                 If {1, 6, 3, 4}.Contains(SituMat) Then
                     Dim objAluno As New ObjValidacaoNiss

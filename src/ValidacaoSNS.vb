@@ -52,8 +52,7 @@ Public Class ValidacaoSNS
             End If
         Next
 
-        ' The vocational query ignores lAnos and always uses SharedVars.AnoLetivo, so only that
-        ' year's vocational enrolments are checked.
+        ' The vocational query reads the same years, lAnos, as the main one.
         If SharedVars.temProfissional Then
             SQLString = "select distinct i.numeroprocesso, i.nome, ee.nome NomeEE, ee.sns, " &
                 "FK_SituacaoMatricula, PK_EncarregadoEducacao, AnoLectivo, t.PK_Turma, i.n_benef, " &
@@ -63,9 +62,9 @@ Public Class ValidacaoSNS
                 " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                 " join M_Turma t on oc.FK_Turma = PK_Turma join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.ENSINOBASICO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao " &
-                "where AnoLectivo = @AnoLetivo " &
+                "where AnoLectivo IN (" & String.Join(", ", lAnos) & ") " &
                 " order by anolectivo desc"
-            For Each row As DataRow In InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.GESTPROF, SQLString, InovarMais.Core.SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each row As DataRow In InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.GESTPROF, SQLString, InovarMais.Core.SQL.EmptyParam).Rows
                 Dim situacao As Integer = row.Try("FK_SituacaoMatricula", 0)
                 If {1, 6, 3, 4}.Contains(situacao) Then
                     Dim Obj As New ObjValidacaoSNS

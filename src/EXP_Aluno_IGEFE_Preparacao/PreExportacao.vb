@@ -297,7 +297,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
               " join " & SQL.GetBdName(BdItem.I_ALUNO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
               " where AnoLectivo = @AnoLetivo" &
               " and m.ExportaAlunoMISI = 1 and numeroprocesso in (" & String.Join(", ", lProcessos.Select(Function(p) "'" & p.Replace("'", "''") & "'")) & ")"
-            Dim dt As DataTable = SQL.Q(BdItem.I_ESCOLA, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+            Dim dt As DataTable = If(lProcessos.Any(), SQL.Q(BdItem.I_ESCOLA, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), New DataTable)
 
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
@@ -319,9 +319,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 Next
             End If
 
-            ' The professional and recurrent queries are not limited by lProcessos. Students
-            ' outside the input list can be sent too, and their returned codes are still written
-            ' to the database.
+            ' The professional and recurrent rows are limited to the numbers in lProcessos too.
             If SharedVars.temProfissional Then
                 cmd = "select i.NOME, i.SEXO, i.ID_Nacionalidade, i.ID_Codigo_Postal, i.NumeroProcesso, i.ID_TipoDocIdent, i.OutroDocIdent, i.Nascimento, i.NFiscal, FK_SituacaoMatricula, id_igefe" &
                       " from M_Matricula m " &
@@ -335,7 +333,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 For Each dr As DataRow In dt.Rows
                     Dim situacao As Integer = dr.Try("FK_SituacaoMatricula", 0)
                     ' Only enrollments in these situations are exported.
-                    If {1, 6, 3, 4}.Contains(situacao) Then
+                    If {1, 6, 3, 4}.Contains(situacao) AndAlso lProcessos.Contains(dr.Try("NumeroProcesso")) Then
                         Dim registo As New registo
                         registo.IDCP = dr.Try("ID_Codigo_Postal", 0)
                         registo.IDNacionalidade = dr.Try("ID_Nacionalidade", 0)
@@ -369,7 +367,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 For Each dr As DataRow In dt.Rows
                     Dim situacao = dr.Try("FK_SituacaoMatricula", 0)
                     ' The recurrent enrollments use their own set of accepted situations.
-                    If {1, 10, 4, 3, 6, 7}.Contains(situacao) Then
+                    If {1, 10, 4, 3, 6, 7}.Contains(situacao) AndAlso lProcessos.Contains(dr.Try("NumeroProcesso")) Then
 
                         Dim registo As New registo
 

@@ -232,7 +232,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
 
                 For Each aluno As DataRow In SQL.Q(BdItem.Profissional, SelectProfissional, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                     Dim FK_SituacaoDaMatricula = aluno.Try("FK_SituacaoMatricula", 0)
-                    If {1, 6, 3, 4}.Contains(FK_SituacaoDaMatricula) _
+                    If {1, 6, 3, 4}.Contains(FK_SituacaoDaMatricula) AndAlso lProcessos.Contains(aluno.Try("NumeroProcesso")) _
                     Then GetDataSource.Add(New registo_v2() With {
                                               .IDCP = aluno.Try("ID_Codigo_Postal", 0),
                                               .IDNacionalidade = aluno.Try("ID_Nacionalidade", 0),
@@ -263,7 +263,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
 
                 For Each aluno As DataRow In SQL.Q(BdItem.Recorrente, SelectRecorrente, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                     Dim FK_SituacaoDaMatricula = aluno.Try("FK_SituacaoMatricula", 0)
-                    If {1, 10, 4, 3, 6, 7}.Contains(FK_SituacaoDaMatricula) _
+                    If {1, 10, 4, 3, 6, 7}.Contains(FK_SituacaoDaMatricula) AndAlso lProcessos.Contains(aluno.Try("NumeroProcesso")) _
                     Then GetDataSource.Add(New registo_v2() With {
                                               .IDCP = aluno.Try("ID_Codigo_Postal", 0),
                                               .IDNacionalidade = aluno.Try("ID_Nacionalidade", 0),

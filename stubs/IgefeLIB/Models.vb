@@ -24,7 +24,7 @@ Namespace IgefeLIB.Models
         Public Property ano_let As String
         Public Property p_esc As List(Of PEsc)
 
-        Public Sub New(data As Date, sw As String, sw_ver As String, uo As String, ano_let As String, p_esc As List(Of PEsc))
+        Public Sub New(data As Date, sw_ver As String, sw As String, uo As String, ano_let As String, p_esc As List(Of PEsc))
             dt_ext = data.ToString("ddMMyyyy")
             Me.sw = sw
             Me.sw_ver = sw_ver

@@ -96,18 +96,18 @@ create table M_LinhaMatricula (PK_LinhaMatricula int primary key, FK_Matricula i
     DataSituacao date, ClassificacaoFinal int);
 create table D_EncarregadoEducacao (PK_EncarregadoEducacao int primary key, Nome varchar(200), NIF int, Telefone varchar(20),
     telemovel varchar(20), Email varchar(100), DocIdent varchar(30), Niss varchar(20), Sns varchar(20),
-    TipoDocumentoIdentificacao int, IdTipoDoc int, Tipo int, Sexo varchar(1), DataNascimento date, Residencia varchar(200),
+    TipoDocumentoIdentificacao int, Tipo int, Sexo varchar(1), DataNascimento date, Residencia varchar(200),
     Fk_CodigoPostal int, Fk_Naturalidade int, Fk_Nacionalidade int, CodigoEnquadramento varchar(20), PlataformaConsentimento varchar(50));
 create table M_DistribuicaoModulo (PK_DistribuicaoModulo int primary key, FK_ModuloCurricular int, CargaHoraria numeric(10, 2));
 create table C_ModuloCurricular (PK_ModuloCurricular int primary key, Codigo varchar(20), Designacao varchar(200));
--- Lessons as in the regular database; a summary is of one module. An enrolment line's absence sheet
--- (keyed by the line) holds its absent lesson times.
+-- Lessons as in the regular database; a summary is of one module. An enrolment line's absence on a
+-- day holds its absent lesson times, each with its type.
 create table M_Horario (FK_OfertaTurno int, FK_Professor int, Dia date, HoraInicio varchar(5), HoraTermo varchar(5));
 create table p_professorsumario (pk_professorsumario int primary key, FK_Professor int, FK_OfertaTurno int, FK_DistribuicaoModulo int,
     DataSumario date, HoraInicio varchar(5), HoraFim varchar(5), DescricaoSumario text, DataGravacao timestamp,
     PresencasRegistadas smallint default 0);
-create table M_LinhaMatriculaFalta (PK_LinhaMatriculaFalta int primary key);
-create table m_tempotipofalta (FK_LinhaMatricula int, FK_tipofalta int, DataFalta date, HoraInicio varchar(5), HoraTermo varchar(5));
+create table M_LinhaMatriculaFalta (PK_LinhaMatriculaFalta int primary key, FK_LinhaMatricula int, DataFalta date);
+create table m_tempotipofalta (FK_LinhaMatriculaFalta int, FK_tipofalta int, HoraInicio varchar(5), HoraTermo varchar(5));
 create table D_DadosExtraTurma (FK_Turma int, Chave int, Valor text);
 create table M_LinhaMatriculaModulo (FK_LinhaMatricula int, FK_DistribuicaoModulo int, Nota varchar(10), DataNota date, FK_SituacaoModulo int);
 

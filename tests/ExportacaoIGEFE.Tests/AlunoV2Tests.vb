@@ -174,6 +174,11 @@ Public Class AlunoV2Tests
         Db.Row("regular.V_LinhaMatriculaModuloVocacional", "FK_LinhaMatricula, FK_MatrizModuloVocacional", 6, 900)
         Db.Row("regular.Avaliacao", "NotaId, Disciplina, Modulo, Data, Actividade, AnoLectivo, AplicacaoOrigem", 3, "1003", "900", New Date(2024, 2, 2), "Modulo", 2023, 2)
         Db.Row("regular.AvaliacaoNotas", "Id, Aluno, Valor", 3, "1", "12")
+        ' Carla's class 50 is grouped under class 51, and her subject has a parameter of her own.
+        Db.Row("profissional.M_Turma", "PK_Turma, FK_Ano, Designacao, AnoLectivo", 51, 15, "TQ", 2023)
+        Db.Row("regular.D_TurmaAgrupadaParaMISI", "FK_TurmaAgrupada, FK_TurmaPrincipal, Profissional", 50, 51, 1)
+        Db.Run("insert into regular.D_DisciplinaTurmaMISIAluno (FK_DisciplinaTurmaMISI, FK_Matricula, NomeParametro) " &
+               "select PK_DisciplinaTurmaMISI, 10, 'PARAM_PRO' from regular.D_DisciplinaTurmaMISI where FK_Turma = 50")
         Dim r = Exportacao(semestres:=True).GetAlunoEMatriculas()
 
         ' A student with no document the ministry takes (an identity card) is left out of both files.
@@ -185,6 +190,19 @@ Public Class AlunoV2Tests
         Assert.Equal("REG_1-7A|DGE1|01092023|31082024:5349|CO|31072024|=12|QTA|02022024;91|CO|31072024|=2|QTA|26012024,5|QTA|14062024;92|AM|10012024|=", Turmas(matriculas("IG1")))
         ' A transferred student is sent with no classes, and with no area.
         Assert.Equal("TR||", ExportacaoTests.Texto(matriculas("IG2"), "sit_esc", "trm_p_alu", "area_rch"))
+        Dim carla = matriculas("IG3")("trm_p_alu").Single()
+        Assert.Equal("PRO_51-11TQ|PARAM_PRO", carla("trm_cod").ToString() & "|" & carla("dscpls_trm").Single()("param_dscpl").ToString())
+    End Sub
+
+    <Fact>
+    Public Sub GetMatricula_JSON_SituacaoGlobalNaDataDaMatricula()
+        Carregar()
+        ' Bruno's enrolment ends on 1 March; his subject line keeps an earlier date of its own.
+        Db.Run("update regular.M_Matricula set FK_SituacaoDaMatricula = 4, DataSituacaoDaMatricula = @p0 where PK_Matricula = 2", New Date(2024, 3, 1))
+        Db.Run("update regular.M_LinhaMatricula set DataSituacao = @p0 where PK_LinhaMatricula = 3", New Date(2024, 1, 10))
+        Dim bruno = JObject.Parse(Exportacao().GetMatricula_JSON())("p_esc").SelectMany(Function(e) e("p_alns")).Single(Function(a) a("cod_al_me").ToString() = "IG2")
+
+        Assert.Equal("EF|01032024", bruno("sit_esc").ToString() & "|" & bruno("trm_p_alu").Single()("dt_fim_trm").ToString())
     End Sub
 
 End Class

@@ -31,8 +31,11 @@ Public Class ExportacaoTests
 
     <Fact>
     Public Sub GetPlanoCurricular_JSON_DaOsCursosEDisciplinasDeCadaEscola()
-        Dim escolas = JObject.Parse(Dados.Exportacao().GetPlanoCurricular_JSON())("p_esc").ToDictionary(Function(e) e("esc").ToString())
-        Assert.Equal({"401234", "405678", "408888", "409999"}, escolas.Keys.OrderBy(Function(k) k))
+        Dim exp = Dados.Exportacao()
+        ' The professional class joins school 405678, which also has a regular secondary course.
+        Db.Run("update profissional.M_Turma set FK_EscolaAgrupamento = 20")
+        Dim escolas = JObject.Parse(exp.GetPlanoCurricular_JSON())("p_esc").ToDictionary(Function(e) e("esc").ToString())
+        Assert.Equal({"401234", "405678", "408888"}, escolas.Keys.OrderBy(Function(k) k))
 
         Dim e1 = escolas("401234")
         Assert.Equal("B3|BRG", Texto(e1("p_ccl").Single(), "ccl", "mod"))
@@ -42,8 +45,11 @@ Public Class ExportacaoTests
         Dim anos = e1("crs_dscpls").Select(Function(c) c("cod_crs").ToString() & ":" & String.Join(";", c("p_ae").Select(Function(a) a("ae").ToString() & "=" & String.Join(",", a("dscpls_p_crs").Select(Function(d) d("cod_dscpl"))))))
         Assert.Equal({"REG_CURSO_100:7=2001,2002", "REG_CURSO_102:8=2001"}, anos)
 
-        Assert.Equal("3001|P1|FE", Texto(escolas("405678")("p_dscpls").Single(), "cod_dscpl", "param_misi", "formacao"))
-        Assert.Equal("S|CP|PRO_CURSO_200", Texto(escolas("409999")("crs_dscpls").Single(), "ccl", "mod", "cod_crs"))
+        Dim e2 = escolas("405678")
+        Assert.Equal("3001|P1|FE", Texto(e2("p_dscpls")(0), "cod_dscpl", "param_misi", "formacao"))
+        ' Each type of the same level lists its own courses.
+        Assert.Equal({"S|RCH:REG_CURSO_101", "S|CP:PRO_CURSO_200"}, e2("p_ccl").Select(Function(c) Texto(c, "ccl", "mod") & ":" & String.Join(",", c("p_crs").Select(Function(r) r("cod_crs")))))
+        Assert.Equal("S|CP|PRO_CURSO_200", Texto(e2("crs_dscpls")(1), "ccl", "mod", "cod_crs"))
         Assert.Equal("S|ESR|REC_CURSO_300", Texto(escolas("408888")("crs_dscpls").Single(), "ccl", "mod", "cod_crs"))
     End Sub
 
@@ -96,6 +102,19 @@ Public Class ExportacaoTests
         Dim carla = alunos("Carla")
         Assert.Equal(("409999", "S|CP|CP|PRO_CURSO_200|11"), (carla.esc, Texto(carla.a, "ccl", "mdl", "tp_crs", "cod_crs", "ae")))
         Assert.Equal("PRO_50-11TP:4001|MA|10092023||FG", Disciplinas(carla.a))
+    End Sub
+
+    <Fact>
+    Public Sub GetAluno_JSON_TurmaProfissionalAgrupadaLevaOParametroDoAluno()
+        Dim exp = Dados.Exportacao()
+        ' Carla's class 50 is grouped under class 51, and her subject has a parameter of her own.
+        Db.Row("profissional.M_Turma", "PK_Turma, FK_Ano, Designacao, AnoLectivo", 51, 15, "TQ", 2023)
+        Db.Row("regular.D_TurmaAgrupadaParaMISI", "FK_TurmaAgrupada, FK_TurmaPrincipal, Profissional", 50, 51, 1)
+        Db.Row("regular.D_DisciplinaTurmaMISI", "PK_DisciplinaTurmaMISI, FK_Turma, FK_MatrizCurricular, AppItem", 99, 50, 2000, 1)
+        Db.Row("regular.D_DisciplinaTurmaMISIAluno", "FK_DisciplinaTurmaMISI, FK_Matricula, NomeParametro", 99, 10, "PARAM_PRO")
+
+        Dim carla = JObject.Parse(exp.GetAluno_JSON())("p_esc").SelectMany(Function(e) e("p_alns")).Single(Function(a) a("nome").ToString() = "Carla")
+        Assert.Equal("PRO_51-11TQ:4001|MA|10092023|PARAM_PRO|FG", Disciplinas(carla))
     End Sub
 
     <Fact>

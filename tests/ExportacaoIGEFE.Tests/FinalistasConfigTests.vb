@@ -43,9 +43,13 @@ Public Class FinalistasConfigTests
     <Fact>
     Public Sub GetFinalistasSecundario_DaCadaAlunoUmaVezComSeConcluiu()
         Carregar()
+        ' Bruno, not concluded in the regular class (read first), concluded the professional course.
+        Db.Row("profissional.M_Matricula", "PK_Matricula, FK_Aluno", 2, 2)
+        Db.Row("profissional.M_LinhaMatricula", "PK_LinhaMatricula, FK_Matricula, FK_OfertaTurno", 2, 2, 1)
+        Db.Row("profissional.M_Habilitacao", "FK_Matricula, MediaCurso", 2, 12D)
         Dim escolas = IGEFEAlunosService.GetFinalistasSecundario(2023)
 
-        Assert.Equal({"401234:A1=True;A2=False;A4=True"}, escolas.Select(Function(e) e.esc & ":" & String.Join(";", e.p_alns.OrderBy(Function(a) a.cod_al_me).Select(Function(a) a.cod_al_me & "=" & a.concluiu))))
+        Assert.Equal({"401234:A1=True;A2=True;A4=True"}, escolas.Select(Function(e) e.esc & ":" & String.Join(";", e.p_alns.OrderBy(Function(a) a.cod_al_me).Select(Function(a) a.cod_al_me & "=" & a.concluiu))))
         Assert.Empty(IGEFEAlunosService.GetFinalistasSecundario(2024))
     End Sub
 

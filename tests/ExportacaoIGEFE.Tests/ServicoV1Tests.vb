@@ -77,6 +77,7 @@ Public Class ServicoV1Tests
         Assert.Equal({"Alunos.json", "AlunosFinalistas.json", "TurmaSala.json"}, zip.Keys.OrderBy(Function(k) k))
         Assert.Equal(SemData(exp.GetAluno_JSON()), SemData(zip("Alunos.json")))
         Assert.Equal(SemData(exp.GetTurmaSala_JSON()), SemData(zip("TurmaSala.json")))
+        Assert.Equal("SW|1.0", ExportacaoTests.Texto(JObject.Parse(zip("AlunosFinalistas.json")), "sw", "sw_ver"))
         Assert.Equal("", IGEFEAlunosService.ValidaEscolasAExportar(123456, 2023))
     End Sub
 
@@ -97,6 +98,17 @@ Public Class ServicoV1Tests
         Dim zip = Entradas(r.Item3)
         Assert.Equal({"Alunos.json", "PlanoCurricular.json", "Professor.json", "TurmaSala.json"}, zip.Keys.OrderBy(Function(k) k))
         Assert.Equal({"1001", "1002", "1003"}, JObject.Parse(zip("Alunos.json"))("p_esc").SelectMany(Function(e) e("p_alns")).Select(Function(a) a("n_proc").ToString()).OrderBy(Function(n) n))
+    End Sub
+
+    <Fact>
+    Public Sub SendNewStudents_RegistaSoOsAlunosDados()
+        Dim alunos = Exportacao().GetAluno()
+        ' Only Duarte (regular, no code yet) is given; Carla, professional and without a code, is not.
+        alunos.p_esc.ForEach(Sub(e) e.p_alns.RemoveAll(Function(a) a.n_proc <> "1004"))
+        Dim r = ComServico(Function() EXP_Aluno_IGEFE_Preparacao.PreExportacao.SendNewStudents(alunos))
+
+        Assert.Matches("^1001=IG1,1002=IG2,1003=,1004=ME\d{8}$", IdIgefe())
+        Assert.Equal({"1004"}, r.alunos.p_esc.SelectMany(Function(e) e.p_alns).Select(Function(a) a.n_proc))
     End Sub
 
     <Fact>

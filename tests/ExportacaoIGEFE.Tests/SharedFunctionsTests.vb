@@ -10,7 +10,9 @@ Public Class SharedFunctionsTests
         Assert.Equal("CP", SharedFunctions.GetMod(5, True, True, True))
         Assert.Equal("ESR", SharedFunctions.GetMod(5, False, True, True))
         Assert.Equal("EFA", SharedFunctions.GetMod(5, False, False, True))
-        Assert.Equal({"PER", "RCH", "BRG", "CEF", "CEF", ""}, {1, 5, 3, 16, 30, 99}.Select(Function(n) SharedFunctions.GetMod(n, False, False, False)))
+        Assert.Equal({"PER", "RCH", "BRG", "CEF", "EBV", "ESV", ""}, {1, 5, 3, 16, 30, 33, 99}.Select(Function(n) SharedFunctions.GetMod(n, False, False, False)))
+        ' Vocational levels: basic (28 to 32) and secondary (33 to 35).
+        Assert.Equal({"EBV", "ESV"}, {28, 35}.Select(Function(n) SharedFunctions.GetMdl(n, False, False, False)))
     End Sub
 
     <Fact>

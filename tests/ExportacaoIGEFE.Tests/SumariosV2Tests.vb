@@ -92,8 +92,9 @@ Public Class SumariosV2Tests
         ' Same summary id as the regular one: the two databases are kept apart.
         Db.Row("profissional.p_professorsumario", "pk_professorsumario, FK_Professor, FK_OfertaTurno, FK_DistribuicaoModulo, DataSumario, HoraInicio, HoraFim, DescricaoSumario, DataGravacao, PresencasRegistadas",
                1, 901, 50, 7100, New Date(2024, 3, 7), "14:00", "15:40", "Redes locais", New Date(2024, 3, 7, 16, 0, 0), 1)
-        Db.Row("profissional.M_LinhaMatriculaFalta", "PK_LinhaMatriculaFalta", 31)
-        Db.Row("profissional.m_tempotipofalta", "FK_LinhaMatricula, FK_tipofalta, DataFalta, HoraInicio, HoraTermo", 31, 1, New Date(2024, 3, 7), "14:00", "15:40")
+        ' AL3's absence (id 7) of line 31, with its lesson time and type.
+        Db.Row("profissional.M_LinhaMatriculaFalta", "PK_LinhaMatriculaFalta, FK_LinhaMatricula, DataFalta", 7, 31, New Date(2024, 3, 7))
+        Db.Row("profissional.m_tempotipofalta", "FK_LinhaMatriculaFalta, FK_tipofalta, HoraInicio, HoraTermo", 7, 1, "14:00", "15:40")
         Db.Row("profissional.M_Horario", "FK_OfertaTurno, FK_Professor, Dia, HoraInicio, HoraTermo", 50, 901, New Date(2024, 3, 7), "14:00", "15:40")
     End Sub
 

@@ -30,13 +30,15 @@ Public Class ValidacaoTests
 
         ValidacaoNID.UpdateDocIdent(5, "123456789ZZ1", bruno, "ana", "10.0.0.1")
         ValidacaoNID.UpdateDocIdentEE(3, "PAS1", bruno, 7, "ana", "10.0.0.1", "g1")
-        ValidacaoNID.UpdateDocIdentEE(5, "154203556ZX9", carla, 7, "ana", "10.0.0.1", "g2")
+        ' Carla's father's citizen card becomes a passport.
+        ValidacaoNID.UpdateDocIdentEE(3, "PAS2", carla, 7, "ana", "10.0.0.1", "g2")
 
         Assert.Equal("5|123456789ZZ1|3|PAS1", Ler("select ID_TipoDocIdent, OutroDocIdent, IdTipoDocMae, DocIdent_Mae from ident.I_IdentAluno where PK_IdentAluno = 2"))
         Assert.Equal("3|PAS1", Ler("select IdTipoDoc, DocIdent from ident.D_EncarregadoEducacao where PK_EncarregadoEducacao = 2"))
-        Assert.Equal("5|154203556ZX9", Ler("select IdTipoDoc, DocIdent from profissional.D_EncarregadoEducacao where PK_EncarregadoEducacao = 10"))
-        Assert.Equal("5|154203556ZX9", Ler("select IdTipoDocPai, DocIdent_Pai from ident.I_IdentAluno where PK_IdentAluno = 3"))
+        Assert.Equal("3|PAS2", Ler("select TipoDocumentoIdentificacao, DocIdent from profissional.D_EncarregadoEducacao where PK_EncarregadoEducacao = 10"))
+        Assert.Equal("3|PAS2", Ler("select IdTipoDocPai, DocIdent_Pai from ident.I_IdentAluno where PK_IdentAluno = 3"))
         Assert.Empty(ValidacaoNID.AnalisaNID(Anos, False))
+        Assert.Empty(ValidacaoNID.AnalisaNID(Anos, True))
     End Sub
 
     <Fact>
@@ -105,6 +107,20 @@ Public Class ValidacaoTests
         Assert.Equal("223456789|323456789|323456789", Ler("select N_BENEF, SnsMae, (select sns from ident.D_EncarregadoEducacao where PK_EncarregadoEducacao = 2) from ident.I_IdentAluno where PK_IdentAluno = 2"))
         Assert.Equal("423456789|423456789", Ler("select SnsPai, (select Sns from profissional.D_EncarregadoEducacao) from ident.I_IdentAluno where PK_IdentAluno = 3"))
         Assert.Empty(ValidacaoSNS.AnalisaSNSs(Anos, True).Concat(ValidacaoSNS.AnalisaSNSs(Anos, False)))
+    End Sub
+
+    <Fact>
+    Public Sub Analises_LeemOsAnosPedidosTambemNasOutrasBases()
+        DadosValidacao.Carregar()
+        ' Only the professional and recurrent classes are of 2022, a year other than the current one.
+        Db.Run("update profissional.M_Turma set AnoLectivo = 2022")
+        Db.Run("update recorrente.M_Turma set AnoLectivo = 2022")
+        Dim anos2022 As New List(Of Integer) From {2022}
+
+        Assert.Equal({103}, ValidacaoNID.AnalisaNID(anos2022, True).Select(Function(x) x.Processo))
+        Assert.Equal({103, 104}, Processos(ValidacaoNIFs.AnalisaNIFs(anos2022, False, False), Function(x) x.Processo))
+        Assert.Equal({103}, ValidacaoNISS.AnalisaNISSs(anos2022, False).Select(Function(x) x.Processo))
+        Assert.Equal({103}, ValidacaoSNS.AnalisaSNSs(anos2022, False).Select(Function(x) x.Processo))
     End Sub
 
     <Fact>
