@@ -244,7 +244,7 @@ Public Class ExpAluno
     ''' </summary>
     Private Function GetCodigoPostal(idCP As Integer) As Tuple(Of String, String)
 
-        Dim result = SQL.Q(BdItem.DBMISI, $"select {T_Codigos_Postai.Columns.Codigo}, {T_Codigos_Postai.Columns.CP3} from {InovarDal.DALMISI.Tables.T_Codigos_Postai} where {T_Codigos_Postai.Columns.Id} = @idCP", SQL.Parameter("idCP", idCP))
+        Dim result = SQL.Q(BdItem.MISI, $"select {T_Codigos_Postai.Columns.Codigo}, {T_Codigos_Postai.Columns.CP3} from {InovarDal.DALMISI.Tables.T_Codigos_Postai} where {T_Codigos_Postai.Columns.Id} = @idCP", SQL.Parameter("idCP", idCP))
 
         If result.Rows.Count = 0 Then
             Return New Tuple(Of String, String)("0000", "000")
@@ -259,7 +259,7 @@ Public Class ExpAluno
     ''' </summary>
     Private Function GetNacionalidade(id As Integer) As String
 
-        Dim result = SQL.Q(BdItem.DBMISI, $"select {Nacionalidade_Misi.Columns.Sigla} from {InovarDal.DALMISI.Tables.Nacionalidade_Misi} where {Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI} = @id",
+        Dim result = SQL.Q(BdItem.MISI, $"select {Nacionalidade_Misi.Columns.Sigla} from {InovarDal.DALMISI.Tables.Nacionalidade_Misi} where {Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI} = @id",
                            SQL.Parameter("id", id))
 
         If result.Rows.Count = 0 Then
@@ -311,18 +311,18 @@ Public Class ExpAluno
             "join C_MatrizCurricular on oc.fk_matrizcurricular = PK_MatrizCurricular " &
             "join C_Curso c on FK_Curso = PK_Curso " &
             "join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
-            "join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.D_EscolasAgrupamento e on t.fk_escola= PK_EscolaAgrupamento " &
-            "join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+            "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.fk_escola= PK_EscolaAgrupamento " &
+            "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
             "join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma " &
-            "left join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao " &
+            "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao " &
             "left join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular " &
             "left join C_TipoDisciplinaSecundario cTipo on cTipo.Pk_TipoDisciplina = cTipoSec.Fk_TipoDisciplina " &
-            "left join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.M_ParametroMega PLNM on lm.Pk_LinhaMatricula = PLNM.IdLinhaMatricula and App = 2 " &
+            "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.M_ParametroMega PLNM on lm.Pk_LinhaMatricula = PLNM.IdLinhaMatricula and App = 2 " &
             "where AnoLectivo = @AnoLetivo " &
             "and dtmisi.ExportarParaMISI = 1 " &
             "and m.ExportaAlunoMISI = 1"
 
-        Dim dt As DataTable = SQL.Q(BdItem.DBMivilio, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+        Dim dt As DataTable = SQL.Q(BdItem.Regular, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
         Dim lista As List(Of NomeAnoEscolar) = New NomeAnoEscolarCollection().Load().ToList()
 
         If dt.Rows.Count > 0 Then
@@ -337,12 +337,12 @@ Public Class ExpAluno
 
             Dim listaTurmas As List(Of Integer) = dt.Distinct("PK_Turma")
 
-            Dim listaParamMISIDisciplinaTurma As List(Of DTODisciplinaTurmaMISIAluno_Simple) = New MISIService().GetParametroDisciplinaTurmaMISIAluno(listaTurmas, AppItem.MIVILIO)
+            Dim listaParamMISIDisciplinaTurma As List(Of DTODisciplinaTurmaMISIAluno_Simple) = New MISIService().GetParametroDisciplinaTurmaMISIAluno(listaTurmas, AppItem.Regular)
 
             'Precisamos também de validar se o aluno tem o TOTAL de nota a anual de lancada em todas as disciplinas que exportaram nota.... 
 
-            Dim dicionarioDisciplinaIdAval = SQL.Q(BdItem.DBMivilio, $"select FK_LinhaMatricula, max(FK_Avaliacao) AS FK_Avaliacao from M_LinhaMatriculaNotasSecundario join M_LinhaMatriculaNotas on Fk_LinhaMatriculaNotas = PK_LinhaMatriculaNota join m_linhamatricula on fk_linhamatricula = pk_linhamatricula where fk_matricula  in ({String.Join(", ", ListaMatriculas)}) group by FK_LinhaMatricula", SQL.EmptyParam).ToDictionary(Of Integer, Integer)("FK_LinhaMatricula", "FK_Avaliacao")
-            Dim dataFimAnoLec As Date = SQL.Q(BdItem.DBMega, "select max(p3datafim) from d_anoLectivo where fk_escola = 1 and Ano = @AnoLetivo", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).FirstCell(Of Date)(New Date(1900, 1, 1))
+            Dim dicionarioDisciplinaIdAval = SQL.Q(BdItem.Regular, $"select FK_LinhaMatricula, max(FK_Avaliacao) AS FK_Avaliacao from M_LinhaMatriculaNotasSecundario join M_LinhaMatriculaNotas on Fk_LinhaMatriculaNotas = PK_LinhaMatriculaNota join m_linhamatricula on fk_linhamatricula = pk_linhamatricula where fk_matricula  in ({String.Join(", ", ListaMatriculas)}) group by FK_LinhaMatricula", SQL.EmptyParam).ToDictionary(Of Integer, Integer)("FK_LinhaMatricula", "FK_Avaliacao")
+            Dim dataFimAnoLec As Date = SQL.Q(BdItem.Ident, "select max(p3datafim) from d_anoLectivo where fk_escola = 1 and Ano = @AnoLetivo", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).FirstCell(Of Date)(New Date(1900, 1, 1))
 
             For Each row As DataRow In dt.Rows
                 Dim reg As New registo()
@@ -558,11 +558,11 @@ Public Class ExpAluno
 
             'Precisamos da escola para corrigir as turmas que estão criadas sem escola no MIVILIO pois na exportação são usadas as escolas do MIVILIO
             'Vamos utilizar o agrupamento em si, não o da matricula. Futuramente poderá ser necessário rever...
-            Dim pkAgrupamentoEscola As Integer = SQL.Q(BdItem.DBProfissional, $"select top(1) Cod_Escola from D_Escola join {SQL.GetBdName(BdItem.DBMISI)}.dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam).FirstCell(Of Integer)(0)
+            Dim pkAgrupamentoEscola As Integer = SQL.Q(BdItem.Profissional, $"select top(1) Cod_Escola from D_Escola join {SQL.GetBdName(BdItem.MISI)}.dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam).FirstCell(Of Integer)(0)
 
 
             'Necessario descobrir a situacao Global do aluno para conseguir fazer o mesmo exportando apenas as coisas que podemos ENVIAR
-            Dim situacaoGlobalAlunoPorMatricula As Dictionary(Of Integer, Integer) = SQL.Q(BdItem.DBProfissional, $"select pk_matricula, min(fk_situacaomatricula) SituacaoGlobal from m_matricula join m_linhamatricula on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma on FK_Turma = PK_Turma where anolectivo = @AnoLetivo and ExportarMISI = 1 and ExportarTurmaParaMISI = 1 group by pk_matricula", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToDictionary(Of Integer, Integer)("pk_matricula", "SituacaoGlobal")
+            Dim situacaoGlobalAlunoPorMatricula As Dictionary(Of Integer, Integer) = SQL.Q(BdItem.Profissional, $"select pk_matricula, min(fk_situacaomatricula) SituacaoGlobal from m_matricula join m_linhamatricula on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma on FK_Turma = PK_Turma where anolectivo = @AnoLetivo and ExportarMISI = 1 and ExportarTurmaParaMISI = 1 group by pk_matricula", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToDictionary(Of Integer, Integer)("pk_matricula", "SituacaoGlobal")
 
 
             query = "select e.CodigoEscolaMISI, c.PK_Curso, t.PK_Turma, t.FK_Ano, t.Designacao, d.PK_Disciplina, c.FK_NivelEnsino, " &
@@ -579,15 +579,15 @@ Public Class ExpAluno
                 "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular " &
                 " join C_Curso c on FK_Curso = PK_Curso " &
                 "join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
-                " left join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento= PK_EscolaAgrupamento " &
-                " join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                " left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento= PK_EscolaAgrupamento " &
+                " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao " &
-                "left join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.M_ParametroMega PLNM on lm.Pk_LinhaMatricula = PLNM.IdLinhaMatricula and App = 1 " &
+                "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.M_ParametroMega PLNM on lm.Pk_LinhaMatricula = PLNM.IdLinhaMatricula and App = 1 " &
                 "where AnoLectivo = @AnoLetivo " &
                 "and m.ExportarMISI = 1 " &
                 "and t.ExportarTurmaParaMISI = 1"
 
-            Dim dtProf As DataTable = SQL.Q(BdItem.DBProfissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+            Dim dtProf As DataTable = SQL.Q(BdItem.Profissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
             If dtProf.Rows.Count > 0 Then
 
                 Dim listaTurmas As List(Of Integer) = dtProf.Distinct("PK_Turma")
@@ -749,7 +749,7 @@ Public Class ExpAluno
                 " join C_MatrizCurricular on oc.fk_matrizcurricular = PK_MatrizCurricular " &
                 " join C_Curso c on FK_Curso = PK_Curso " &
                 " join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
-                " join " & SQL.GetBdName(BdItem.DBMega) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao " &
                 "where AnoLectivo = @AnoLetivo " &
                 "and m.ExportarAlunoMISI = 1 " &
@@ -757,12 +757,12 @@ Public Class ExpAluno
 
             ' Every recurrent row is assigned this one school code, which is 0 when D_Escola is
             ' empty.
-            Dim codEscola = SQL.Q(BdItem.DBExportação, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(Of Int32)(0)
+            Dim codEscola = SQL.Q(BdItem.Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(Of Int32)(0)
             Dim codEscolaDefault As String = codEscola.ToString()
 
             Dim agrupamento = New SharedFunctions().GetDicionarioDeAgrupacoesRecorrente()
 
-            For Each reg_Recor As DataRow In SQL.Q(BdItem.DBExportação, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each reg_Recor As DataRow In SQL.Q(BdItem.Recorrente, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim reg As New registo()
                 Dim situcao As Integer = reg_Recor.Try("FK_SituacaoMatricula", 0)
                 ' Statuses 1, 6 and 7 are all exported as "MA" with the enrolment date. Transfers

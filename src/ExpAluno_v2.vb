@@ -236,7 +236,7 @@ Public Class ExpAluno_v2
         Dim result As New Dictionary(Of Integer, AlunoLite)
 
         For Each l In InovarDal.Utils.UtilService.GetSplittedList(idsAlunos, 2000)
-            PreencherAlunosLite(SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS, "select PK_IdentAluno, NOME, SEXO, ID_Nacionalidade, ID_Codigo_Postal, NumeroProcesso, ID_TipoDocIdent, OutroDocIdent, NASCIMENTO, NFiscal, ID_IGEFE, ID_NaturalidadePais, N_BENEF, SubsidioNumero, ValidadeDocIdent, TELEFONE1, EMAIL, Telemovel, RESIDENCIA, AnonimizarIgefe from I_IdentAluno where PK_IdentAluno in (" & String.Join(", ", l) & ")"), result)
+            PreencherAlunosLite(SQL.Q(BdItem.Ident, "select PK_IdentAluno, NOME, SEXO, ID_Nacionalidade, ID_Codigo_Postal, NumeroProcesso, ID_TipoDocIdent, OutroDocIdent, NASCIMENTO, NFiscal, ID_IGEFE, ID_NaturalidadePais, N_BENEF, SubsidioNumero, ValidadeDocIdent, TELEFONE1, EMAIL, Telemovel, RESIDENCIA, AnonimizarIgefe from I_IdentAluno where PK_IdentAluno in (" & String.Join(", ", l) & ")"), result)
         Next
 
         For Each id In idsAlunos.Where(Function(x) Not result.ContainsKey(x))
@@ -274,17 +274,17 @@ Public Class ExpAluno_v2
         Dim result As New List(Of registo)
 
         Dim HashParametroMega = New Dictionary(Of Tuple(Of Integer, Integer), String)
-        For Each r As DataRow In SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS, "select IdLinhaMatricula, App, Parametro from M_ParametroMega").Rows
+        For Each r As DataRow In SQL.Q(BdItem.Ident, "select IdLinhaMatricula, App, Parametro from M_ParametroMega").Rows
             HashParametroMega(Tuple.Create(Data.DataRows.Try(r, "IdLinhaMatricula", 0), Data.DataRows.Try(r, "App", 0))) = Data.DataRows.Try(r, "Parametro")
         Next
 
         Dim HashTipoDisciplinaSecundario = New Dictionary(Of Integer, Integer)
-        For Each r As DataRow In SQL.Q(BdItem.GESTAO_GERAL, "select Fk_MatrizCurricular, Fk_TipoDisciplina from C_CorrespondenciaTipoDisciplinasSecundario").Rows
+        For Each r As DataRow In SQL.Q(BdItem.Regular, "select Fk_MatrizCurricular, Fk_TipoDisciplina from C_CorrespondenciaTipoDisciplinasSecundario").Rows
             HashTipoDisciplinaSecundario(Data.DataRows.Try(r, "Fk_MatrizCurricular", 0)) = Data.DataRows.Try(r, "Fk_TipoDisciplina", 0)
         Next
 
         Dim HashPkTipoDisciplinaSecundario = New Dictionary(Of Integer, String)
-        For Each r As DataRow In SQL.Q(BdItem.GESTAO_GERAL, "select Pk_TipoDisciplina, Designacao from C_TipoDisciplinaSecundario").Rows
+        For Each r As DataRow In SQL.Q(BdItem.Regular, "select Pk_TipoDisciplina, Designacao from C_TipoDisciplinaSecundario").Rows
             HashPkTipoDisciplinaSecundario(Data.DataRows.Try(r, "Pk_TipoDisciplina", 0)) = Data.DataRows.Try(r, "Designacao")
         Next
 
@@ -311,7 +311,7 @@ Public Class ExpAluno_v2
         "isnull(dtmisi.fk_nivel, 0) = 0) " &
         "where AnoLectivo = @AnoLetivo and dtmisi.ExportarParaMISI = 1 and m.ExportaAlunoMISI = 1"
 
-        Dim dt = SQL.Q(BdItem.GESTAO_GERAL, sqlAluno, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+        Dim dt = SQL.Q(BdItem.Regular, sqlAluno, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
 
         If dt.Rows.Count > 0 Then
             Dim listaMatriculas = Data.DataTables.Distinct(dt, "pk_matricula")
@@ -326,16 +326,16 @@ Public Class ExpAluno_v2
             Dim HashParametroDisciplinaTurma = HashDtoParametroAlunos((New InovarServices.GLOBAL_.MISIService).GetParametroDisciplinaTurmaMISIAluno(listaTurmas, AppItem.Regular))
 
             Dim HashNotaMaxPorLinhaMatricula As Dictionary(Of Integer, Integer) =
-                Data.DataTables.ToDictionary(Of Integer, Integer)(SQL.Q(BdItem.GESTAO_GERAL, "select FK_LinhaMatricula, max(FK_Avaliacao) AS FK_Avaliacao from " &
+                Data.DataTables.ToDictionary(Of Integer, Integer)(SQL.Q(BdItem.Regular, "select FK_LinhaMatricula, max(FK_Avaliacao) AS FK_Avaliacao from " &
                       "M_LinhaMatriculaNotasSecundario join M_LinhaMatriculaNotas on Fk_LinhaMatriculaNotas = " &
                       "PK_LinhaMatriculaNota join m_linhamatricula on fk_linhamatricula = pk_linhamatricula " &
                       "where fk_matricula  in (" & String.Join(", ", listaMatriculas) &
                       ") group by FK_LinhaMatricula", SQL.EmptyParam), "FK_LinhaMatricula", "FK_Avaliacao")
 
-            Dim fim3periodo As DateTime = Data.DataTables.FirstCell(Of DateTime)(SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS, "select max(p3datafim) from d_anoLectivo where fk_escola = 1 and Ano = @AnoLetivo", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), #1/1/1900#)
+            Dim fim3periodo As DateTime = Data.DataTables.FirstCell(Of DateTime)(SQL.Q(BdItem.Ident, "select max(p3datafim) from d_anoLectivo where fk_escola = 1 and Ano = @AnoLetivo", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), #1/1/1900#)
 
             Dim HashNotaLinha As New Dictionary(Of Integer, NotaLinha)
-            Dim dtnotaslinha = SQL.Q(BdItem.GESTAO_GERAL, "select lm.PK_LinhaMatricula, Nota1P, Nota2P, Nota3P, NotaCF, Nota_CFD from M_Matricula m join M_LinhaMatricula lm on PK_Matricula = FK_Matricula" &
+            Dim dtnotaslinha = SQL.Q(BdItem.Regular, "select lm.PK_LinhaMatricula, Nota1P, Nota2P, Nota3P, NotaCF, Nota_CFD from M_Matricula m join M_LinhaMatricula lm on PK_Matricula = FK_Matricula" &
                                 " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular" &
                                 " join M_Turma t on oc.FK_Turma = PK_Turma join M_LinhaMatriculaNotas on lm.PK_LinhaMatricula = FK_LinhaMatricula left join M_LinhaMatriculaNotasSecundario on PK_LinhaMatriculaNota = Fk_LinhaMatriculaNotas" &
                                 " where AnoLectivo = @AnoLetivo", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
@@ -353,7 +353,7 @@ Public Class ExpAluno_v2
                 End If
             Next
 
-            Dim dtNotas = (From r As DataRow In SQL.Q(BdItem.GESTAO_GERAL,
+            Dim dtNotas = (From r As DataRow In SQL.Q(BdItem.Regular,
                                                       "select Disciplina, Aluno, Turma, Momento, Valor from Avaliacao join AvaliacaoNotas n on NotaId = n.Id " &
                              " where Actividade = 'Avaliacao' and AnoLectivo = " & SharedVars.AnoLetivo & " And AplicacaoOrigem = 2").Rows()
                            Select New NotaSemestre() With {
@@ -368,7 +368,7 @@ Public Class ExpAluno_v2
             Dim listaModulosVocacionaisMatriz As New List(Of DALENSINOBASICO.MatrizModuloVocacional)
             Dim dtNotasCEF As ILookup(Of String, NotaCEF) = Nothing
             If lLinhaMatricula.Any() Then
-                Dim dtModulosLinha As DataTable = SQL.Q(BdItem.GESTAO_GERAL, "select lm.PK_LinhaMatricula FK_LinhaMatricula, lmv.FK_MatrizModuloVocacional from M_Matricula m join M_LinhaMatricula lm on m.PK_Matricula = lm.FK_Matricula" &
+                Dim dtModulosLinha As DataTable = SQL.Q(BdItem.Regular, "select lm.PK_LinhaMatricula FK_LinhaMatricula, lmv.FK_MatrizModuloVocacional from M_Matricula m join M_LinhaMatricula lm on m.PK_Matricula = lm.FK_Matricula" &
                             " join M_OfertaTurno on lm.FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular" &
                             " join M_Turma t on oc.FK_Turma = PK_Turma join V_LinhaMatriculaModuloVocacional lmv on lm.PK_LinhaMatricula = lmv.FK_LinhaMatricula" &
                             " where AnoLectivo = @AnoLetivo", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
@@ -389,7 +389,7 @@ Public Class ExpAluno_v2
                         Dim lCurricularIds = String.Join(", ", listaModulosVocacionaisMatriz.Select(Function(x) String.Format("'{0}'", x.Fk_MatrizCurricular)).ToList())
                         Dim lModuloIds = String.Join(", ", listaModulosVocacionaisMatriz.Select(Function(x) String.Format("'{0}'", x.Pk_MatrizModuloVocacional)).ToList())
 
-                        Dim dtAvaliacoesModulos = (From r As DataRow In SQL.Q(BdItem.GESTAO_GERAL,
+                        Dim dtAvaliacoesModulos = (From r As DataRow In SQL.Q(BdItem.Regular,
                                    "select Disciplina, Modulo, Aluno, Turma, Data, Valor
 from Avaliacao
 join AvaliacaoNotas n on NotaId = n.Id
@@ -731,9 +731,9 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
 
         If SharedVars.temProfissional Then
             Dim HashAgrupProf = (New SharedFunctions).GetDicionarioDeAgrupacoesProfissional
-            Dim IdEscolaCodigoMISI As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS_PROFISSIONAL, "select top(1) Cod_Escola from D_Escola " & "join " & SQL.GetBdName(BdItem.GESTAO_GERAL_ALUNOS_DADOS_MESTRE) & ".dbo.Escolas_MISI " & "on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
+            Dim IdEscolaCodigoMISI As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional, "select top(1) Cod_Escola from D_Escola " & "join " & SQL.GetBdName(BdItem.MISI) & ".dbo.Escolas_MISI " & "on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
 
-            Dim HashSituacao = Data.DataTables.ToDictionary(Of Integer, Integer)(SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS_PROFISSIONAL, "select pk_matricula, min(fk_situacaomatricula) SituacaoGlobal from m_matricula join m_linhamatricula on PK_Matricula = FK_Matricula " & "join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular " & "join M_Turma on FK_Turma = PK_Turma where anolectivo = @AnoLetivo and ExportarMISI = 1 and ExportarTurmaParaMISI = 1 group by pk_matricula", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), "pk_matricula", "SituacaoGlobal")
+            Dim HashSituacao = Data.DataTables.ToDictionary(Of Integer, Integer)(SQL.Q(BdItem.Profissional, "select pk_matricula, min(fk_situacaomatricula) SituacaoGlobal from m_matricula join m_linhamatricula on PK_Matricula = FK_Matricula " & "join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular on FK_OfertaCurricular = PK_OfertaCurricular " & "join M_Turma on FK_Turma = PK_Turma where anolectivo = @AnoLetivo and ExportarMISI = 1 and ExportarTurmaParaMISI = 1 group by pk_matricula", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), "pk_matricula", "SituacaoGlobal")
 
             If HashSituacao.Any Then
                 Dim ids = HashSituacao.Keys
@@ -762,7 +762,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                     InovarProfissionalDAL.DAL.DistribuicaoModulo.CargaHorariaColumn.QualifiedName & " > 0  AND IsNull(" &
                     InovarProfissionalDAL.DAL.LinhaMatriculaModulo.Fk_SituacaoModuloColumn.QualifiedName & ",1) = 1  AND DataNota is not null "
 
-                Dim HashDtoAvaliacao = (From r As DataRow In SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS_PROFISSIONAL, sqlAvaliacoes).Rows()
+                Dim HashDtoAvaliacao = (From r As DataRow In SQL.Q(BdItem.Profissional, sqlAvaliacoes).Rows()
                                         Select New AvaliacaoProfissional() With {
                                             .PK_Matricula = Data.DataRows.Try(r, "PK_Matricula", 0),
                                             .PK_Disciplina = Data.DataRows.Try(r, "PK_Disciplina", 0),
@@ -784,11 +784,11 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                     " join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular " &
                     " join C_Curso c on FK_Curso = PK_Curso" &
                     " join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
-                    " join " & SQL.GetBdName(BdItem.GESTAO_GERAL) & ".dbo.D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular" &
+                    " join " & SQL.GetBdName(BdItem.Regular) & ".dbo.D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular" &
                     " and t.PK_Turma = dtmisi.FK_Turma and dtmisi.AppItem = 1" &
                     " where AnoLectivo = @AnoLetivo and m.ExportarMISI = 1 and t.ExportarTurmaParaMISI = 1"
 
-                Dim dtAluno = SQL.Q(BdItem.GESTAO_ESCOLAR_ALUNOS_PROFISSIONAL, sqlAluno, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+                Dim dtAluno = SQL.Q(BdItem.Profissional, sqlAluno, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
 
                 If dtAluno.Rows.Count > 0 Then
 

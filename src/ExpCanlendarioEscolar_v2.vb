@@ -184,7 +184,7 @@ join M_OfertaCurricular oc on t.PK_Turma = oc.FK_Turma
 Join C_MatrizCurricular on oc.fk_matrizcurricular = PK_MatrizCurricular 
 join C_Curso c on FK_Curso = PK_Curso 
 join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma and dtmisi.AppItem = 2 and (dtmisi.fk_nivel = t.FK_Ano or isnull(dtmisi.fk_nivel, 0) = 0) 
-where AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1", SQL.GetBdName(BdItem.Geral)),
+where AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1", SQL.GetBdName(BdItem.Ident)),
     SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)))
 
         ' Flags are set after loading to record which database each row came from. Later steps use
@@ -201,7 +201,7 @@ join M_OfertaCurricular oc on t.PK_Turma = oc.FK_Turma
 Join C_DistribuicaoCurricular d on oc.FK_DistribuicaoCurricular = d.PK_DistribuicaoCurricular 
 Join C_MatrizCurricular on d.fk_matrizcurricular = PK_MatrizCurricular 
 join {1}.dbo.D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma and dtmisi.AppItem = 1
-where AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1", SQL.GetBdName(BdItem.Geral), SQL.GetBdName(BdItem.Regular)),
+where AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1", SQL.GetBdName(BdItem.Ident), SQL.GetBdName(BdItem.Regular)),
     SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)))
             resProf.ForEach(Sub(x) x.profissional = True)
             res.AddRange(resProf)

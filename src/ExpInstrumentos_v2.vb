@@ -71,7 +71,7 @@ Public Class ExpInstrumentos_v2
 
         ' Year designations are only needed for InovarMais classes. Professional years use the
         ' fixed mapping below.
-        Dim DictNomeAnoEscolar = InovarServices.EnsinoBasico.UtilService.HashNomeAnoEscolar(registos.Where(Function(x) x.AplicacaoOrigem = AppItem.InovarMais).Select(Function(x) x.FK_Ano).Distinct.ToList)
+        Dim DictNomeAnoEscolar = InovarServices.EnsinoBasico.UtilService.HashNomeAnoEscolar(registos.Where(Function(x) x.AplicacaoOrigem = AppItem.Regular).Select(Function(x) x.FK_Ano).Distinct.ToList)
         Dim listaTurmaApp = registos.Select(Function(x) Tuple.Create(x.PK_Turma, CType(x.AplicacaoOrigem, AppItem))).Distinct.ToList
 
         Dim TurmaLookup As New LookupCodigoTurmaME_v2(listaTurmaApp)
@@ -90,7 +90,7 @@ Public Class ExpInstrumentos_v2
                 Dim turmaEI = ""
                 Dim turmaME = TurmaLookup.GetCodigoTurmaME(gy.Key.PK_Turma, gy.Key.AplicacaoOrigem)
 
-                If gy.Key.AplicacaoOrigem = AppItem.InovarMais Then
+                If gy.Key.AplicacaoOrigem = AppItem.Regular Then
                     Dim atupla = Agr_regular(gy.Key.PK_Turma)
                     Dim anoL = ""
                     Dim notAno As NomeAnoEscolar = Nothing
@@ -195,10 +195,10 @@ Public Class ExpInstrumentos_v2
 
 
     Private Function GetDataSource() As List(Of registoBruto)
-        Dim DBName = SQL.GetBdName(BdItem.BD_IDT)
+        Dim DBName = SQL.GetBdName(BdItem.Ident)
         ' This query brings instruments by IdInstrumento only, with origin fixed at 2. The
         ' description is filled in later from the instrument table.
-        Dim rv As List(Of registoBruto) = SQL.Q(BdItem.BD_MISI, $"select distinct t.fk_escola FK_Escola, PK_Turma, FK_Ano, dtmisi.Igefe, c.IdProfessor FK_Professor, Data, c.IdInstrumento, 2 AplicacaoOrigem
+        Dim rv As List(Of registoBruto) = SQL.Q(BdItem.Regular, $"select distinct t.fk_escola FK_Escola, PK_Turma, FK_Ano, dtmisi.Igefe, c.IdProfessor FK_Professor, Data, c.IdInstrumento, 2 AplicacaoOrigem
 from M_Turma t
 join M_OfertaCurricular oc on PK_Turma = oc.FK_Turma
 join C_MatrizCurricular mc on oc.FK_MatrizCurricular = mc.PK_MatrizCurricular
@@ -221,7 +221,7 @@ where T.AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1",
 
 
         ' The other sources fill Instrumento directly and leave IdInstrumento empty.
-        rv.AddRange(SQL.Q(BdItem.BD_MISI, "select distinct t.fk_escola FK_Escola, PK_Turma, t.FK_Ano, dtmisi.Igefe, c.FK_Professor, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
+        rv.AddRange(SQL.Q(BdItem.Regular, "select distinct t.fk_escola FK_Escola, PK_Turma, t.FK_Ano, dtmisi.Igefe, c.FK_Professor, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
 from M_Turma t
 join M_OfertaCurricular oc on PK_Turma = oc.FK_Turma
 join C_MatrizCurricular mc on oc.FK_MatrizCurricular = mc.PK_MatrizCurricular
@@ -243,22 +243,22 @@ join p_professorteste c on
 where T.AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1",
                         SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToTypedList(Of registoBruto))
 
-        ' Professional classes come from BD_DOC with origin 1. The school comes from
-        ' FK_EscolaAgrupamento.
+        ' Professional classes come from the professional database with origin 1. The school
+        ' comes from FK_EscolaAgrupamento.
         If SharedVars.temProfissional Then
-            rv.AddRange(SQL.Q(BdItem.BD_DOC,
+            rv.AddRange(SQL.Q(BdItem.Profissional,
                               $"select distinct t.FK_EscolaAgrupamento FK_Escola, PK_Turma, t.FK_Ano, dtmisi.Igefe, c.FK_Professor, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
 from M_Turma t
 join M_OfertaCurricular oc on PK_Turma = oc.FK_Turma
 join C_DistribuicaoCurricular dc on oc.FK_DistribuicaoCurricular = dc.PK_DistribuicaoCurricular
 join C_MatrizCurricular mc on dc.FK_MatrizCurricular = mc.PK_MatrizCurricular
 
-join {SQL.GetBdName(BdItem.BD_MISI)}.dbo.D_DisciplinaTurmaMISI dtmisi on
+join {SQL.GetBdName(BdItem.Regular)}.dbo.D_DisciplinaTurmaMISI dtmisi on
 	PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and
 	PK_Turma = dtmisi.FK_Turma and
 	dtmisi.AppItem = 1
 
-join {SQL.GetBdName(BdItem.BD_MISI)}.dbo.p_professorteste c on
+join {SQL.GetBdName(BdItem.Regular)}.dbo.p_professorteste c on
 	PK_Turma = c.FK_Turma and
 	mc.FK_Disciplina = c.FK_Disciplina and
 	isnull(mc.FK_GrupoOpcaoDisciplinar, 0) = isnull(c.FK_GrupoOpcaoDisciplinar, 0) and

@@ -159,11 +159,11 @@ Public Class ExpInstrumentos_v2_Old
     ''' repeated across queries stays duplicated.
     ''' </summary>
     Private Function GetDataSource() As List(Of registo)
-        Dim result = SQL.Q(BdItem.Inovar, $"select distinct CodigoEscolaMISI, PK_Turma, FK_Ano, dtmisi.Igefe, p.NumeroContribuinte, Data, i.Instrumento, 2 AplicacaoOrigem
+        Dim result = SQL.Q(BdItem.Regular, $"select distinct CodigoEscolaMISI, PK_Turma, FK_Ano, dtmisi.Igefe, p.NumeroContribuinte, Data, i.Instrumento, 2 AplicacaoOrigem
 from M_Turma t
 join M_OfertaCurricular oc on PK_Turma = oc.FK_Turma
 join C_MatrizCurricular mc on oc.FK_MatrizCurricular = mc.PK_MatrizCurricular
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_EscolasAgrupamento e On t.fk_escola= PK_EscolaAgrupamento 
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_EscolasAgrupamento e On t.fk_escola= PK_EscolaAgrupamento 
 
 Left Join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular 
 
@@ -172,23 +172,23 @@ join D_DisciplinaTurmaMISI dtmisi on
 	PK_Turma = dtmisi.FK_Turma and 
 	dtmisi.AppItem = 2 and (dtmisi.fk_nivel = t.FK_Ano or isnull(dtmisi.fk_nivel, 0) = 0)
 
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_CriteriosAvalV2Avaliacao c on 
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_CriteriosAvalV2Avaliacao c on 
 	PK_Turma = c.IdTurma and 
 	FK_Disciplina = IdDisciplina and 
 	FK_GrupoOpcaoDisciplinar = IdGrupo and 
 	isnull(cTipoSec.Fk_TipoDisciplina, 0) = isnull(IdTipo, 0)
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_CriteriosAvalV2Instrumentos i on c.IdInstrumento = i.Id
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_Professor p on c.IdProfessor = PK_Professor
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_CriteriosAvalV2Instrumentos i on c.IdInstrumento = i.Id
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_Professor p on c.IdProfessor = PK_Professor
 
 where T.AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToTypedList(Of registo)()
 
         ' The description is aliased to Instrumento so it fills the registo property of that name.
         ' Only rows with origin 2 are read, matching the regular branch in Generate.
-        result.AddRange(SQL.Q(BdItem.Inovar, $"select distinct CodigoEscolaMISI, PK_Turma, t.FK_Ano, dtmisi.Igefe, p.NumeroContribuinte, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
+        result.AddRange(SQL.Q(BdItem.Regular, $"select distinct CodigoEscolaMISI, PK_Turma, t.FK_Ano, dtmisi.Igefe, p.NumeroContribuinte, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
 from M_Turma t
 join M_OfertaCurricular oc on PK_Turma = oc.FK_Turma
 join C_MatrizCurricular mc on oc.FK_MatrizCurricular = mc.PK_MatrizCurricular
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_EscolasAgrupamento e On t.fk_escola= PK_EscolaAgrupamento 
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_EscolasAgrupamento e On t.fk_escola= PK_EscolaAgrupamento 
 
 Left Join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular 
 
@@ -204,32 +204,32 @@ join p_professorteste c on
 	c.AplicacaoOrigem = 2 and
 	isnull(cTipoSec.Fk_TipoDisciplina, 0) = isnull(c.FK_TipoDisciplina, 0)
 
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_Professor p on c.FK_Professor = PK_Professor
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_Professor p on c.FK_Professor = PK_Professor
 
 where T.AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToTypedList(Of registo)())
 
         ' Vocational rows carry origin 1, which sends them through the vocational branch of
         ' Generate.
         If SharedVars.temProfissional Then
-            result.AddRange(SQL.Q(BdItem.InovarProfissional, $"select distinct CodigoEscolaMISI, PK_Turma, t.FK_Ano, dtmisi.Igefe, p.NumeroContribuinte, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
+            result.AddRange(SQL.Q(BdItem.Profissional, $"select distinct CodigoEscolaMISI, PK_Turma, t.FK_Ano, dtmisi.Igefe, p.NumeroContribuinte, Data, c.DescricaoInstrumento Instrumento, c.AplicacaoOrigem
 from M_Turma t
 join M_OfertaCurricular oc on PK_Turma = oc.FK_Turma
 join C_DistribuicaoCurricular dc on oc.FK_DistribuicaoCurricular = dc.PK_DistribuicaoCurricular
 join C_MatrizCurricular mc on dc.FK_MatrizCurricular = mc.PK_MatrizCurricular
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_EscolasAgrupamento e On t.FK_EscolaAgrupamento = PK_EscolaAgrupamento 
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_EscolasAgrupamento e On t.FK_EscolaAgrupamento = PK_EscolaAgrupamento 
 
-join {SQL.GetBdName(BdItem.Inovar)}.dbo.D_DisciplinaTurmaMISI dtmisi on 
+join {SQL.GetBdName(BdItem.Regular)}.dbo.D_DisciplinaTurmaMISI dtmisi on 
 	PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and 
 	PK_Turma = dtmisi.FK_Turma and 
 	dtmisi.AppItem = 1 
 
-join {SQL.GetBdName(BdItem.Inovar)}.dbo.p_professorteste c on 
+join {SQL.GetBdName(BdItem.Regular)}.dbo.p_professorteste c on 
 	PK_Turma = c.FK_Turma and 
 	mc.FK_Disciplina = c.FK_Disciplina and 
 	isnull(mc.FK_GrupoOpcaoDisciplinar, 0) = isnull(c.FK_GrupoOpcaoDisciplinar, 0) and 
 	c.AplicacaoOrigem = 1
 
-join {SQL.GetBdName(BdItem.Ciclos)}.dbo.D_Professor p on c.FK_Professor = PK_Professor
+join {SQL.GetBdName(BdItem.Ident)}.dbo.D_Professor p on c.FK_Professor = PK_Professor
 
 where T.AnoLectivo = @AnoLetivo And dtmisi.ExportarParaMISI = 1 ", SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToTypedList(Of registo)())
         End If

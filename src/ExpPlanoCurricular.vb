@@ -107,14 +107,14 @@ Public Class ExpPlanoCurricular
                 & "join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular " _
                 & "join C_Disciplina d on FK_Disciplina = PK_Disciplina " _
                 & "join C_Curso c on FK_Curso = PK_Curso " _
-                & "join " & SQL.GetBdName(BdItem.GesCl) & ".dbo.D_EscolasAgrupamento e on t.FK_Escola = PK_EscolaAgrupamento " _
+                & "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.FK_Escola = PK_EscolaAgrupamento " _
                 & "join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma " _
                 & "left join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular " _
                 & "left join C_TipoDisciplinaSecundario cTipo on cTipo.Pk_TipoDisciplina = cTipoSec.Fk_TipoDisciplina " _
                 & "where AnoLectivo = @AnoLetivo and dtmisi.ExportarParaMISI = 1 " _
                 & "order by CodigoEscolaMISI, FK_Ano, PK_Curso"
 
-        For Each row As DataRow In SQL.Q(BdItem.Alunos, cmd, SQL.Parameter("AnoLetivo", AnoLetivo)).Rows
+        For Each row As DataRow In SQL.Q(BdItem.Regular, cmd, SQL.Parameter("AnoLetivo", AnoLetivo)).Rows
             Dim rg As New registo
             rg.CodigoEscolaMISI = CStr(DataRows.Try(row, "CodigoEscolaMISI"))
             ' The source prefix keeps course keys from the three databases apart, so equal numeric
@@ -155,7 +155,7 @@ Public Class ExpPlanoCurricular
                     & "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular " _
                     & "join C_Curso c on FK_Curso = PK_Curso " _
                     & "join C_Disciplina d on FK_Disciplina = PK_Disciplina " _
-                    & "left join " & SQL.GetBdName(BdItem.GesCl) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento " _
+                    & "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento " _
                     & "where AnoLectivo = @AnoLetivo and t.ExportarTurmaParaMISI = 1"
 
             ' Fallback school for vocational rows is the first Cod_Escola found. 0 is passed as
@@ -203,10 +203,10 @@ Public Class ExpPlanoCurricular
 
             ' Adult-education rows carry no school column, so every one is assigned this single
             ' code. 0 is passed as the default when D_Escola is empty.
-            Dim EscolaMisi As Integer = DataTables.FirstCell(SQL.Q(BdItem.Gestao, "select CodigoEscola from D_Escola", SQL.EmptyParam), 0)
+            Dim EscolaMisi As Integer = DataTables.FirstCell(SQL.Q(BdItem.Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam), 0)
             Dim CodEscola = EscolaMisi.ToString
 
-            For Each row As DataRow In SQL.Q(BdItem.Gestao, cmd, SQL.Parameter("AnoLetivo", AnoLetivo)).Rows
+            For Each row As DataRow In SQL.Q(BdItem.Recorrente, cmd, SQL.Parameter("AnoLetivo", AnoLetivo)).Rows
                 Dim rg As New registo
                 rg.CodigoEscolaMISI = CodEscola
                 rg.PK_Curso = recorrentePrefixCurso & DataRows.Try(row, "PK_Curso", 0)

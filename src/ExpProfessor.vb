@@ -125,8 +125,8 @@ Public Class ExpProfessor
             "join M_Turma t on FK_Turma = PK_Turma " &
             "join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
             "join C_Curso c on FK_Curso = PK_Curso " &
-            "join " & SQL.GetBdName(BdItem.Comum) & ".dbo.D_Professor p on FK_Professor = PK_Professor " &
-            "join " & SQL.GetBdName(BdItem.Comum) & ".dbo.D_EscolasAgrupamento e on t.FK_Escola = PK_EscolaAgrupamento " &
+            "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_Professor p on FK_Professor = PK_Professor " &
+            "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.FK_Escola = PK_EscolaAgrupamento " &
             "join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma " &
             "left join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular " &
             "left join C_TipoDisciplinaSecundario cTipo on cTipo.Pk_TipoDisciplina = cTipoSec.Fk_TipoDisciplina " &
@@ -141,7 +141,7 @@ Public Class ExpProfessor
         ' The year names are loaded once and searched in memory for each row.
         Dim ListaAnos = df.Load().ToList()
 
-        For Each oRecord As DataRow In SQL.Q(BdItem.DALIDB, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+        For Each oRecord As DataRow In SQL.Q(BdItem.Regular, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
             Dim r = New registo()
             Dim PK_Turma = DataRows.Try(oRecord, "PK_Turma", 0)
             ' Every class returned by the query must have an entry in the grouping dictionary, or
@@ -201,17 +201,17 @@ Public Class ExpProfessor
                 "join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular " &
                 "join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
                 "join C_Curso c on FK_Curso = PK_Curso " &
-                "join " & SQL.GetBdName(BdItem.Comum) & ".dbo.D_Professor p on FK_Professor = PK_Professor " &
-                "left join " & SQL.GetBdName(BdItem.Comum) & ".dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento = PK_EscolaAgrupamento " &
+                "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_Professor p on FK_Professor = PK_Professor " &
+                "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento = PK_EscolaAgrupamento " &
                 "where AnoLectivo = @AnoLetivo and t.ExportarTurmaParaMISI = 1"
 
             ' This is the fallback school for vocational classes whose school join (a left join)
             ' finds nothing. It is the first row with no ordering, and it is 0 when the query
             ' returns no rows.
-            Dim p_def_escola = DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Principal, "select top(1) Cod_Escola from D_Escola " &
+            Dim p_def_escola = DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional, "select top(1) Cod_Escola from D_Escola " &
                                                                     "join " & SQL.GetBdName(BdItem.MISI) & ".dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
 
-            For Each oRecord As DataRow In SQL.Q(BdItem.Principal, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each oRecord As DataRow In SQL.Q(BdItem.Profissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim r = New registo()
                 Dim PK_Turma = DataRows.Try(oRecord, "PK_Turma", 0)
                 Dim mapTurma = agr.Item(PK_Turma)
@@ -271,7 +271,7 @@ Public Class ExpProfessor
                 "join C_MatrizCurricular on FK_MatrizCurricular = PK_MatrizCurricular " &
                 "join C_Disciplina d on FK_Disciplina = PK_Disciplina " &
                 "join C_Curso c on FK_Curso = PK_Curso " &
-                "join " & SQL.GetBdName(BdItem.Comum) & ".dbo.D_Professor p on FK_Professor = PK_Professor " &
+                "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_Professor p on FK_Professor = PK_Professor " &
                 "where AnoLectivo = @AnoLetivo and t.ExportarMISI = 1"
 
             ' Every adult-education row is assigned this single school code, "0" when D_Escola is

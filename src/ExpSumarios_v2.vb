@@ -78,18 +78,18 @@ Public Class ExpSumarios_v2
               " join M_Turma t on oc.FK_Turma = PK_Turma " &
               " join C_MatrizCurricular on oc.fk_matrizcurricular = PK_MatrizCurricular " &
               " join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma and dtmisi.appitem = 2 " &
-              $" join {SQL.GetBdName(BdItem.Geral)}.dbo.D_EscolasAgrupamento e on t.fk_escola = PK_EscolaAgrupamento" &
-              $" join {SQL.GetBdName(BdItem.Geral)}.dbo.D_Professor p on s.FK_Professor = PK_Professor" &
+              $" join {SQL.GetBdName(BdItem.Ident)}.dbo.D_EscolasAgrupamento e on t.fk_escola = PK_EscolaAgrupamento" &
+              $" join {SQL.GetBdName(BdItem.Ident)}.dbo.D_Professor p on s.FK_Professor = PK_Professor" &
               " left join C_CorrespondenciaTipoDisciplinasSecundario cTipoSec on cTipoSec.Fk_MatrizCurricular = PK_MatrizCurricular " &
               " left join C_TipoDisciplinaSecundario cTipo on cTipo.Pk_TipoDisciplina = cTipoSec.Fk_TipoDisciplina " &
               " join M_linhamatricula lm on PK_OfertaTurno = lm.FK_OfertaTurno" &
               " join M_Matricula m on lm.FK_Matricula = PK_Matricula" &
-              $" join {SQL.GetBdName(BdItem.Geral)}.dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
+              $" join {SQL.GetBdName(BdItem.Ident)}.dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
               " where AnoLectivo = @AnoLetivo and dtmisi.ExportarParaMISI = 1 and m.ExportaAlunoMISI = 1 and FK_SituacaoDaMatricula = 1 and FK_SituacaoMatricula = 1" &
               " and year(s.DataGravacao) = " & d.Year &
               " and month(s.DataGravacao) = " & d.Month
 
-        dadosFinais.AddRange(SQL.Q(BdItem.Mainline, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToTypedList(Of registo))
+        dadosFinais.AddRange(SQL.Q(BdItem.Regular, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).ToTypedList(Of registo))
 
         If SharedVars.temProfissional Then
             ' HoraFim is aliased to HoraTermo so both queries fill the same property. Only
@@ -117,12 +117,12 @@ Public Class ExpSumarios_v2
               " join M_Turma t on oc.FK_Turma = PK_Turma  " &
               " join C_DistribuicaoCurricular dd on FK_DistribuicaoCurricular = PK_DistribuicaoCurricular" &
               " join C_MatrizCurricular on dd.fk_matrizcurricular = PK_MatrizCurricular  " &
-              $" join {SQL.GetBdName(BdItem.Mainline)}.dbo.D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma and dtmisi.AppItem = 1" &
-              $" join {SQL.GetBdName(BdItem.Geral)}.dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento = PK_EscolaAgrupamento " &
-              $" join {SQL.GetBdName(BdItem.Geral)}.dbo.D_Professor p on s.FK_Professor = PK_Professor " &
+              $" join {SQL.GetBdName(BdItem.Regular)}.dbo.D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma and dtmisi.AppItem = 1" &
+              $" join {SQL.GetBdName(BdItem.Ident)}.dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento = PK_EscolaAgrupamento " &
+              $" join {SQL.GetBdName(BdItem.Ident)}.dbo.D_Professor p on s.FK_Professor = PK_Professor " &
               " join M_linhamatricula lm on PK_OfertaTurno = lm.FK_OfertaTurno " &
               " join M_Matricula m on lm.FK_Matricula = PK_Matricula " &
-              $" join {SQL.GetBdName(BdItem.Geral)}.dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+              $" join {SQL.GetBdName(BdItem.Ident)}.dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
               " join M_DistribuicaoModulo on FK_DistribuicaoModulo = PK_DistribuicaoModulo" &
               " join C_ModuloCurricular on FK_ModuloCurricular = PK_ModuloCurricular" &
               " where AnoLectivo = @AnoLetivo and dtmisi.ExportarParaMISI = 1 and m.ExportarMISI = 1 and  FK_SituacaoMatricula = 1" &
@@ -144,7 +144,7 @@ Public Class ExpSumarios_v2
 
 
         Dim val = String.Join(", ", listaDatas.Select(Function(x) $"'{x.ToSqlDate}'"))
-        Dim faltas = SQL.Q(BdItem.Mainline, $"select fk_linhamatricula, fk_tipofalta, datafalta, horainicio, HoraTermo, 2 App from M_MatriculaFalta  where DataFalta IN ({val})").ToTypedList(Of Falta)
+        Dim faltas = SQL.Q(BdItem.Regular, $"select fk_linhamatricula, fk_tipofalta, datafalta, horainicio, HoraTermo, 2 App from M_MatriculaFalta  where DataFalta IN ({val})").ToTypedList(Of Falta)
         If SubSistema.TemProfissional(False) Then
             ' The literal App column tags each absence with its database, matching
             ' registo.App, since enrolment line ids can repeat across databases.

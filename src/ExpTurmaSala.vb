@@ -99,7 +99,7 @@ Public Class ExpTurmaSala
         query &= " join " & Tables.Curso & " c on " & MatrizCurricular.Columns.Fk_Curso & " = " & Curso.Columns.Pk_Curso
         query &= " join " & Tables.Disciplina & " d on " & MatrizCurricular.Columns.Fk_Disciplina & " = " & Disciplina.Columns.Pk_Disciplina
         ' Schools live in another database, which is reached by name through GetBdName.
-        query &= " join " & SQL.GetBdName(CType(9, BdItem)) & ".dbo." & DALIDENT.Tables.EscolasAgrupamento & " e on t." & Turma.Columns.Fk_Escola & " = " & DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento
+        query &= " join " & SQL.GetBdName(BdItem.Ident) & ".dbo." & DALIDENT.Tables.EscolasAgrupamento & " e on t." & Turma.Columns.Fk_Escola & " = " & DALIDENT.EscolasAgrupamento.Columns.Pk_EscolaAgrupamento
         ' Only subjects flagged for export per class and matrix are read (see ExportarParaMISI
         ' below).
         query &= " join D_DisciplinaTurmaMISI dtmisi on PK_MatrizCurricular = dtmisi.FK_MatrizCurricular and PK_Turma = dtmisi.FK_Turma"
@@ -122,7 +122,7 @@ Public Class ExpTurmaSala
 
         ' Regular classes are read from database item 2, vocational from item 1 and adult
         ' education from item 14.
-        For Each row As DataRow In SQL.Q(CType(2, BdItem), query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+        For Each row As DataRow In SQL.Q(BdItem.Regular, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
             Dim tmp As New registo
             Dim pkTurmaBase As Integer = Data.DataRows.Try(row, Turma.Columns.Pk_Turma, 0)
             Dim tuplo As Tuple(Of Integer, String) = dicAgrupamentosRegular(pkTurmaBase)
@@ -169,7 +169,7 @@ Public Class ExpTurmaSala
                 ' missing configuration or a stored zero gives 45.
                 If (Not dicNumMinutosPorTempo.ContainsKey(tmp.PK_Turma)) Then
                     Dim l As IDadosExtraTurmaService = New InovarServices.DadosExtraTurmaService
-                    If (l.Exists(Data.DataRows.Try(row, Turma.Columns.Pk_Turma, 0), CType(9, IDadosExtraTurmaService.Key)) = True) Then
+                    If (l.Exists(Data.DataRows.Try(row, Turma.Columns.Pk_Turma, 0), IDadosExtraTurmaService.Key.ConfigTurmaSumario) = True) Then
                         Dim cns As ConfigTurmaSumario = l.Get(Of ConfigTurmaSumario)(Data.DataRows.Try(row, Turma.Columns.Pk_Turma, 0))
 
                         If (cns.NumMinutos <> 0) Then
@@ -198,24 +198,24 @@ Public Class ExpTurmaSala
             query &= "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular "
             query &= "join C_Curso c on FK_Curso = PK_Curso "
             query &= "join C_Disciplina d on FK_Disciplina = PK_Disciplina "
-            query &= "left join " & SQL.GetBdName(CType(9, BdItem)) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento "
+            query &= "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento "
             query &= "where AnoLectivo = @AnoLetivo and t.ExportarTurmaParaMISI = 1"
 
             Dim numMinutosTempo As Integer = 0
             ' The school-year value comes back as a Double. A whole number such as 50.0 prints as
             ' "50" and parses to 50. A fraction, no row, or zero falls back to the general
             ' configuration value, and that in turn defaults to 0.
-            Dim posArray As Double = Data.DataTables.FirstCell(Of Double)(SQL.Q(CType(1, BdItem), "select NumMinutosTempoLetivo from D_AnoLectivo where Ano = @pAno", New SqlParameter("pAno", CObj(SharedVars.AnoLetivo))), 0D)
+            Dim posArray As Double = Data.DataTables.FirstCell(Of Double)(SQL.Q(BdItem.Profissional, "select NumMinutosTempoLetivo from D_AnoLectivo where Ano = @pAno", New SqlParameter("pAno", CObj(SharedVars.AnoLetivo))), 0D)
             If Not (Integer.TryParse(posArray.ToString, numMinutosTempo)) OrElse (numMinutosTempo = 0) Then
-                numMinutosTempo = Data.DataTables.FirstCell(Of Integer)(SQL.Q(CType(1, BdItem), "select NumMinutosUmTempo from D_Configuracao", SQL.EmptyParam), 0)
+                numMinutosTempo = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional, "select NumMinutosUmTempo from D_Configuracao", SQL.EmptyParam), 0)
             End If
 
             ' Fallback school code for rows whose school did not match in the left join above. It
             ' is 0 when no school is found.
-            Dim strCodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(CType(1, BdItem),
-                                                 "select top(1) Cod_Escola from D_Escola join " & SQL.GetBdName(CType(10, BdItem)) & ".dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
+            Dim strCodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional,
+                                                 "select top(1) Cod_Escola from D_Escola join " & SQL.GetBdName(BdItem.MISI) & ".dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
 
-            For Each row As DataRow In SQL.Q(CType(1, BdItem), query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each row As DataRow In SQL.Q(BdItem.Profissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim tmp As New registo
                 Dim pkTurmaBase As Integer = Data.DataRows.Try(row, "PK_Turma", 0)
                 Dim tuplo As Tuple(Of Integer, String) = dicAgrupamentos(pkTurmaBase)
@@ -271,10 +271,10 @@ Public Class ExpTurmaSala
 
             ' Adult-education rows carry no school column. Every class here is filed under this
             ' single school code, which is 0 when D_Escola is empty.
-            Dim CodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(CType(14, BdItem), "select CodigoEscola from D_Escola", SQL.EmptyParam), 0)
+            Dim CodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam), 0)
             Dim CodigoEscolaMISI As String = CodigoEscola.ToString
 
-            For Each row As DataRow In SQL.Q(CType(14, BdItem), query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each row As DataRow In SQL.Q(BdItem.Recorrente, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim tmp As New registo
                 Dim pkTurmaBase As Integer = Data.DataRows.Try(row, "PK_Turma", 0)
                 Dim tuplo As Tuple(Of Integer, String) = dicAgrupamentos(pkTurmaBase)

@@ -46,7 +46,7 @@ Public Class IGEFEAlunosService
             ' Clears the IGEFE id to an empty string, not NULL. GetFinalistasSecundario skips
             ' these students through its empty-id check, because the SQL filter only drops NULL.
             Dim Command As String = "UPDATE I_IdentAluno SET ID_IGEFE = '' WHERE (NumeroProcesso in " & InovarServices.GLOBAL_.UtilService.BuildIN(LProcessos, "") & ")"
-            X(BdItem.InovarPortal, Command, EmptyParam)
+            X(BdItem.Ident, Command, EmptyParam)
         End If
     End Sub
     Public Shared Function DaDadosExportacaoIGEFE(IDEscola As Integer, Ano As Integer) As DTOExpPessoalIGEFE
@@ -653,15 +653,15 @@ Public Class IGEFEAlunosService
                 "join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                 "join M_Turma t on oc.FK_Turma = PK_Turma " &
                 "join M_AvaliacaoMatriculaTurma av on oc.FK_Turma = av.FK_Turma and PK_Matricula = av.FK_Matricula " &
-                "join " & GetBdName(BdItem.InovarPortal) & ".dbo.I_IdentAluno a on FK_Aluno = PK_IdentAluno " &
-                "join " & GetBdName(BdItem.InovarPortal) & ".dbo.D_EscolasAgrupamento e on t.FK_Escola = PK_EscolaAgrupamento " &
+                "join " & GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno a on FK_Aluno = PK_IdentAluno " &
+                "join " & GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.FK_Escola = PK_EscolaAgrupamento " &
                 "where AnoLectivo = @anoLetivo " &
                 "and t.FK_Ano in (14, 15, 16) " &
                 "and a.id_igefe Is Not Null "
 
         ' The year is passed as a parameter. The database names come from GetBdName, not from
         ' input.
-        Dim dt = Q(BdItem.InovarMotor, cmd, Parameter("anoLetivo", anoLetivo))
+        Dim dt = Q(BdItem.Regular, cmd, Parameter("anoLetivo", anoLetivo))
         ' A Nothing table gives an empty list instead of an exception.
         If dt Is Nothing Then Return listaRet
 
@@ -682,13 +682,13 @@ Public Class IGEFEAlunosService
                 "join M_LinhaMatricula lm on FK_OfertaTurno = PK_OfertaTurno " &
                 "join M_Matricula m on PK_Matricula = lm.FK_Matricula " &
                 "join M_Habilitacao on PK_Matricula = M_Habilitacao.FK_Matricula " &
-                "join " & GetBdName(BdItem.InovarPortal) & ".dbo.I_IdentAluno a on m.FK_Aluno = PK_IdentAluno " &
-                "join " & GetBdName(BdItem.InovarPortal) & ".dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento = PK_EscolaAgrupamento " &
+                "join " & GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno a on m.FK_Aluno = PK_IdentAluno " &
+                "join " & GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on t.FK_EscolaAgrupamento = PK_EscolaAgrupamento " &
                 "where AnoLectivo = @anoLectivo " &
                 "and t.FK_Ano = 16 " &
                 "and a.id_igefe Is Not Null "
 
-        Dim dt = Q(BdItem.InovarProfissional, cmd, Parameter("anoLectivo", anoLectivo))
+        Dim dt = Q(BdItem.Profissional, cmd, Parameter("anoLectivo", anoLectivo))
         If dt Is Nothing Then Return listaRet
 
         Return dt.ToTypedList(Of FinalistaSecundario)()

@@ -282,7 +282,7 @@ Public Class SharedFunctions
                           "join C_MatrizCurricular on fk_matrizcurricular = PK_MatrizCurricular " & _
                           "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EscolasAgrupamento e on FK_EscolaAgrupamento = PK_EscolaAgrupamento " & _
                     "where AnoLectivo = @AnoLetivo"
-            For Each r As DataRow In Q(BdItem.EnsinoBasicoProfissional, sqlQuery, Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo)).Rows
+            For Each r As DataRow In Q(BdItem.Profissional, sqlQuery, Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 ret.Add(r.Try("CodigoEscolaMISI", 0))
             Next
         End If
@@ -352,7 +352,7 @@ Public Class SharedFunctions
     ''' </summary>
     Public Function GetDicionarioDeAgrupacoesProfissional() As Dictionary(Of Integer, Tuple(Of Integer, String))
         Dim dict As New Dictionary(Of Integer, Tuple(Of Integer, String))
-        Dim dt As DataTable = SQL.Q(BdItem.EnsinoBasicoProfissional, "select PK_Turma, Designacao from m_turma where anolectivo = @AnoLetivo", SQL.Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo))
+        Dim dt As DataTable = SQL.Q(BdItem.Profissional, "select PK_Turma, Designacao from m_turma where anolectivo = @AnoLetivo", SQL.Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo))
         Dim idsTurmasRegular As List(Of Integer) = dt.Distinct("PK_Turma")
         Dim turmasAgrupadasRegular As List(Of DALENSINOBASICO.TurmaAgrupadaParaMISI) = DALENSINOBASICO.DB.Select.From(DALENSINOBASICO.TurmaAgrupadaParaMISI.Schema) _
             .Where(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Fk_TurmaAgrupada).In(idsTurmasRegular) _
@@ -367,7 +367,7 @@ Public Class SharedFunctions
         Next
         'agrupamentos das turmas
         For Each t As DALENSINOBASICO.TurmaAgrupadaParaMISI In turmasAgrupadasRegular
-            Dim designacao As String = Q(BdItem.EnsinoBasicoProfissional, "select Designacao from m_turma where pk_turma = @TurmaPrincipalId", Parameter("TurmaPrincipalId", t.Fk_TurmaPrincipal)).FirstCell("")
+            Dim designacao As String = Q(BdItem.Profissional, "select Designacao from m_turma where pk_turma = @TurmaPrincipalId", Parameter("TurmaPrincipalId", t.Fk_TurmaPrincipal)).FirstCell("")
             dict(t.Fk_TurmaAgrupada) = New Tuple(Of Integer, String)(t.Fk_TurmaPrincipal, designacao)
         Next
         Return dict
@@ -378,7 +378,7 @@ Public Class SharedFunctions
     ''' </summary>
     Public Function GetDicionarioDeAgrupacoesRecorrente() As Dictionary(Of Integer, Tuple(Of Integer, String))
         Dim dict As New Dictionary(Of Integer, Tuple(Of Integer, String))
-        Dim dt As DataTable = SQL.Q(BdItem.EnsinoRecorrente, "select PK_Turma, Designacao from m_turma where anolectivo = @AnoLetivo", SQL.Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo))
+        Dim dt As DataTable = SQL.Q(BdItem.Recorrente, "select PK_Turma, Designacao from m_turma where anolectivo = @AnoLetivo", SQL.Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo))
         Dim idsTurmasRegular As List(Of Integer) = dt.Distinct("PK_Turma")
         Dim turmasAgrupadasRegular As List(Of DALENSINOBASICO.TurmaAgrupadaParaMISI) = DALENSINOBASICO.DB.Select.From(DALENSINOBASICO.TurmaAgrupadaParaMISI.Schema) _
             .Where(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Fk_TurmaAgrupada).In(idsTurmasRegular) _
@@ -393,7 +393,7 @@ Public Class SharedFunctions
         Next
         'agrupamentos das turmas
         For Each t As DALENSINOBASICO.TurmaAgrupadaParaMISI In turmasAgrupadasRegular
-            Dim designacao As String = Q(BdItem.EnsinoRecorrente, "select Designacao from m_turma where pk_turma = @TurmaPrincipal", Parameter("TurmaPrincipal", t.Fk_TurmaPrincipal)).FirstCell("")
+            Dim designacao As String = Q(BdItem.Recorrente, "select Designacao from m_turma where pk_turma = @TurmaPrincipal", Parameter("TurmaPrincipal", t.Fk_TurmaPrincipal)).FirstCell("")
             dict(t.Fk_TurmaAgrupada) = New Tuple(Of Integer, String)(t.Fk_TurmaPrincipal, designacao)
         Next
         Return dict

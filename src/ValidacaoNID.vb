@@ -116,10 +116,10 @@ Public Class ValidacaoNID
     Private Shared Function GetAlunos(lAnos As List(Of Integer)) As List(Of ObjValidacaoNID)
         Dim Result As New List(Of ObjValidacaoNID)
         Dim query As String = "select pk_identaluno, i.numeroprocesso, i.nome, outrodocident, ID_TipoDocIdent, FK_SituacaoDaMatricula, AnoLectivo, t.PK_Turma, EE.IdTipoDoc, EE.DocIdent, EE.Nome NomeEE, EE.Pk_EncarregadoEducacao IdEE," +
-            " EE.NIF from M_Matricula m join M_Turma t on m.FK_Turma = PK_Turma join " + SQL.GetBdName([Shared].BdItem.Migration) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno left join " + SQL.GetBdName([Shared].BdItem.Migration) +
+            " EE.NIF from M_Matricula m join M_Turma t on m.FK_Turma = PK_Turma join " + SQL.GetBdName([Shared].BdItem.Ident) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno left join " + SQL.GetBdName([Shared].BdItem.Ident) +
             ".dbo.D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao where AnoLectivo IN (" + String.Join(", ", lAnos) + ") and m.ExportaAlunoMISI = 1"
 
-        Dim dt = SQL.Q([Shared].BdItem.InovarPlus, query)
+        Dim dt = SQL.Q([Shared].BdItem.Regular, query)
         For Each dr As DataRow In dt.Rows
             Dim SituacaoMatricula As Integer = dr.Try("FK_SituacaoDaMatricula", 0)
             ' Only enrolment situations 1, 3 and 4 are kept. A missing situation reads as 0 and is
@@ -131,7 +131,7 @@ Public Class ValidacaoNID
                 obj.NomeAluno = dr.Try("nome")
                 obj.IDTipo = dr.Try("ID_TipoDocIdent", 0)
                 obj.NID = dr.Try("outrodocident")
-                obj.App = [Shared].AppItem.Profissional
+                obj.App = [Shared].AppItem.Regular
                 obj.AnoLetivo = dr.Try("AnoLectivo", 0)
                 obj.IdTurma = dr.Try("PK_Turma", 0)
 
@@ -156,10 +156,10 @@ Public Class ValidacaoNID
             " join M_LinhaMatricula lm on PK_Matricula = FK_Matricula " +
             " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " +
             " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " +
-            " join M_Turma t on oc.FK_Turma = PK_Turma join " + SQL.GetBdName([Shared].BdItem.Migration) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
+            " join M_Turma t on oc.FK_Turma = PK_Turma join " + SQL.GetBdName([Shared].BdItem.Ident) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
             " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo IN (" + String.Join(", ", lAnos) + ")"
 
-            Dim dtProfissional = SQL.Q([Shared].BdItem.InovarPlusProfissional, query)
+            Dim dtProfissional = SQL.Q([Shared].BdItem.Profissional, query)
             For Each dr As DataRow In dtProfissional.Rows
                 Dim SituacaoMatricula As Integer = dr.Try("FK_SituacaoMatricula", 0)
                 If {1, 3, 4}.Contains(SituacaoMatricula) Then
@@ -169,7 +169,7 @@ Public Class ValidacaoNID
                     obj.NomeAluno = dr.Try("nome")
                     obj.IDTipo = dr.Try("ID_TipoDocIdent", 0)
                     obj.NID = dr.Try("outrodocident")
-                    obj.App = [Shared].AppItem.InovarProfissional
+                    obj.App = [Shared].AppItem.Profissional
                     obj.AnoLetivo = dr.Try("AnoLectivo", 0)
                     obj.IdTurma = dr.Try("PK_Turma", 0)
 
@@ -203,7 +203,7 @@ Public Class ValidacaoNID
 
         ' The source of the record decides which database is written to. Only one of the two
         ' branches can run.
-        If obj.App = [Shared].AppItem.Profissional Then
+        If obj.App = [Shared].AppItem.Regular Then
             Dim ee As New DALIDENT.EncarregadoEducacao(obj.IdEE)
             ee.IdTipoDoc = idTipo
             ee.DocIdent = novoDocIdent
@@ -214,12 +214,12 @@ Public Class ValidacaoNID
 
         End If
 
-        If obj.App = [Shared].AppItem.InovarProfissional Then
-            SQL.X([Shared].BdItem.InovarPlusProfissional, "update D_EncarregadoEducacao set TipoDocumentoIdentificacao = @IdTipoDoc, DocIdent = @DocIdent  where PK_EncarregadoEducacao = @IdEE",
+        If obj.App = [Shared].AppItem.Profissional Then
+            SQL.X([Shared].BdItem.Profissional, "update D_EncarregadoEducacao set TipoDocumentoIdentificacao = @IdTipoDoc, DocIdent = @DocIdent  where PK_EncarregadoEducacao = @IdEE",
                   SQL.Parameter("DocIdent", novoDocIdent), SQL.Parameter("IdTipoDoc", idTipo), SQL.Parameter("IdEE", obj.IdEE))
             ' Tipo is read back after the update to decide which parent fields on the student are
             ' changed too.
-            tipoFiliacao = SQL.Q([Shared].BdItem.InovarPlusProfissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
+            tipoFiliacao = SQL.Q([Shared].BdItem.Profissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
             Sucesso = True
         End If
 

@@ -58,7 +58,7 @@ Public Class ValidacaoNIFs
     End Function
     ''' <summary>
     ''' Builds one record per process number across up to three databases. Sources are read in a
-    ''' fixed order, IgefeMt, then Igefe, then Igefe14. Each query is sorted newest year first, so
+    ''' fixed order, regular, then professional, then recurrent. Each query is sorted newest year first, so
     ''' the first row seen for a process number wins and later rows are dropped.
     ''' </summary>
     Private Shared Function GetAlunos(lAnos As List(Of Integer)) As List(Of ObjValidacaoNif)
@@ -70,7 +70,7 @@ Public Class ValidacaoNIFs
             "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
             "left join " & SQL.GetBdName(BdItem.Ident) & ".dbo.D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao " &
             "where AnoLectivo IN (" & String.Join(", ", lAnos) & ") and m.ExportaAlunoMISI = 1 order by anolectivo desc"
-        Dim dt As DataTable = SQL.Q(BdItem.IgefeMt, sqlText, SQL.EmptyParam)
+        Dim dt As DataTable = SQL.Q(BdItem.Regular, sqlText, SQL.EmptyParam)
 
         ' Holds the process numbers already added, shared by all three sources, so a student is
         ' listed only once.
@@ -87,7 +87,7 @@ Public Class ValidacaoNIFs
                 obj.NomeEE = DataRows.Try(r, "NomeEE")
                 obj.NIFEE = DataRows.Try(r, "NIF", 0)
                 obj.IdEE = DataRows.Try(r, "PK_EncarregadoEducacao", 0)
-                obj.App = BdItem.IgefeMt
+                obj.App = BdItem.Regular
                 obj.AnoLetivo = DataRows.Try(r, "AnoLectivo", 0)
                 obj.IdTurma = DataRows.Try(r, "PK_Turma", 0)
                 obj.NIFAluno = DataRows.Try(r, "NFiscal", 0)
@@ -106,7 +106,7 @@ Public Class ValidacaoNIFs
                 "from M_Matricula m  join M_LinhaMatricula lm on PK_Matricula = FK_Matricula  join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno  join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular  join M_Turma t on oc.FK_Turma = PK_Turma " &
                 "join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno  left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo IN (" & String.Join(", ", lAnos) & ")  order by anolectivo desc"
             ' This source is filtered by the same years, passed in lAnos.
-            For Each r As DataRow In SQL.Q(BdItem.Igefe, sqlText, SQL.EmptyParam).Rows
+            For Each r As DataRow In SQL.Q(BdItem.Profissional, sqlText, SQL.EmptyParam).Rows
                 Dim sitMat As Integer = DataRows.Try(r, "FK_SituacaoMatricula", 0)
                 If {1, 6, 3, 4}.Contains(sitMat) Then
                     Dim obj As New ObjValidacaoNif
@@ -115,7 +115,7 @@ Public Class ValidacaoNIFs
                     obj.NomeEE = DataRows.Try(r, "NomeEE")
                     obj.NIFEE = DataRows.Try(r, "NIF", 0)
                     obj.IdEE = DataRows.Try(r, "PK_EncarregadoEducacao", 0)
-                    obj.App = BdItem.Igefe
+                    obj.App = BdItem.Profissional
                     obj.AnoLetivo = DataRows.Try(r, "AnoLectivo", 0)
                     obj.IdTurma = DataRows.Try(r, "PK_Turma", 0)
                     obj.NIFAluno = DataRows.Try(r, "NFiscal", 0)
@@ -140,9 +140,9 @@ Public Class ValidacaoNIFs
                 " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao where AnoLectivo IN (" & String.Join(", ", lAnos) & ")  order by anolectivo desc"
 
-            Dim codigoEscola As Integer = SQL.Q(BdItem.Igefe14, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(Of Integer)(0)
+            Dim codigoEscola As Integer = SQL.Q(BdItem.Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(Of Integer)(0)
             codigoEscola.ToString()
-            For Each r As DataRow In SQL.Q(BdItem.Igefe14, sqlText, SQL.EmptyParam).Rows
+            For Each r As DataRow In SQL.Q(BdItem.Recorrente, sqlText, SQL.EmptyParam).Rows
                 Dim sitMat As Integer = DataRows.Try(r, "FK_SituacaoMatricula", 0)
                 If {1, 10, 3, 4, 6, 7}.Contains(sitMat) Then
                     Dim obj As New ObjValidacaoNif
@@ -151,7 +151,7 @@ Public Class ValidacaoNIFs
                     obj.NomeEE = DataRows.Try(r, "NomeEE")
                     obj.NIFEE = DataRows.Try(r, "NIF", 0)
                     obj.IdEE = DataRows.Try(r, "PK_EncarregadoEducacao", 0)
-                    obj.App = BdItem.Igefe14
+                    obj.App = BdItem.Recorrente
                     obj.AnoLetivo = DataRows.Try(r, "AnoLectivo", 0)
                     obj.IdTurma = DataRows.Try(r, "PK_Turma", 0)
                     obj.NIFAluno = DataRows.Try(r, "NFiscal", 0)
@@ -181,7 +181,7 @@ Public Class ValidacaoNIFs
 
         Dim tp As Integer = 0
         Dim fIdEE As Boolean = False
-        If obj.App = BdItem.IgefeMt Then
+        If obj.App = BdItem.Regular Then
             Dim new_ee As New EncarregadoEducacao(obj.IdEE)
             new_ee.Nif = novoNif
 
@@ -190,18 +190,18 @@ Public Class ValidacaoNIFs
             tp = new_ee.Tipo
             fIdEE = True
         End If
-        If obj.App = BdItem.Igefe Then
-            SQL.X(BdItem.Igefe, "update D_EncarregadoEducacao set NIF = @novoNif where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("novoNif", novoNif), SQL.Parameter("IdEE", obj.IdEE))
+        If obj.App = BdItem.Profissional Then
+            SQL.X(BdItem.Profissional, "update D_EncarregadoEducacao set NIF = @novoNif where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("novoNif", novoNif), SQL.Parameter("IdEE", obj.IdEE))
 
 
-            tp = SQL.Q(BdItem.Igefe, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
+            tp = SQL.Q(BdItem.Profissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
             fIdEE = True
         End If
-        If obj.App = BdItem.Igefe14 Then
-            SQL.X(BdItem.Igefe14, "update D_EncarregadoEducacao set NIF = @novoNif where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("novoNif", novoNif), SQL.Parameter("IdEE", obj.IdEE))
+        If obj.App = BdItem.Recorrente Then
+            SQL.X(BdItem.Recorrente, "update D_EncarregadoEducacao set NIF = @novoNif where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("novoNif", novoNif), SQL.Parameter("IdEE", obj.IdEE))
 
 
-            tp = SQL.Q(BdItem.Igefe14, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
+            tp = SQL.Q(BdItem.Recorrente, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
             fIdEE = True
         End If
 

@@ -66,11 +66,11 @@ Public Class ValidacaoNISS
                     "t.PK_Turma, i.SubsidioNumero, ID_TipoDocIdent, EE.IdTipoDoc " +
                     "from M_Matricula m " +
                     "join M_Turma t on m.FK_Turma = PK_Turma " +
-                    "join " + SQL.GetBdName([Shared].BdItem.BdIdent) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
-                    "left join " + SQL.GetBdName([Shared].BdItem.BdIdent) + ".dbo.D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao " +
+                    "join " + SQL.GetBdName([Shared].BdItem.Ident) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
+                    "left join " + SQL.GetBdName([Shared].BdItem.Ident) + ".dbo.D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao " +
                     "where AnoLectivo IN (" + String.Join(", ", lAnos) + ") and m.ExportaAlunoMISI = 1 " +
                     "order by anolectivo desc"
-        Dim dt = SQL.Q([Shared].BdItem.BdMais, query, SQL.EmptyParam)
+        Dim dt = SQL.Q([Shared].BdItem.Regular, query, SQL.EmptyParam)
         Dim lProc As New List(Of Integer)
         For Each Item As DataRow In dt.Rows
             Dim SituMat = Item.Try("FK_SituacaoDaMatricula", 0)
@@ -85,7 +85,7 @@ Public Class ValidacaoNISS
                 ' With no guardian the left join gives NULL here, so IdEE falls back to 0, which
                 ' later marks the row as having no guardian.
                 objAluno.IdEE = Item.Try("PK_EncarregadoEducacao", 0)
-                objAluno.App = [Shared].AppItem.Mais
+                objAluno.App = [Shared].AppItem.Regular
                 objAluno.AnoLetivo = Item.Try("AnoLectivo", 0)
                 objAluno.IdTurma = Item.Try("PK_Turma", 0)
                 objAluno.NISSAluno = Item.Try("SubsidioNumero")
@@ -110,11 +110,11 @@ Public Class ValidacaoNISS
                     " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " +
                     " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " +
                     " join M_Turma t on oc.FK_Turma = PK_Turma " +
-                    "join " + SQL.GetBdName([Shared].BdItem.BdIdent) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
+                    "join " + SQL.GetBdName([Shared].BdItem.Ident) + ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " +
                     " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao " +
                     "where AnoLectivo IN (" + String.Join(", ", lAnos) + ") " +
                     " order by anolectivo desc"
-            For Each Item As DataRow In SQL.Q([Shared].BdItem.BdProfissional, query, SQL.EmptyParam).Rows
+            For Each Item As DataRow In SQL.Q([Shared].BdItem.Profissional, query, SQL.EmptyParam).Rows
                 Dim SituMat = Item.Try("FK_SituacaoMatricula", 0)
                 If {1, 6, 3, 4}.Contains(SituMat) Then
                     Dim objAluno As New ObjValidacaoNiss
@@ -153,7 +153,7 @@ Public Class ValidacaoNISS
     Public Shared Sub UpdateNISS(novoNiss As String, obj As ObjValidacaoNiss, idUtilizador As Integer, user As String, Ip As String, guid As String)
         Dim tipoEE = 0
         Dim alterou As Boolean = False
-        If obj.App = [Shared].AppItem.Mais Then
+        If obj.App = [Shared].AppItem.Regular Then
             Dim qEE As New DALIDENT.EncarregadoEducacao(obj.IdEE)
             qEE.Niss = novoNiss
             qEE.Save(UtilService.BuildBySubSonic(user, Ip, 255))
@@ -161,9 +161,9 @@ Public Class ValidacaoNISS
             alterou = True
         End If
         If obj.App = [Shared].AppItem.Profissional Then
-            SQL.X([Shared].BdItem.BdProfissional, "update D_EncarregadoEducacao set NISS = @novoNiss where PK_EncarregadoEducacao = @IdEE",
+            SQL.X([Shared].BdItem.Profissional, "update D_EncarregadoEducacao set NISS = @novoNiss where PK_EncarregadoEducacao = @IdEE",
                   SQL.Parameter("novoNiss", novoNiss), {SQL.Parameter("IdEE", obj.IdEE)})
-            tipoEE = SQL.Q([Shared].BdItem.BdProfissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
+            tipoEE = SQL.Q([Shared].BdItem.Profissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
             alterou = True
         End If
         If alterou Then

@@ -14,17 +14,17 @@ Public Class ValidacaoSNS
     Private Shared Function GetAlunos(ByVal lAnos As List(Of Integer)) As List(Of ObjValidacaoSNS)
         Dim result As New List(Of ObjValidacaoSNS)
         ' lAnos must hold at least one year, or the IN list is empty. The student and guardian
-        ' tables are read from the ENSINOBASICO database by name.
+        ' tables are read from the ident database by name.
         Dim SQLString = "select i.numeroprocesso, i.nome, ee.nome NomeEE, ee.sns, " &
             "FK_SituacaoDaMatricula, PK_EncarregadoEducacao, AnoLectivo, t.PK_Turma, i.n_benef, " &
             "ID_TipoDocIdent, EE.IdTipoDoc from M_Matricula m " &
             "join M_Turma t on m.FK_Turma = PK_Turma " &
-            "join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.ENSINOBASICO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
-            "left join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.ENSINOBASICO) & ".dbo.D_EncarregadoEducacao EE on " &
+            "join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+            "left join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.Ident) & ".dbo.D_EncarregadoEducacao EE on " &
             "EE.PK_EncarregadoEducacao = m.FK_EncarregadoEducacao " &
             "where AnoLectivo IN (" & String.Join(", ", lAnos) & ") and m.ExportaAlunoMISI = 1 " &
             "order by anolectivo desc"
-        Dim DtAlunos = InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.ENSINOSECUND, SQLString, InovarMais.Core.SQL.EmptyParam)
+        Dim DtAlunos = InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.Regular, SQLString, InovarMais.Core.SQL.EmptyParam)
         ' Keeps one row per process number. The query sorts by AnoLectivo descending, so the row
         ' kept is the student's most recent year.
         Dim ProcessosCheks As New List(Of Integer)
@@ -39,7 +39,7 @@ Public Class ValidacaoSNS
                 Obj.NomeEE = row.Try("NomeEE")
                 Obj.SNSEE = row.Try("sns")
                 Obj.IdEE = row.Try("PK_EncarregadoEducacao", 0)
-                Obj.App = InovarMais.Core.Shared.AppItem.GESTAO
+                Obj.App = InovarMais.Core.Shared.AppItem.Regular
                 Obj.AnoLetivo = row.Try("AnoLectivo", 0)
                 Obj.IdTurma = row.Try("PK_Turma", 0)
                 Obj.SNSAluno = row.Try("n_benef")
@@ -60,11 +60,11 @@ Public Class ValidacaoSNS
                 " join M_LinhaMatricula lm on PK_Matricula = FK_Matricula " &
                 " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " &
                 " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
-                " join M_Turma t on oc.FK_Turma = PK_Turma join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.ENSINOBASICO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                " join M_Turma t on oc.FK_Turma = PK_Turma join " & InovarMais.Core.SQL.GetBdName(InovarMais.Core.Shared.BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " left join D_EncarregadoEducacao EE on EE.PK_EncarregadoEducacao = m.EncarregadoEducacao " &
                 "where AnoLectivo IN (" & String.Join(", ", lAnos) & ") " &
                 " order by anolectivo desc"
-            For Each row As DataRow In InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.GESTPROF, SQLString, InovarMais.Core.SQL.EmptyParam).Rows
+            For Each row As DataRow In InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.Profissional, SQLString, InovarMais.Core.SQL.EmptyParam).Rows
                 Dim situacao As Integer = row.Try("FK_SituacaoMatricula", 0)
                 If {1, 6, 3, 4}.Contains(situacao) Then
                     Dim Obj As New ObjValidacaoSNS
@@ -73,14 +73,14 @@ Public Class ValidacaoSNS
                     Obj.NomeEE = row.Try("NomeEE")
                     Obj.SNSEE = row.Try("sns")
                     Obj.IdEE = row.Try("PK_EncarregadoEducacao", 0)
-                    Obj.App = InovarMais.Core.Shared.AppItem.PROFISSIONAL
+                    Obj.App = InovarMais.Core.Shared.AppItem.Profissional
                     Obj.AnoLetivo = row.Try("AnoLectivo", 0)
                     Obj.IdTurma = row.Try("PK_Turma", 0)
                     Obj.SNSAluno = row.Try("n_benef")
                     Obj.IdTipoId = row.Try("TipoDocumentoIdentificacao", 0)
                     Obj.IdTipoIdAluno = row.Try("ID_TipoDocIdent", 0)
                     ' Process numbers already taken from the general database are skipped, so a
-                    ' student enrolled in both keeps the general record and the GESTAO update
+                    ' student enrolled in both keeps the general record and the regular update
                     ' path.
                     If Not ProcessosCheks.Contains(Obj.Processo) Then
                         ProcessosCheks.Add(Obj.Processo)
@@ -105,18 +105,18 @@ Public Class ValidacaoSNS
     Public Shared Sub UpdateSNS(ByVal novoSNS As String, ByVal obj As ObjValidacaoSNS, ByVal idUtilizador As Integer, ByVal user As String, ByVal Ip As String, ByVal guid As String)
         Dim Tipo As Integer = 0
         Dim RunUp As Boolean = False
-        If obj.App = InovarMais.Core.Shared.AppItem.GESTAO Then
+        If obj.App = InovarMais.Core.Shared.AppItem.Regular Then
             Dim EE As New InovarDal.DALIDENT.EncarregadoEducacao(obj.IdEE)
             EE.Sns = novoSNS
             EE.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
             Tipo = EE.Tipo
             RunUp = True
         End If
-        If obj.App = InovarMais.Core.Shared.AppItem.PROFISSIONAL Then
-            InovarMais.Core.SQL.X(InovarMais.Core.Shared.BdItem.GESTPROF, "update D_EncarregadoEducacao set Sns = @novoSNS where PK_EncarregadoEducacao = @IdEE", InovarMais.Core.SQL.Parameter("novoSNS", novoSNS), InovarMais.Core.SQL.Parameter("IdEE", obj.IdEE))
+        If obj.App = InovarMais.Core.Shared.AppItem.Profissional Then
+            InovarMais.Core.SQL.X(InovarMais.Core.Shared.BdItem.Profissional, "update D_EncarregadoEducacao set Sns = @novoSNS where PK_EncarregadoEducacao = @IdEE", InovarMais.Core.SQL.Parameter("novoSNS", novoSNS), InovarMais.Core.SQL.Parameter("IdEE", obj.IdEE))
             ' If no guardian row exists, FirstCell returns 0 and the student record is not
             ' updated.
-            Tipo = InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.GESTPROF, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", InovarMais.Core.SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
+            Tipo = InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.Profissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", InovarMais.Core.SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
             RunUp = True
         End If
 

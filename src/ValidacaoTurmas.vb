@@ -31,7 +31,7 @@ Public Class ValidacaoTurmas
         ' Keeps classes with no curriculum link, or only links exported for app item 2.
         query += "and (PK_DisciplinaTurmaMISI is null or (ExportarParaMISI = 1 and AppItem = 2))"
 
-        Dim dtForaProfissional As DataTable = SQL.Q([Shared].BdItem.Novo, query, SQL.EmptyParam)
+        Dim dtForaProfissional As DataTable = SQL.Q([Shared].BdItem.Regular, query, SQL.EmptyParam)
 
         Dim l As New List(Of ObjValidacaoTurmas)
 
@@ -39,7 +39,7 @@ Public Class ValidacaoTurmas
 
             l.Add(New ObjValidacaoTurmas With {
                 .AnoLetivo = dr.Try("AnoLectivo", 0),
-                .App = [Shared].AppItem.NOVO,
+                .App = [Shared].AppItem.Regular,
                 .IdTurma = dr.Try("PK_Turma", 0),
                 .IdNivel = dr.Try("FK_Nivel", 0),
                 .Igefe = dr.Try("Igefe")
@@ -66,7 +66,7 @@ Public Class ValidacaoTurmas
 
                 listaFinal.Add(New ObjValidacaoTurmas With {
                         .AnoLetivo = lTurma.First.AnoLetivo,
-                        .App = [Shared].AppItem.NOVO,
+                        .App = [Shared].AppItem.Regular,
                         .IdTurma = turma
                 })
             End If
@@ -99,7 +99,7 @@ Public Class ValidacaoTurmas
             Dim queryMISI As String = "SELECT * FROM D_DisciplinaTurmaMISI WHERE (FK_Turma IN " + InovarServices.GLOBAL_.UtilService.BuildIN(lProfTurmasForaProf, "") + ") " +
                     "AND (AppItem = 1) "
 
-            Dim dtForaProfissionalProf As DataTable = SQL.Q([Shared].BdItem.Novo, queryMISI)
+            Dim dtForaProfissionalProf As DataTable = SQL.Q([Shared].BdItem.Regular, queryMISI)
 
             For Each idTurma As Integer In lProfTurmasForaProf
 
@@ -129,7 +129,7 @@ Public Class ValidacaoTurmas
                         "SET FK_Turma = -1 * FK_Turma, ModifiedON = GETDATE(), ModifiedBY = 'ValidacaoTurmas - Analisa' " +
                         "WHERE (PK_DisciplinaTurmaMISI IN " + InovarServices.GLOBAL_.UtilService.BuildIN(lProblemasProfissional, "") + ")"
 
-                SQL.X([Shared].BdItem.Novo, queryMISI, SQL.EmptyParam)
+                SQL.X([Shared].BdItem.Regular, queryMISI, SQL.EmptyParam)
 
                 ' Re-runs the same query so classes whose only gap was a duplicate uncoded row
                 ' drop out of the result.
@@ -143,7 +143,7 @@ Public Class ValidacaoTurmas
 
             listaFinal.Add(New ObjValidacaoTurmas With {
                         .AnoLetivo = dr.Try("AnoLectivo", 0),
-                        .App = [Shared].AppItem.PROFISSIONAL,
+                        .App = [Shared].AppItem.Profissional,
                         .IdTurma = dr.Try("PK_Turma", 0)
                     })
 

@@ -86,7 +86,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                                 '***Select com todos os id IGEFE já inseridos
                                 Dim listIDProcessos = _alunosComID.Select(Function(x) CType(x.num_al_ext, Integer)).ToList
                                 Dim strSQL As String = "select numeroprocesso, id_igefe from i_identaluno where numeroprocesso in " & InovarServices.GLOBAL_.UtilService.BuildIN(listIDProcessos, "")
-                                dt = SQL.Q(BdItem.I_ALUNO, strSQL, SQL.EmptyParam)
+                                dt = SQL.Q(BdItem.Ident, strSQL, SQL.EmptyParam)
                             End If
                         Catch ex As Exception
                             Dim log As New InovarServices.EnsinoBasico.LogService("Igefe-PreExportacao-SendNewStudents", "")
@@ -142,7 +142,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                         ' updates become three calls of 100, 100 and 50.
                         Dim splittedLists As List(Of List(Of String)) = New UtilService().GetSplittedList(lista, 100)
                         For Each splitted As List(Of String) In splittedLists
-                            SQL.X(BdItem.I_ALUNO, String.Join(";", splitted), SQL.EmptyParam)
+                            SQL.X(BdItem.Ident, String.Join(";", splitted), SQL.EmptyParam)
                         Next
                     End If
                 End If
@@ -258,7 +258,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
         End Function
         Private Shared Function GetCodigoPostal(idCP As Int32) As Tuple(Of String, String)
             Dim strSQL = $"select {T_Codigos_Postai.Columns.Codigo}, {T_Codigos_Postai.Columns.CP3} from {Tables.T_Codigos_Postai} where {T_Codigos_Postai.Columns.Id} = @idCP"
-            Dim dt As DataTable = SQL.Q(BdItem.T_Meio, strSQL, SQL.Parameter(Of Int32)("idCP", idCP))
+            Dim dt As DataTable = SQL.Q(BdItem.MISI, strSQL, SQL.Parameter(Of Int32)("idCP", idCP))
 
             If dt.Rows.Count = 0 Then
                 ' An unknown postal code id is sent as "0000"/"000".
@@ -270,7 +270,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
         End Function
         Private Shared Function GetNacionalidade(id As Int32) As String
             Dim strSQL = $"select {Nacionalidade_Misi.Columns.Sigla} from {Tables.Nacionalidade_Misi} where {Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI} = @id"
-            Dim dt As DataTable = SQL.Q(BdItem.T_Meio, strSQL, SQL.Parameter(Of Int32)("id", id))
+            Dim dt As DataTable = SQL.Q(BdItem.MISI, strSQL, SQL.Parameter(Of Int32)("id", id))
 
             If dt.Rows.Count = 0 Then
                 ' An unknown nationality id defaults to "PT".
@@ -294,10 +294,10 @@ Namespace EXP_Aluno_IGEFE_Preparacao
               " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno" &
               " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular" &
               " join M_Turma t on oc.FK_Turma = PK_Turma" &
-              " join " & SQL.GetBdName(BdItem.I_ALUNO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
+              " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
               " where AnoLectivo = @AnoLetivo" &
               " and m.ExportaAlunoMISI = 1 and numeroprocesso in (" & String.Join(", ", lProcessos.Select(Function(p) "'" & p.Replace("'", "''") & "'")) & ")"
-            Dim dt As DataTable = If(lProcessos.Any(), SQL.Q(BdItem.I_ESCOLA, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), New DataTable)
+            Dim dt As DataTable = If(lProcessos.Any(), SQL.Q(BdItem.Regular, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)), New DataTable)
 
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
@@ -327,9 +327,9 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                       " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " &
                       " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                       " join M_Turma t on oc.FK_Turma = PK_Turma" &
-                      " join " & SQL.GetBdName(BdItem.I_ALUNO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                      " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                       " where AnoLectivo = @AnoLetivo and m.ExportarMISI = 1 and t.ExportarTurmaParaMISI = 1"
-                dt = SQL.Q(BdItem.M_Matricula, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+                dt = SQL.Q(BdItem.Profissional, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
                 For Each dr As DataRow In dt.Rows
                     Dim situacao As Integer = dr.Try("FK_SituacaoMatricula", 0)
                     ' Only enrollments in these situations are exported.
@@ -357,13 +357,13 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                       " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " &
                       " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                       " join M_Turma t on oc.FK_Turma = PK_Turma " &
-                      " join " & SQL.GetBdName(BdItem.I_ALUNO) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                      " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                       " where AnoLectivo = @AnoLetivo and m.ExportarAlunoMISI = 1 and t.ExportarMISI = 1"
-                Dim escola As Integer = SQL.Q(BdItem.M_Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(0)
+                Dim escola As Integer = SQL.Q(BdItem.Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(0)
                 Dim codigoEstabelecimento As String = escola.ToString
 
                 Dim aAgrupamentos = New SharedFunctions().GetDicionarioDeAgrupacoesRecorrente
-                dt = SQL.Q(BdItem.M_Recorrente, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+                dt = SQL.Q(BdItem.Recorrente, cmd, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
                 For Each dr As DataRow In dt.Rows
                     Dim situacao = dr.Try("FK_SituacaoMatricula", 0)
                     ' The recurrent enrollments use their own set of accepted situations.

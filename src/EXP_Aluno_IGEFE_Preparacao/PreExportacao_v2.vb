@@ -86,7 +86,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                     If query.Any Then
                         Dim cantrepliear = New UtilService().GetSplittedList(Of String)(query, 100)
                         For Each qq In cantrepliear
-                            SQL.X(BdItem.Contagens, String.Join(";", qq), SQL.EmptyParam)
+                            SQL.X(BdItem.Ident, String.Join(";", qq), SQL.EmptyParam)
                         Next
                     End If
                 End If
@@ -165,7 +165,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
         End Function
 
         Private Shared Function GetCodigoPostal(idCP As Integer) As Tuple(Of String, String)
-            Dim dt = SQL.Q(BdItem.Corporate, "select " & T_Codigos_Postai.Columns.Codigo & ", " & T_Codigos_Postai.Columns.CP3 & " from " & Tables.T_Codigos_Postai & " where " & T_Codigos_Postai.Columns.Id & " = @idCP", SQL.Parameter("idCP", idCP))
+            Dim dt = SQL.Q(BdItem.MISI, "select " & T_Codigos_Postai.Columns.Codigo & ", " & T_Codigos_Postai.Columns.CP3 & " from " & Tables.T_Codigos_Postai & " where " & T_Codigos_Postai.Columns.Id & " = @idCP", SQL.Parameter("idCP", idCP))
             If dt.Rows.Count = 0 _
             Then Return New Tuple(Of String, String)("0000", "000") _
             Else Return New Tuple(Of String, String)(dt.Rows(0).Try(Of String)("Codigo", "0000").PadLeft(4, "0"c),
@@ -173,7 +173,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
         End Function
 
         Private Shared Function GetNacionalidade(id As Integer) As String
-            Dim x = SQL.Q(BdItem.Corporate, "select " & Nacionalidade_Misi.Columns.Sigla & " from " & Tables.Nacionalidade_Misi & " where " & Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI & " = @id", SQL.Parameter("id", id))
+            Dim x = SQL.Q(BdItem.MISI, "select " & Nacionalidade_Misi.Columns.Sigla & " from " & Tables.Nacionalidade_Misi & " where " & Nacionalidade_Misi.Columns.Pk_NacionalidadeMISI & " = @id", SQL.Parameter("id", id))
             If x.Rows.Count = 0 _
             Then Return "PT" _
             Else Return x.FirstCell(Of String)("PT").Trim
@@ -198,10 +198,10 @@ Namespace EXP_Aluno_IGEFE_Preparacao
 
             Dim SelectAlunos As String = "select i.NOME, i.SEXO, i.ID_Nacionalidade, i.ID_Codigo_Postal, i.NumeroProcesso, i.ID_TipoDocIdent, i.OutroDocIdent, i.Nascimento, i.NFiscal, m.FK_SituacaoDaMatricula, id_igefe" &
             " from M_Matricula m join M_LinhaMatricula lm on PK_Matricula = FK_Matricula join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular join M_Turma t on oc.FK_Turma = PK_Turma" &
-            " join " & SQL.GetBdName(BdItem.Contagens) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
+            " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno" &
             " where AnoLectivo = @AnoLetivo and m.ExportaAlunoMISI = 1 and numeroprocesso in (" & String.Join(", ", lProcessos.Select(Function(p) "'" & p.Replace("'", "''") & "'")) & ")"
 
-            Dim dtAlunos = SQL.Q(BdItem.Missi, SelectAlunos, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
+            Dim dtAlunos = SQL.Q(BdItem.Regular, SelectAlunos, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo))
             If dtAlunos.Rows.Count > 0 Then
                 For Each aluno As DataRow In dtAlunos.Rows
                     Dim FK_SituacaoDaMatricula = aluno.Try("FK_SituacaoDaMatricula", 0)
@@ -227,7 +227,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " &
                 " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                 " join M_Turma t on oc.FK_Turma = PK_Turma" &
-                " join " & SQL.GetBdName(BdItem.Contagens) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " where AnoLectivo = @AnoLetivo and m.ExportarMISI = 1 and t.ExportarTurmaParaMISI = 1"
 
                 For Each aluno As DataRow In SQL.Q(BdItem.Profissional, SelectProfissional, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
@@ -254,7 +254,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 " join M_OfertaTurno on FK_OfertaTurno = PK_OfertaTurno " &
                 " join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular " &
                 " join M_Turma t on oc.FK_Turma = PK_Turma " &
-                " join " & SQL.GetBdName(BdItem.Contagens) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
+                " join " & SQL.GetBdName(BdItem.Ident) & ".dbo.I_IdentAluno i on FK_Aluno = PK_IdentAluno " &
                 " where AnoLectivo = @AnoLetivo and m.ExportarAlunoMISI = 1 and t.ExportarMISI = 1"
 
                 Dim EscolaActualMISI = SQL.Q(BdItem.Recorrente, "select CodigoEscola from D_Escola", SQL.EmptyParam).FirstCell(Of Integer)(0)

@@ -6,7 +6,7 @@ Imports ServiceStack.OrmLite
 Namespace InovarDal.AlunosOrmModel
 
     Public Class AlunosDataConnection
-        Public Shared ReadOnly Property DBFactory As New OrmLiteConnectionFactory(BdItem.Alunos)
+        Public Shared ReadOnly Property DBFactory As New OrmLiteConnectionFactory(BdItem.Regular)
     End Class
 
     ''' <summary>One send of the secondary finalists file: how it went, the zipped data and the service's reply.</summary>
