@@ -77,23 +77,21 @@ Public Class ExpAluno
         Dim anoLetivo As String = SharedVars.AnoLetivo.ToString().Substring(2, 2) & (SharedVars.AnoLetivo + 1).ToString().Substring(2, 2)
 
         Dim dataRows = GetDataSource()
-        Dim escolasDefault As IEnumerable(Of String) = dataRows.Select(Function(x) x.codEscola).Distinct()
+        Dim codigosEscola As IEnumerable(Of String) = dataRows.Select(Function(x) x.codEscola).Distinct()
 
         '//// Criamos a lista de escolas para incluir no Json de output
         Dim escolas As New List(Of PEsc)
 
-        For Each codEscola As String In escolasDefault
+        For Each codEscola As String In codigosEscola
 
-            Dim daCodigoDeEscolaDefault = dataRows.Where(Function(x) x.codEscola = codEscola)
+            Dim registosEscola = dataRows.Where(Function(x) x.codEscola = codEscola)
 
             Dim alunos As New List(Of PAln)
-
-            Dim daCodigoDeEscola = daCodigoDeEscolaDefault
 
             ' Distinct compares every Key field. A student whose rows differ in any of them, for
             ' example two SituacaoGlobal values or a different tp_crs per class, becomes more than
             ' one student entry in the output.
-            Dim processos = daCodigoDeEscola.Select(Function(t) New With {Key t.Nome, Key t.DataNascimento, Key t.Sexo, Key t.IDNacionalidade, Key t.IDCP, Key t.NEE, Key t.Escalao, Key t.Processo, Key t.MatricEletronica, Key t.PK_NivelEnsino, Key t.regular, Key t.profissional, Key t.recorrente, Key t.efa, Key t.IDTipoDoc, Key t.OutroDocIdent, Key t.NIF, Key t.NIF_EE, Key t.ContactoTelefonico_EE, Key t.OutroDocIdent_EE, Key t.EMail_EE, Key t.FK_AnoAluno, Key t.IdIgefe, Key t.SituacaoGlobal, Key t.tp_crs}).Distinct()
+            Dim processos = registosEscola.Select(Function(t) New With {Key t.Nome, Key t.DataNascimento, Key t.Sexo, Key t.IDNacionalidade, Key t.IDCP, Key t.NEE, Key t.Escalao, Key t.Processo, Key t.MatricEletronica, Key t.PK_NivelEnsino, Key t.regular, Key t.profissional, Key t.recorrente, Key t.efa, Key t.IDTipoDoc, Key t.OutroDocIdent, Key t.NIF, Key t.NIF_EE, Key t.ContactoTelefonico_EE, Key t.OutroDocIdent_EE, Key t.EMail_EE, Key t.FK_AnoAluno, Key t.IdIgefe, Key t.SituacaoGlobal, Key t.tp_crs}).Distinct()
 
             For Each processo In processos
 
@@ -120,25 +118,24 @@ Public Class ExpAluno
 
                 ' A NIF of "" or "0" is treated as absent.
                 If {"", "0"}.Contains(processo.NIF) = False Then
-                    Dim pk As String = "NIF"
-                    listInfoOutro.Add(New PDi(pk, processo.NIF))
+                    listInfoOutro.Add(New PDi("NIF", processo.NIF))
                 End If
 
                 If {1, 2, 3, 4, 5, 55}.Contains(processo.IDTipoDoc) Then
-                    Dim pk As String = ""
+                    Dim tipoDoc As String = ""
                     Select Case processo.IDTipoDoc
                         Case 1
-                            pk = "BII"
+                            tipoDoc = "BII"
                         Case 2
-                            pk = "CED"
+                            tipoDoc = "CED"
                         Case 3
-                            pk = "PAS"
+                            tipoDoc = "PAS"
                         Case 4
-                            pk = "AUT"
+                            tipoDoc = "AUT"
                         Case 5
-                            pk = "CAC"
+                            tipoDoc = "CAC"
                         Case 55
-                            pk = "CCE"
+                            tipoDoc = "CCE"
 
                     End Select
 
@@ -151,10 +148,10 @@ Public Class ExpAluno
                     ' check must stay before this block.
                     If processo.IDTipoDoc = 2 Then
                         If listInfoOutro.Count = 0 Then
-                            listInfoOutro.Add(New PDi(pk, valor))
+                            listInfoOutro.Add(New PDi(tipoDoc, valor))
                         End If
                     Else
-                        listInfoOutro.Add(New PDi(pk, valor))
+                        listInfoOutro.Add(New PDi(tipoDoc, valor))
                     End If
 
                 End If
@@ -166,11 +163,11 @@ Public Class ExpAluno
                 ' this school is listed under each of the student's entries. The subjects below
                 ' also require the same regular, professional, recurrent and EFA flags as the
                 ' student entry.
-                Dim turmas = daCodigoDeEscolaDefault.Where(Function(tt) tt.Processo = processo.Processo).Select(Function(tt) New With {Key tt.PK_Turma, Key tt.FK_Ano, Key tt.NomeTurma, Key tt.PK_NivelEnsino, Key tt.regular, Key tt.profissional, Key tt.efa, Key tt.recorrente, Key tt.PK_Curso, Key tt.tp_crs}).Distinct()
+                Dim turmas = registosEscola.Where(Function(tt) tt.Processo = processo.Processo).Select(Function(tt) New With {Key tt.PK_Turma, Key tt.FK_Ano, Key tt.NomeTurma, Key tt.PK_NivelEnsino, Key tt.regular, Key tt.profissional, Key tt.efa, Key tt.recorrente, Key tt.PK_Curso, Key tt.tp_crs}).Distinct()
 
                 For Each turma In turmas
                     Dim disciplinas As New List(Of DscplsTrm)
-                    Dim listaDisciplinas = daCodigoDeEscolaDefault.Where(Function(dta) dta.PK_Turma = turma.PK_Turma AndAlso dta.Processo = processo.Processo AndAlso dta.regular = processo.regular AndAlso dta.profissional = processo.profissional AndAlso dta.recorrente = processo.recorrente AndAlso dta.efa = processo.efa).Select(Function(dta) New With {Key dta.CodigoMisiDisciplina, Key dta.DataSituacao, Key dta.Situacao, Key dta.ParametroDisciplinaMISI, Key dta.FormacaoSecundario}).Distinct()
+                    Dim listaDisciplinas = registosEscola.Where(Function(dta) dta.PK_Turma = turma.PK_Turma AndAlso dta.Processo = processo.Processo AndAlso dta.regular = processo.regular AndAlso dta.profissional = processo.profissional AndAlso dta.recorrente = processo.recorrente AndAlso dta.efa = processo.efa).Select(Function(dta) New With {Key dta.CodigoMisiDisciplina, Key dta.DataSituacao, Key dta.Situacao, Key dta.ParametroDisciplinaMISI, Key dta.FormacaoSecundario}).Distinct()
 
                     For Each disciplina In listaDisciplinas
                         disciplinas.Add(New DscplsTrm(CStr(disciplina.CodigoMisiDisciplina), Dates.To_ddmmyyyy_ZeroPadded(disciplina.DataSituacao), disciplina.Situacao, disciplina.ParametroDisciplinaMISI, disciplina.FormacaoSecundario))
@@ -178,39 +175,37 @@ Public Class ExpAluno
 
                     ' Negative years from the adjustment are clamped to 0, as is the student year
                     ' below.
-                    Dim periodoTurma As Integer = SharedFunctions.RetificaAnoParaExportacao(turma.FK_Ano)
-                    If periodoTurma < 0 Then
-                        periodoTurma = 0
+                    Dim anoTurma As Integer = SharedFunctions.RetificaAnoParaExportacao(turma.FK_Ano)
+                    If anoTurma < 0 Then
+                        anoTurma = 0
                     End If
 
-                    listaTurmas.Add(New TrmPAlu(turma.PK_Turma, SharedFunctions.GetCCL(turma.PK_NivelEnsino), SharedFunctions.GetMod(turma.PK_NivelEnsino, turma.profissional, turma.recorrente, turma.efa), turma.PK_Curso, periodoTurma, disciplinas, turma.tp_crs))
+                    listaTurmas.Add(New TrmPAlu(turma.PK_Turma, SharedFunctions.GetCCL(turma.PK_NivelEnsino), SharedFunctions.GetMod(turma.PK_NivelEnsino, turma.profissional, turma.recorrente, turma.efa), turma.PK_Curso, anoTurma, disciplinas, turma.tp_crs))
                 Next
 
                 '//// Id do encEducação
-                Dim idEncEducacao As String = ""
-                Dim typeDocument As String = "" '// só serve para provas externas...
+                Dim tipoDocEE As String = ""
+                Dim numDocEE As String = "" '// só serve para provas externas...
                 ' Trim of Nothing gives "". Recurrent rows never fill OutroDocIdent_EE, so they
                 ' take the empty branch and export no guardian document.
                 Dim idEncEduc = Trim(processo.OutroDocIdent_EE)
                 If {"", "0"}.Contains(idEncEduc) = False Then
                     Select Case UtilService.VerificaTipoDocumentoPossivel(idEncEduc)
                         Case TipoIdentificacaoEnum.CC_BI
-                            idEncEducacao = "BII"
-                            ' typeDocument carries the guardian's document number, not a type. Any
-                            ' classification other than CC_BI or OADI leaves both values empty.
-                            typeDocument = idEncEduc
+                            tipoDocEE = "BII"
+                            ' Any classification other than CC_BI or OADI leaves both values empty.
+                            numDocEE = idEncEduc
                         Case TipoIdentificacaoEnum.OADI
-                            idEncEducacao = "CAC"
-                            typeDocument = idEncEduc
+                            tipoDocEE = "CAC"
+                            numDocEE = idEncEduc
                     End Select
                 End If
 
-                Dim addPeriodoExercicio As Integer = SharedFunctions.RetificaAnoParaExportacao(processo.FK_AnoAluno)
-                If addPeriodoExercicio < 0 Then
-                    addPeriodoExercicio = 0
+                Dim anoAluno As Integer = SharedFunctions.RetificaAnoParaExportacao(processo.FK_AnoAluno)
+                If anoAluno < 0 Then
+                    anoAluno = 0
                 End If
 
-                Dim aC = processo.Nome
                 Dim dataNasc = Dates.To_ddmmyyyy_ZeroPadded(processo.DataNascimento)
 
                 ' The course comes from the class with the highest year. The list cannot be empty,
@@ -219,7 +214,7 @@ Public Class ExpAluno
 
                 ' Left cuts the postal code to four and three characters after GetCodigoPostal has
                 ' padded them, so "123" and "45" become "0123" and "045".
-                alunos.Add(New PAln(aC, dataNasc, processo.Sexo, GetNacionalidade(processo.IDNacionalidade), Left(codigoPostal.Item1, 4), Left(codigoPostal.Item2, 3), "N", neeB, escalaoB, CStr(processo.Processo), processo.MatricEletronica, listInfoOutro, SharedFunctions.GetCCL(processo.PK_NivelEnsino), SharedFunctions.GetMod(processo.PK_NivelEnsino, processo.profissional, processo.recorrente, processo.efa), curso, addPeriodoExercicio, idEncEducacao, typeDocument, processo.ContactoTelefonico_EE, processo.EMail_EE, processo.NIF_EE, listaTurmas, processo.IdIgefe, CStr(processo.Processo), processo.SituacaoGlobal, processo.tp_crs))
+                alunos.Add(New PAln(processo.Nome, dataNasc, processo.Sexo, GetNacionalidade(processo.IDNacionalidade), Left(codigoPostal.Item1, 4), Left(codigoPostal.Item2, 3), "N", neeB, escalaoB, CStr(processo.Processo), processo.MatricEletronica, listInfoOutro, SharedFunctions.GetCCL(processo.PK_NivelEnsino), SharedFunctions.GetMod(processo.PK_NivelEnsino, processo.profissional, processo.recorrente, processo.efa), curso, anoAluno, tipoDocEE, numDocEE, processo.ContactoTelefonico_EE, processo.EMail_EE, processo.NIF_EE, listaTurmas, processo.IdIgefe, CStr(processo.Processo), processo.SituacaoGlobal, processo.tp_crs))
 
             Next
 
@@ -281,7 +276,7 @@ Public Class ExpAluno
     Private Function GetDataSource() As List(Of registo)
 
         Dim dicionario As Dictionary(Of Integer, Tuple(Of Integer, String)) = New SharedFunctions().GetDicionarioDeAgrupacoesRegular()
-        Dim listaAgrupamentos = New List(Of registo)()
+        Dim registos = New List(Of registo)()
 
         ' The status and its date come from the enrolment line for class years 14, 15 and 16, and
         ' for enrolment statuses 1, 6 and 8. Otherwise they come from the enrolment itself. The
@@ -332,7 +327,7 @@ Public Class ExpAluno
             Dim ListaMatriculas As List(Of Integer) = dt.Distinct("pk_matricula")
 
             If ListaMatriculas.Any = False Then
-                Return listaAgrupamentos
+                Return registos
             End If
 
             Dim listaTurmas As List(Of Integer) = dt.Distinct("PK_Turma")
@@ -352,10 +347,10 @@ Public Class ExpAluno
 
                 ' This is the status chosen by the CASE in the query. Only codes 1, 2, 3, 4, 10
                 ' and 11 are exported for regular rows.
-                Dim situcao As Integer = row.Try("FK_SituacaoMatricula", 0)
+                Dim situacao As Integer = row.Try("FK_SituacaoMatricula", 0)
 
                 'Os alunos que podem ser exportados
-                If {1, 2, 3, 4, 10, 11}.Contains(situcao) Then
+                If {1, 2, 3, 4, 10, 11}.Contains(situacao) Then
 
                     '===========================================
                     'Codigo para Acertar os dados do NomeUrma e PK_Turma
@@ -367,7 +362,7 @@ Public Class ExpAluno
                     ' Dictionary.Item throws KeyNotFoundException for a class absent from the
                     ' grouping dictionary, which stops the whole export. The professional and
                     ' recurrent lookups behave the same way.
-                    Dim insertTermaEEscola As Tuple(Of Integer, String) = dicionario.Item(CInt(row.Try("PK_Turma")))
+                    Dim turmaAgrupada As Tuple(Of Integer, String) = dicionario.Item(CInt(row.Try("PK_Turma")))
 
                     reg.IdIgefe = row.Try("ID_IGEFE")
                     reg.FK_AnoAluno = row.Try("FK_Nivel", 0)
@@ -380,7 +375,7 @@ Public Class ExpAluno
                     reg.MatricEletronica = row.Try("IDMatriculaMISI")
                     reg.NEE = row.Try("AlunoComNEE", False)
                     reg.Nome = row.Try("NOME")
-                    reg.NomeTurma = insertTermaEEscola.Item2
+                    reg.NomeTurma = turmaAgrupada.Item2
                     reg.OutroDocIdent = row.Try("OutroDocIdent")
                     reg.PK_Curso = SharedVars.regularPrefixCurso & row.Try("PK_Curso")
                     Dim pkDisciplina As Integer = row.Try("PK_Disciplina", 0)
@@ -406,9 +401,9 @@ Public Class ExpAluno
                         ' Example: grouping id 57, year designation "7" and class name "A" give
                         ' the prefix followed by "57-7A". Before 2023 the key is the prefix plus
                         ' the grouping id only.
-                        reg.PK_Turma = $"{SharedVars.regularPrefixTurma}{insertTermaEEscola.Item1}-{anoEscolaridade}{insertTermaEEscola.Item2}"
+                        reg.PK_Turma = $"{SharedVars.regularPrefixTurma}{turmaAgrupada.Item1}-{anoEscolaridade}{turmaAgrupada.Item2}"
                     Else
-                        reg.PK_Turma = $"{SharedVars.regularPrefixTurma}{insertTermaEEscola.Item1}"
+                        reg.PK_Turma = $"{SharedVars.regularPrefixTurma}{turmaAgrupada.Item1}"
                     End If
 
                     reg.Processo = row.Try("NumeroProcesso")
@@ -466,7 +461,7 @@ Public Class ExpAluno
                             'Caso contrário, enviamos o estado da LM. Isto porque, nos CEF os alunos deixam de existir ao ponto de, no próximo ano letivo, até ser permitido terem o seu passos repetidos.
 
                             'Para isso, vamos exportar o estado da LM
-                            Dim res = GetSituacao(situcao, dataMatricula, datasituacao)
+                            Dim res = GetSituacao(situacao, dataMatricula, datasituacao)
                             reg.Situacao = res.Item1
                             reg.DataSituacao = res.Item2
 
@@ -481,7 +476,7 @@ Public Class ExpAluno
                         End If
 
                     Else
-                        Dim res = GetSituacao(situcao, dataMatricula, datasituacao)
+                        Dim res = GetSituacao(situacao, dataMatricula, datasituacao)
                         reg.Situacao = res.Item1
                         reg.DataSituacao = res.Item2
                         reg.SituacaoGlobal = reg.Situacao
@@ -502,10 +497,10 @@ Public Class ExpAluno
                                 ' The key is the highest assessment id among the line's secondary
                                 ' grades. Lines with no grades are not in the dictionary and keep
                                 ' "MA".
-                                Dim AveramentoInfo = GetAverbamentoDisciplinaSecundario(dicionarioDisciplinaIdAval(PkLinhaMatricula))
-                                If Not String.IsNullOrEmpty(AveramentoInfo.Item1) Then
-                                    reg.Situacao = AveramentoInfo.Item1
-                                    reg.DataSituacao = AveramentoInfo.Item2
+                                Dim averbamento = GetAverbamentoDisciplinaSecundario(dicionarioDisciplinaIdAval(PkLinhaMatricula))
+                                If Not String.IsNullOrEmpty(averbamento.Item1) Then
+                                    reg.Situacao = averbamento.Item1
+                                    reg.DataSituacao = averbamento.Item2
                                 End If
                             End If
 
@@ -515,10 +510,10 @@ Public Class ExpAluno
                                 ' GetAverbamentoBasico exactly, including case and accents; any
                                 ' other text keeps "MA".
                                 Dim transitaExt As String = row.Try("TransitaExtenso")
-                                Dim AveramentoInfo = GetAverbamentoBasico(transitaExt)
-                                If Not String.IsNullOrEmpty(AveramentoInfo.Item1) Then
-                                    reg.Situacao = AveramentoInfo.Item1
-                                    reg.DataSituacao = AveramentoInfo.Item2
+                                Dim averbamento = GetAverbamentoBasico(transitaExt)
+                                If Not String.IsNullOrEmpty(averbamento.Item1) Then
+                                    reg.Situacao = averbamento.Item1
+                                    reg.DataSituacao = averbamento.Item2
                                 End If
                             End If
 
@@ -528,22 +523,22 @@ Public Class ExpAluno
                     reg.NIF_EE = row.Try("NIF_EE", "")
 
                     reg.ContactoTelefonico_EE = Nothing '///  o contacto do encarregado educação pode vir como float no contactoDefault ..
-                    Dim tuto As Integer = 0
+                    Dim telefone As Integer = 0
                     ' The mobile number is preferred, and the landline is used only when the
                     ' mobile does not parse. Values outside the Int32 range or with decimals fail:
                     ' "123456789" parses but "9876543210" does not. When both fail, the contact
                     ' stays Nothing.
-                    If Integer.TryParse(row.Try("Telemovel_EE", ""), tuto) Then
-                        reg.ContactoTelefonico_EE = tuto
-                    ElseIf Integer.TryParse(row.Try("Telefone_EE", ""), tuto) Then
-                        reg.ContactoTelefonico_EE = tuto
+                    If Integer.TryParse(row.Try("Telemovel_EE", ""), telefone) Then
+                        reg.ContactoTelefonico_EE = telefone
+                    ElseIf Integer.TryParse(row.Try("Telefone_EE", ""), telefone) Then
+                        reg.ContactoTelefonico_EE = telefone
                     End If
 
                     reg.OutroDocIdent_EE = row.Try("OutroDocIdent_EE", "")
                     reg.EMail_EE = row.Try("Email_EE", "")
 
 
-                    listaAgrupamentos.Add(reg)
+                    registos.Add(reg)
 
                 End If
 
@@ -554,11 +549,11 @@ Public Class ExpAluno
 
         If SharedVars.temProfissional Then
 
-            Dim agrupamentoMISI = New SharedFunctions().GetDicionarioDeAgrupacoesProfissional()
+            Dim agrupamentoProfissional = New SharedFunctions().GetDicionarioDeAgrupacoesProfissional()
 
             'Precisamos da escola para corrigir as turmas que estão criadas sem escola no MIVILIO pois na exportação são usadas as escolas do MIVILIO
             'Vamos utilizar o agrupamento em si, não o da matricula. Futuramente poderá ser necessário rever...
-            Dim pkAgrupamentoEscola As Integer = SQL.Q(BdItem.Profissional, $"select top(1) Cod_Escola from D_Escola join {SQL.GetBdName(BdItem.MISI)}.dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam).FirstCell(Of Integer)(0)
+            Dim codEscolaAgrupamento As Integer = SQL.Q(BdItem.Profissional, $"select top(1) Cod_Escola from D_Escola join {SQL.GetBdName(BdItem.MISI)}.dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam).FirstCell(Of Integer)(0)
 
 
             'Necessario descobrir a situacao Global do aluno para conseguir fazer o mesmo exportando apenas as coisas que podemos ENVIAR
@@ -602,12 +597,12 @@ Public Class ExpAluno
 
                         Dim pkMatricula As Integer = reg_Prof.Try("pk_matricula", 0)
 
-                        Dim insertTermaEEscola As Tuple(Of Integer, String) = agrupamentoMISI.Item(CInt(reg_Prof.Try("PK_Turma")))
+                        Dim turmaAgrupada As Tuple(Of Integer, String) = agrupamentoProfissional.Item(CInt(reg_Prof.Try("PK_Turma")))
 
                         Dim codEscola As String = reg_Prof.Try("CodigoEscolaMISI")
 
                         reg.IdIgefe = reg_Prof.Try("ID_IGEFE")
-                        reg.codEscola = If(String.IsNullOrEmpty(codEscola), pkAgrupamentoEscola.ToString(), codEscola)
+                        reg.codEscola = If(String.IsNullOrEmpty(codEscola), codEscolaAgrupamento.ToString(), codEscola)
                         reg.Escalao = reg_Prof.Try("EscalaoAse")
                         reg.FK_Ano = reg_Prof.Try("FK_Ano", 0)
                         reg.FK_AnoAluno = reg.FK_Ano
@@ -617,7 +612,7 @@ Public Class ExpAluno
                         reg.MatricEletronica = ""
                         reg.NEE = reg_Prof.Try("AlunoComNEE", False)
                         reg.Nome = reg_Prof.Try("NOME")
-                        reg.NomeTurma = insertTermaEEscola.Item2
+                        reg.NomeTurma = turmaAgrupada.Item2
                         reg.OutroDocIdent = reg_Prof.Try("OutroDocIdent")
                         reg.PK_Curso = SharedVars.profissionalPrefixCurso & reg_Prof.Try("PK_Curso")
                         reg.PK_Disciplina = SharedVars.profissionalPrefixDisciplina & reg_Prof.Try("PK_Disciplina", 0)
@@ -631,9 +626,9 @@ Public Class ExpAluno
                             If reg.FK_AnoAluno = 15 Then valor = "11"
                             If reg.FK_AnoAluno = 16 Then valor = "12"
 
-                            reg.PK_Turma = $"{SharedVars.profissionalPrefixTurma}{insertTermaEEscola.Item1}-{valor}{insertTermaEEscola.Item2}"
+                            reg.PK_Turma = $"{SharedVars.profissionalPrefixTurma}{turmaAgrupada.Item1}-{valor}{turmaAgrupada.Item2}"
                         Else
-                            reg.PK_Turma = $"{SharedVars.profissionalPrefixTurma}{insertTermaEEscola.Item1}"
+                            reg.PK_Turma = $"{SharedVars.profissionalPrefixTurma}{turmaAgrupada.Item1}"
                         End If
 
                         reg.Processo = reg_Prof.Try("NumeroProcesso")
@@ -715,17 +710,17 @@ Public Class ExpAluno
 
                         reg.NIF_EE = reg_Prof.Try("NIF_EE", "")
                         reg.ContactoTelefonico_EE = Nothing '///  o contacto do encarregado educação pode vir como float no contactoDefault ..
-                        Dim tuto As Integer = 0
-                        If Integer.TryParse(reg_Prof.Try("Telemovel_EE", ""), tuto) Then
-                            reg.ContactoTelefonico_EE = tuto
-                        ElseIf Integer.TryParse(reg_Prof.Try("Telefone_EE", ""), tuto) Then
-                            reg.ContactoTelefonico_EE = tuto
+                        Dim telefone As Integer = 0
+                        If Integer.TryParse(reg_Prof.Try("Telemovel_EE", ""), telefone) Then
+                            reg.ContactoTelefonico_EE = telefone
+                        ElseIf Integer.TryParse(reg_Prof.Try("Telefone_EE", ""), telefone) Then
+                            reg.ContactoTelefonico_EE = telefone
                         End If
 
                         reg.EMail_EE = reg_Prof.Try("Email_EE", "")
                         reg.OutroDocIdent_EE = reg_Prof.Try("OutroDocIdent_EE", "")
 
-                        listaAgrupamentos.Add(reg)
+                        registos.Add(reg)
 
                     End If
 
@@ -764,12 +759,12 @@ Public Class ExpAluno
 
             For Each reg_Recor As DataRow In SQL.Q(BdItem.Recorrente, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
                 Dim reg As New registo()
-                Dim situcao As Integer = reg_Recor.Try("FK_SituacaoMatricula", 0)
+                Dim situacao As Integer = reg_Recor.Try("FK_SituacaoMatricula", 0)
                 ' Statuses 1, 6 and 7 are all exported as "MA" with the enrolment date. Transfers
                 ' and completions use the situation date.
-                If {1, 4, 6, 3, 7}.Contains(situcao) Then
+                If {1, 4, 6, 3, 7}.Contains(situacao) Then
 
-                    Dim insertTermaEEscola As Tuple(Of Integer, String) = agrupamento.Item(CInt(reg_Recor.Try("PK_Turma")))
+                    Dim turmaAgrupada As Tuple(Of Integer, String) = agrupamento.Item(CInt(reg_Recor.Try("PK_Turma")))
 
                     reg.IdIgefe = reg_Recor.Try("ID_IGEFE")
                     reg.codEscola = codEscolaDefault
@@ -782,7 +777,7 @@ Public Class ExpAluno
                     reg.MatricEletronica = ""
                     reg.NEE = reg_Recor.Try("AlunoComNEE", False)
                     reg.Nome = reg_Recor.Try("NOME")
-                    reg.NomeTurma = insertTermaEEscola.Item2
+                    reg.NomeTurma = turmaAgrupada.Item2
                     reg.OutroDocIdent = reg_Recor.Try("OutroDocIdent")
                     reg.PK_Curso = SharedVars.recorrentePrefixCurso & reg_Recor.Try("PK_Curso")
                     reg.PK_Disciplina = SharedVars.recorrentePrefixDisciplina & reg_Recor.Try("PK_Disciplina", 0)
@@ -794,9 +789,9 @@ Public Class ExpAluno
                         If reg.FK_AnoAluno = 15 Then valor = "11"
                         If reg.FK_AnoAluno = 16 Then valor = "12"
 
-                        reg.PK_Turma = $"{SharedVars.recorrentePrefixTurma}{insertTermaEEscola.Item1}-{valor}{insertTermaEEscola.Item2}"
+                        reg.PK_Turma = $"{SharedVars.recorrentePrefixTurma}{turmaAgrupada.Item1}-{valor}{turmaAgrupada.Item2}"
                     Else
-                        reg.PK_Turma = $"{SharedVars.recorrentePrefixTurma}{insertTermaEEscola.Item1}"
+                        reg.PK_Turma = $"{SharedVars.recorrentePrefixTurma}{turmaAgrupada.Item1}"
                     End If
 
                     reg.Processo = reg_Recor.Try("NumeroProcesso")
@@ -811,7 +806,7 @@ Public Class ExpAluno
                     reg.ParametroDisciplinaMISI = reg_Recor.Try("ParametroDisciplinaMISI", "")
                     reg.FormacaoSecundario = ""
                     reg.DataMatriculaSituacaoGlobal = reg_Recor.Try("DataMatricula", New Date(1900, 1, 1))
-                    Select Case situcao
+                    Select Case situacao
                         Case 1, 6, 7 '//// Matriculado
                             reg.Situacao = "MA"
                             reg.DataSituacao = reg_Recor.Try("DataMatricula", New Date(1900, 1, 1))
@@ -831,14 +826,14 @@ Public Class ExpAluno
 
                     reg.NIF_EE = reg_Recor.Try("NIF_EE", "")
                     reg.ContactoTelefonico_EE = Nothing '///  o contacto do encarregado educação pode vir como float no contactoDefault ..
-                    Dim tuto As Integer = 0
-                    If Integer.TryParse(reg_Recor.Try("Telemovel_EE", ""), tuto) Then
-                        reg.ContactoTelefonico_EE = tuto
-                    ElseIf Integer.TryParse(reg_Recor.Try("Telefone_EE", ""), tuto) Then
-                        reg.ContactoTelefonico_EE = tuto
+                    Dim telefone As Integer = 0
+                    If Integer.TryParse(reg_Recor.Try("Telemovel_EE", ""), telefone) Then
+                        reg.ContactoTelefonico_EE = telefone
+                    ElseIf Integer.TryParse(reg_Recor.Try("Telefone_EE", ""), telefone) Then
+                        reg.ContactoTelefonico_EE = telefone
                     End If
                     reg.EMail_EE = reg_Recor.Try("Email_EE", "")
-                    listaAgrupamentos.Add(reg)
+                    registos.Add(reg)
                 End If
 
             Next
@@ -851,22 +846,22 @@ Public Class ExpAluno
             ' recurrent rows. A student has one row per subject, so nearly every student lands in
             ' a group. For a student with a single enrolment date, the latest date matches every
             ' row and nothing is removed.
-            Dim listaRegistos = listaAgrupamentos.GroupBy(Function(x) x.Processo).Where(Function(f) f.Count() > 1)
-            For Each reg In listaRegistos
+            Dim gruposPorProcesso = registos.GroupBy(Function(x) x.Processo).Where(Function(f) f.Count() > 1)
+            For Each grupo In gruposPorProcesso
 
-                Dim pk As Integer = reg.Key
-                Dim dataMaxima As Date = reg.Max(Function(f) f.DataMatriculaSituacaoGlobal)
+                Dim numeroProcesso As Integer = grupo.Key
+                Dim dataMaxima As Date = grupo.Max(Function(f) f.DataMatriculaSituacaoGlobal)
 
                 '//// Se existir alguma linha que não seja MT, ficará com essa linha
-                Dim dado As registo = reg.FirstOrDefault(Function(f) f.DataMatriculaSituacaoGlobal = dataMaxima And f.Situacao <> "MT")
-                If dado Is Nothing Then dado = reg.FirstOrDefault(Function(f) f.DataMatriculaSituacaoGlobal = dataMaxima)
+                Dim dado As registo = grupo.FirstOrDefault(Function(f) f.DataMatriculaSituacaoGlobal = dataMaxima And f.Situacao <> "MT")
+                If dado Is Nothing Then dado = grupo.FirstOrDefault(Function(f) f.DataMatriculaSituacaoGlobal = dataMaxima)
 
                 '//// As linhas que não correspondem vamos retirar das listas
-                listaAgrupamentos.RemoveAll(Function(f) f.Processo = pk AndAlso f.PK_Turma <> dado.PK_Turma And f.DataMatriculaSituacaoGlobal <> dataMaxima)
+                registos.RemoveAll(Function(f) f.Processo = numeroProcesso AndAlso f.PK_Turma <> dado.PK_Turma And f.DataMatriculaSituacaoGlobal <> dataMaxima)
             Next
         End If
 
-        Return listaAgrupamentos
+        Return registos
 
     End Function
 

@@ -252,14 +252,14 @@ Public Class ExpAluno_v2
         Dim result = New Dictionary(Of Tuple(Of Integer, AppItem), List(Of String))
 
         If lIdEEAlunos.Any() Then
-            Dim lEE = DataAcessFactorys.ConsentimentoFactory.GetByEEs(lIdEEAlunos, 2)
+            Dim lEE = DataAcessFactorys.ConsentimentoFactory.GetByEEs(lIdEEAlunos, AppItem.Regular)
             For Each g In lEE.GroupBy(Function(x) x.IdEE)
                 result(Tuple.Create(g.Key, AppItem.Regular)) = g.Select(Function(x) x.CodigoConsentimento).ToList()
             Next
         End If
 
         If lIdEEProf.Any() Then
-            Dim lEE = DataAcessFactorys.ConsentimentoFactory.GetByEEs(lIdEEProf, 1)
+            Dim lEE = DataAcessFactorys.ConsentimentoFactory.GetByEEs(lIdEEProf, AppItem.Profissional)
             For Each g In lEE.GroupBy(Function(x) x.IdEE)
                 result(Tuple.Create(g.Key, AppItem.Profissional)) = g.Select(Function(x) x.CodigoConsentimento).ToList()
             Next
@@ -353,7 +353,7 @@ Public Class ExpAluno_v2
                 End If
             Next
 
-            Dim dtNotas = (From r As DataRow In SQL.Q(BdItem.Regular,
+            Dim notasSemestre = (From r As DataRow In SQL.Q(BdItem.Regular,
                                                       "select Disciplina, Aluno, Turma, Momento, Valor from Avaliacao join AvaliacaoNotas n on NotaId = n.Id " &
                              " where Actividade = 'Avaliacao' and AnoLectivo = " & SharedVars.AnoLetivo & " And AplicacaoOrigem = 2").Rows()
                            Select New NotaSemestre() With {
@@ -366,7 +366,7 @@ Public Class ExpAluno_v2
             Dim examesService As New InovarServices.EnsinoBasico.ExamesService()
             Dim listaModulosVocacionaisLinha As New List(Of ModuloVocacionalLinha)
             Dim listaModulosVocacionaisMatriz As New List(Of DALENSINOBASICO.MatrizModuloVocacional)
-            Dim dtNotasCEF As ILookup(Of String, NotaCEF) = Nothing
+            Dim notasCEF As ILookup(Of String, NotaCEF) = Nothing
             If lLinhaMatricula.Any() Then
                 Dim dtModulosLinha As DataTable = SQL.Q(BdItem.Regular, "select lm.PK_LinhaMatricula FK_LinhaMatricula, lmv.FK_MatrizModuloVocacional from M_Matricula m join M_LinhaMatricula lm on m.PK_Matricula = lm.FK_Matricula" &
                             " join M_OfertaTurno on lm.FK_OfertaTurno = PK_OfertaTurno join M_OfertaCurricular oc on FK_OfertaCurricular = PK_OfertaCurricular" &
@@ -389,7 +389,7 @@ Public Class ExpAluno_v2
                         Dim lCurricularIds = String.Join(", ", listaModulosVocacionaisMatriz.Select(Function(x) String.Format("'{0}'", x.Fk_MatrizCurricular)).ToList())
                         Dim lModuloIds = String.Join(", ", listaModulosVocacionaisMatriz.Select(Function(x) String.Format("'{0}'", x.Pk_MatrizModuloVocacional)).ToList())
 
-                        Dim dtAvaliacoesModulos = (From r As DataRow In SQL.Q(BdItem.Regular,
+                        notasCEF = (From r As DataRow In SQL.Q(BdItem.Regular,
                                    "select Disciplina, Modulo, Aluno, Turma, Data, Valor
 from Avaliacao
 join AvaliacaoNotas n on NotaId = n.Id
@@ -401,8 +401,6 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                                .Aluno = Data.DataRows.Try(r, "Aluno"),
                                .Data = Data.DataRows.Try(Of DateTime)(r, "Data", #1/1/1900#),
                                .Valor = Data.DataRows.Try(r, "Valor")}).ToLookup(Function(x) x.Disciplina & "#" & x.Modulo & "#" & x.Aluno)
-
-                        dtNotasCEF = dtAvaliacoesModulos
                     End If
                 End If
             End If
@@ -422,7 +420,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
 
                     Dim obj As New registo
                     obj.IdTurma = codigoTurma
-                    obj.App = 2
+                    obj.App = AppItem.Regular
 
                     Dim idEE = Data.DataRows.Try(r, "FK_EncarregadoEducacao", 0)
                     Dim ee = HashEE(idEE)
@@ -507,12 +505,12 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                     obj.IdMatricula = IdMatricula
 
                     Dim IdTipoDisciplinaSecundario As Integer = 0
-                    Dim FormacaoSecundario As String = ""
+                    Dim designacaoTipoDisciplina As String = ""
                     If HashTipoDisciplinaSecundario.TryGetValue(IdMatrizCurricular, IdTipoDisciplinaSecundario) Then
-                        HashPkTipoDisciplinaSecundario.TryGetValue(IdTipoDisciplinaSecundario, FormacaoSecundario)
+                        HashPkTipoDisciplinaSecundario.TryGetValue(IdTipoDisciplinaSecundario, designacaoTipoDisciplina)
                     End If
-                    If FormacaoSecundario Is Nothing Then
-                        FormacaoSecundario = ""
+                    If designacaoTipoDisciplina Is Nothing Then
+                        designacaoTipoDisciplina = ""
                     End If
 
                     Dim p As DTODisciplinaTurmaMISIAluno_Simple = Nothing
@@ -549,7 +547,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
 
 
                     If ehSecundario Then
-                        obj.FormacaoSecundario = SharedFunctions.GetFormacaoSecundario(FormacaoSecundario, 0)
+                        obj.FormacaoSecundario = SharedFunctions.GetFormacaoSecundario(designacaoTipoDisciplina, 0)
 
                         If FK_SituacaoMatricula = 3 Then
                             obj.Situacao = "MA"
@@ -606,7 +604,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                         Dim idGrupo As Integer = Data.DataRows.Try(r, "FK_GrupoOpcaoDisciplinar", 0)
 
                         Dim chave = "{""IdDisciplina"":" & idDisciplina & ",""IdGrupo"":" & idGrupo & ",""IdTipo"":" & idTipo & "}"
-                        Dim lNotas = dtNotas(chave & "#" & idAluno & "#" & idt)
+                        Dim lNotas = notasSemestre(chave & "#" & idAluno & "#" & idt)
 
                         For Each momento In SharedVars.momentosAvaliacao
                             If Not momento.Intercalar Then
@@ -699,7 +697,6 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                     obj.lAvaliacaoModulos = New List(Of registo.Avaliacao)
 
                     obj.lUFCD = New List(Of String)
-                    Dim lCEF = dtNotasCEF
                     Dim ModulosVocacionaisLinha = HashModulosVocacionaisLinha(IdLinhaMatricula).ToList()
                     If ModulosVocacionaisLinha.Any() Then
                         Dim lMatrizModuloVocacional = ModulosVocacionaisLinha.Select(Function(x) x.Fk_MatrizModuloVocacional).ToList().Where(Function(id) HashModulosVocacionaisMatriz.ContainsKey(id)).[Select](Function(id) HashModulosVocacionaisMatriz(id)).ToList()
@@ -707,9 +704,9 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                             obj.lUFCD = lMatrizModuloVocacional.Select(Function(x) x.Cod).ToList()
                         End If
 
-                        If lMatrizModuloVocacional.Any() AndAlso lCEF IsNot Nothing Then
+                        If lMatrizModuloVocacional.Any() AndAlso notasCEF IsNot Nothing Then
                             For Each m In lMatrizModuloVocacional
-                                Dim notasModulo = lCEF(m.Fk_MatrizCurricular.ToString() & "#" & m.Pk_MatrizModuloVocacional.ToString() & "#" & idAluno.ToString())
+                                Dim notasModulo = notasCEF(m.Fk_MatrizCurricular.ToString() & "#" & m.Pk_MatrizModuloVocacional.ToString() & "#" & idAluno.ToString())
                                 If notasModulo.Any() Then
                                     Dim valor = notasModulo.First().Valor
                                     Dim data = notasModulo.First().Data
@@ -815,7 +812,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                             obj.lUFCD = New List(Of String)
 
                             obj.IdTurma = codigoTurma
-                            obj.App = 1
+                            obj.App = AppItem.Profissional
 
                             obj.IdMatricula = IdMatricula
 
@@ -1122,8 +1119,8 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
 
         Dim listaEscolas As New HashSet(Of Integer),
             listaAlunos As New HashSet(Of Integer),
-            listaEe As New HashSet(Of Integer),
-            listaLinhasDiscProfList As New HashSet(Of Tuple(Of Integer, AppItem)),
+            idsCodigoPostal As New HashSet(Of Integer),
+            idsTurmaPorApp As New HashSet(Of Tuple(Of Integer, AppItem)),
             listaIdsEEAlunos As New List(Of Integer),
             listaIdsEEProfissional As New List(Of Integer),
             hashEscolaFilhos As New Dictionary(Of Integer, List(Of registo))
@@ -1131,8 +1128,8 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
         For Each u In dts
             listaEscolas.Add(u.FK_Escola)
             listaAlunos.Add(u.FK_IdentAluno)
-            listaEe.Add(u.id_cp_ee)
-            listaLinhasDiscProfList.Add(Tuple.Create(u.IdTurma, CType(u.App, AppItem)))
+            idsCodigoPostal.Add(u.id_cp_ee)
+            idsTurmaPorApp.Add(Tuple.Create(u.IdTurma, CType(u.App, AppItem)))
             If u.regular OrElse u.efa Then listaIdsEEAlunos.Add(u.IdEE)
             If u.profissional Then listaIdsEEProfissional.Add(u.IdEE)
 
@@ -1149,13 +1146,13 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
         Dim lAlunos = DaAlunosLite(listaAlunos.ToList())
 
         For Each a In lAlunos.Values
-            listaEe.Add(a.Id_Codigo_Postal)
+            idsCodigoPostal.Add(a.Id_Codigo_Postal)
         Next
 
-        Dim LookUpCP As New LookupCodigoPostal_v2(listaEe.ToList())
+        Dim LookUpCP As New LookupCodigoPostal_v2(idsCodigoPostal.ToList())
         Dim LookupNac As New LookupNacionalidade_v2()
 
-        Dim lookupTurma As New LookupCodigoTurmaME_v2(listaLinhasDiscProfList.ToList())
+        Dim lookupTurma As New LookupCodigoTurmaME_v2(idsTurmaPorApp.ToList())
 
         Dim HashDisciplinaIgefe As New Dictionary(Of String, IgefeLIB.Models.Disciplina)
 
@@ -1167,9 +1164,9 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
             Dim listaAlunos2 As New List(Of EXP_Aluno_IGEFE.JS_Matricula_v2.PAln_v2)
             Dim lFilhos = escola.Value
 
-            Dim aess As DALIDENT.EscolasAgrupamento = Nothing
-            If HashAgrupamentoDeEscola.TryGetValue(escola.Key, aess) Then
-                Dim codEscola As String = aess.CodigoEscolaMISI
+            Dim escolaAgrupamento As DALIDENT.EscolasAgrupamento = Nothing
+            If HashAgrupamentoDeEscola.TryGetValue(escola.Key, escolaAgrupamento) Then
+                Dim codEscola As String = escolaAgrupamento.CodigoEscolaMISI
                 If String.IsNullOrEmpty(codEscola) Then
                     codEscola = lFilhos.First().CodEscolaFallback
                 End If
@@ -1211,15 +1208,15 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                         End If
 
                         If Not String.IsNullOrEmpty(idTipoDoc) Then
-                            Dim cal = "PT"
+                            Dim paisEmissao = "PT"
                             If idTipoDoc <> "AUT" Then
-                                cal = LookupNac.GetNacionalidade(aluno.Id_Nacionalidade)
+                                paisEmissao = LookupNac.GetNacionalidade(aluno.Id_Nacionalidade)
                             End If
 
                             Dim nFiscal = If(aluno.NFiscalHasValue, aluno.NFiscal.ToString(), "")
                             Dim lDoc = {New EXP_Aluno_IGEFE.PDi_v2(idTipoDoc, outroDoc, suf, nFiscal,
                                             Nz(aluno.SubsidioNumero), Nz(aluno.N_Benef),
-                                            aluno.ValidadeDocIdent.To_ddmmyyyy_ZeroPadded(), cal)}.ToList()
+                                            aluno.ValidadeDocIdent.To_ddmmyyyy_ZeroPadded(), paisEmissao)}.ToList()
 
                             Dim listaTurmas As New List(Of EXP_Aluno_IGEFE.JS_Matricula_v2.TrmPAlu_v2)
 
@@ -1304,20 +1301,19 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
                                 'Sera alterado ano_letivo_prox em função do tipo de ensino.....
                                 'Porem, a matricula será sempre para Ano_letivo_prox......
 
-                                Dim preq As List(Of EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2)
-                                preq = Nothing
+                                Dim perfis As List(Of EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2)
+                                perfis = Nothing
                                 If Not String.IsNullOrEmpty(escalao) Then
 
-                                    Dim cursoProfExpTraducao = {New EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2("ASE", escalao, f.DataMatriculaSituacaoGlobal.To_ddmmyyyy_ZeroPadded(), New Date(SharedVars.AnoLetivo + 1, 8, 31).To_ddmmyyyy_ZeroPadded())}.ToList()
-                                    preq = cursoProfExpTraducao
+                                    perfis = {New EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2("ASE", escalao, f.DataMatriculaSituacaoGlobal.To_ddmmyyyy_ZeroPadded(), New Date(SharedVars.AnoLetivo + 1, 8, 31).To_ddmmyyyy_ZeroPadded())}.ToList()
                                 End If
                                 If f.NEE Then
                                     'Incluir NEE
                                     Dim NEE = New EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2("EIC", "EIC_EIC", f.DataMatriculaSituacaoGlobal.To_ddmmyyyy_ZeroPadded(), New Date(SharedVars.AnoLetivo + 1, 8, 31).To_ddmmyyyy_ZeroPadded())
-                                    If preq Is Nothing Then
-                                        preq = New List(Of EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2)
+                                    If perfis Is Nothing Then
+                                        perfis = New List(Of EXP_Aluno_IGEFE.JS_Matricula_v2.PrfPAlu_v2)
                                     End If
-                                    preq.Add(NEE)
+                                    perfis.Add(NEE)
                                 End If
 
                                 If f.SituacaoGlobal = "TR" Then
@@ -1339,7 +1335,7 @@ where Modulo in (" & lModuloIds & ") And Disciplina in (" & lCurricularIds & ") 
 
 
                                 listaAlunos2.Add(New EXP_Aluno_IGEFE.JS_Matricula_v2.PAln_v2(Nz(aluno.Id_Igefe), f.SituacaoGlobal, f.DataMatriculaSituacaoGlobal.To_ddmmyyyy_ZeroPadded(), data_situac_glb,
-                                                   SharedFunctions.GetCCL(f.PK_NivelEnsino), ano.ToString(), cal_mdl, "", "", f.tp_crs, "", area_rch, preq, listaTurmas))
+                                                   SharedFunctions.GetCCL(f.PK_NivelEnsino), ano.ToString(), cal_mdl, "", "", f.tp_crs, "", area_rch, perfis, listaTurmas))
 
                                 Dim ee = (If(f.OutroDocIdent_EE Is Nothing, "", f.OutroDocIdent_EE)).Replace(" ", "").Trim()
                                 Dim suf_ee = ""
