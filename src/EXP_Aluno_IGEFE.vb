@@ -126,16 +126,14 @@ Public Class Exportacao_v2
     End Function
 
     Public Function GetAluno() As EXP_Aluno_IGEFE.JS_Aluno_v2
-        Dim t = New ExpAluno_v2().Generate()
-        Return t.Item1
+        Return New ExpAluno_v2().Generate().Item1
     End Function
     Public Function GetAluno_JSON() As String
         Return GetAluno().ToJson()
     End Function
 
     Public Function GetMatricula() As EXP_Aluno_IGEFE.JS_Matricula_v2
-        Dim t = New ExpAluno_v2().Generate()
-        Return t.Item2
+        Return New ExpAluno_v2().Generate().Item2
     End Function
     Public Function GetMatricula_JSON() As String
         Return GetMatricula().ToJson()

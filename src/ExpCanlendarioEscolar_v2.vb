@@ -14,18 +14,18 @@ Public Class ExpCanlendarioEscolar_v2
         Dim ListConfigTurma As New Dictionary(Of Integer, InovarDal.DataStructRegular.ConfigTurmaAvaliacao)
         Dim ListConfigTurmaSemestres As New Dictionary(Of Integer, InovarDal.DataStructRegular.ConfigTurmaAvaliacaoSemestres)
 
-        Dim ListConfigTurmaEFA As New Dictionary(Of Integer, InovarDal.DataStructRegular.ConfigTurmaAvaliacao)
-        Dim ListConfigTurmaSemestresEFA As New Dictionary(Of Integer, InovarDal.DataStructRegular.ConfigTurmaAvaliacaoSemestres)
+        Dim ListConfigTurmaProfissional As New Dictionary(Of Integer, InovarDal.DataStructRegular.ConfigTurmaAvaliacao)
+        Dim ListConfigTurmaSemestresProfissional As New Dictionary(Of Integer, InovarDal.DataStructRegular.ConfigTurmaAvaliacaoSemestres)
 
+        Dim ListIdOrganizacao_Periodo As New List(Of Integer)
         Dim ListIdOrganizacao_Semestre As New List(Of Integer)
-        Dim ListIdOrganizacao_S_ALL As New List(Of Integer)
 
         ' These organisation lists are loaded only in semester mode. Otherwise they stay empty and
         ' are not read.
         If SharedVars.semestres Then
             Dim periodos = InovarServices.PeriodosConfiguraveis.PeriodosLetivosConfiguraveisService.GetByAnoLetivo(SharedVars.AnoLetivo)
-            ListIdOrganizacao_Semestre = periodos.FindAll(Function(x) x.Tipo = 0).Select(Function(x) x.Id).ToList
-            ListIdOrganizacao_S_ALL = periodos.FindAll(Function(x) x.Tipo = 1).Select(Function(x) x.Id).ToList
+            ListIdOrganizacao_Periodo = periodos.FindAll(Function(x) x.Tipo = 0).Select(Function(x) x.Id).ToList
+            ListIdOrganizacao_Semestre = periodos.FindAll(Function(x) x.Tipo = 1).Select(Function(x) x.Id).ToList
 
         End If
 
@@ -45,9 +45,9 @@ Public Class ExpCanlendarioEscolar_v2
             Dim PeriodoSvcProf As InovarServices.IDadosExtraTurmaService = InovarServices.DadosExtraTurmaFactory.GetService(AppItem.Profissional)
             Dim ListaIdsTurmas = dataSource.FindAll(Function(x) x.profissional).Select(Function(x) x.pk_turma)
             If SharedVars.semestres Then
-                ListConfigTurmaSemestresEFA = PeriodoSvcProf.GetMany(Of InovarDal.DataStructRegular.ConfigTurmaAvaliacaoSemestres)(ListaIdsTurmas)
+                ListConfigTurmaSemestresProfissional = PeriodoSvcProf.GetMany(Of InovarDal.DataStructRegular.ConfigTurmaAvaliacaoSemestres)(ListaIdsTurmas)
             Else
-                ListConfigTurmaEFA = PeriodoSvcProf.GetMany(Of InovarDal.DataStructRegular.ConfigTurmaAvaliacao)(ListaIdsTurmas)
+                ListConfigTurmaProfissional = PeriodoSvcProf.GetMany(Of InovarDal.DataStructRegular.ConfigTurmaAvaliacao)(ListaIdsTurmas)
             End If
         End If
 
@@ -57,15 +57,13 @@ Public Class ExpCanlendarioEscolar_v2
             ' Rows without a school code are left out of the export entirely.
             If Not item.Key Is Nothing Then
                 For Each registo In item
-                    Dim temAE = registo.profissional
-                    Dim isEFA = registo.efa
                     Dim anoAExportar = SharedFunctions.RetificaAnoParaExportacao(registo.fk_ano)
                     ' Negative years from the adjustment are clamped to 0.
                     If anoAExportar < 0 Then
                         anoAExportar = 0
                     End If
 
-                    Dim modelo = SharedFunctions.GetMdl(registo.fk_nivelensino, temAE, False, registo.efa)
+                    Dim modelo = SharedFunctions.GetMdl(registo.fk_nivelensino, registo.profissional, False, registo.efa)
 
                     If SharedVars.semestres Then
                         Dim periodo As InovarDal.DataStructRegular.ConfigTurmaAvaliacaoSemestres = Nothing
@@ -77,8 +75,8 @@ Public Class ExpCanlendarioEscolar_v2
                         ' professional configuration, because this lookup runs last. The two
                         ' dictionaries stay separate because their class ids come from two
                         ' different databases.
-                        If registo.profissional AndAlso ListConfigTurmaSemestresEFA.ContainsKey(registo.pk_turma) Then
-                            periodo = ListConfigTurmaSemestresEFA(registo.pk_turma)
+                        If registo.profissional AndAlso ListConfigTurmaSemestresProfissional.ContainsKey(registo.pk_turma) Then
+                            periodo = ListConfigTurmaSemestresProfissional(registo.pk_turma)
                         End If
 
                         ' A class with no stored configuration contributes no dates.
@@ -90,7 +88,7 @@ Public Class ExpCanlendarioEscolar_v2
                                     ' An organisation id listed as Tipo 0 sends its periods to the
                                     ' "PER" calendar. One listed as Tipo 1 sends them to "SEM". A
                                     ' class whose organisation is in neither list adds nothing.
-                                    If ListIdOrganizacao_Semestre.Contains(periodo.IdOrganizacao) Then
+                                    If ListIdOrganizacao_Periodo.Contains(periodo.IdOrganizacao) Then
                                         Dim fk_cal_temp = $"{perio.PeriodoClassico}_PER"
                                         listapcaltemp.Add(New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcaltemp(fk_cal_temp, anoAExportar, modelo, perio.Inicio, perio.Fim))
                                     End If
@@ -98,7 +96,7 @@ Public Class ExpCanlendarioEscolar_v2
                                     ' Only classic periods 1 and 3 are given semester codes: 1
                                     ' becomes "1_SEM" and 3 becomes "2_SEM". Any other period is
                                     ' added with an empty type.
-                                    If ListIdOrganizacao_S_ALL.Contains(periodo.IdOrganizacao) Then
+                                    If ListIdOrganizacao_Semestre.Contains(periodo.IdOrganizacao) Then
                                         Dim fk_cal_temp = ""
                                         If perio.PeriodoClassico = 1 Then
                                             fk_cal_temp = "1_SEM"
@@ -119,8 +117,8 @@ Public Class ExpCanlendarioEscolar_v2
                         If registo.regular AndAlso ListConfigTurma.ContainsKey(registo.pk_turma) Then
                             periodo = ListConfigTurma(registo.pk_turma)
                         End If
-                        If registo.profissional AndAlso ListConfigTurmaEFA.ContainsKey(registo.pk_turma) Then
-                            periodo = ListConfigTurmaEFA(registo.pk_turma)
+                        If registo.profissional AndAlso ListConfigTurmaProfissional.ContainsKey(registo.pk_turma) Then
+                            periodo = ListConfigTurmaProfissional(registo.pk_turma)
                         End If
 
                         ' Without semesters, every configured class adds three fixed terms: 1_PER,
@@ -156,9 +154,7 @@ Public Class ExpCanlendarioEscolar_v2
         ' Builds a four-digit school-year code from two two-digit years. For example, 2023 gives
         ' "23" & "24" = "2324". This needs a year of at least four digits, or Substring throws.
         Dim anoletivoSTR = SharedVars.AnoLetivo.ToString.Substring(2, 2) & (SharedVars.AnoLetivo + 1).ToString.Substring(2, 2)
-        Dim res = New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario(SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded, SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, anoletivoSTR, lista_pesc)
-
-        Return res
+        Return New ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario(SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded, SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, anoletivoSTR, lista_pesc)
     End Function
     Private Function GetAgrupado(lista As List(Of ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcaltemp)) As List(Of ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Calendario.pcal)
         ' The anonymous type uses Key fields, so groups are formed by value on type, year and

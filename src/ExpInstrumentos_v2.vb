@@ -69,7 +69,7 @@ Public Class ExpInstrumentos_v2
         ' temProfissional is set, so this dictionary is loaded whenever they can appear.
         If SharedVars.temProfissional Then Agr_profissional = (New SharedFunctions).GetDicionarioDeAgrupacoesProfissional
 
-        ' Year designations are only needed for InovarMais classes. Professional years use the
+        ' Year designations are only needed for regular classes. Professional years use the
         ' fixed mapping below.
         Dim DictNomeAnoEscolar = InovarServices.EnsinoBasico.UtilService.HashNomeAnoEscolar(registos.Where(Function(x) x.AplicacaoOrigem = AppItem.Regular).Select(Function(x) x.FK_Ano).Distinct.ToList)
         Dim listaTurmaApp = registos.Select(Function(x) Tuple.Create(x.PK_Turma, CType(x.AplicacaoOrigem, AppItem))).Distinct.ToList
@@ -156,9 +156,9 @@ Public Class ExpInstrumentos_v2
 
         ' Two-digit school year pair, for example 2019 gives "1920". AnoLetivo must have at least
         ' four digits.
-        Dim idEI = SharedVars.AnoLetivo.ToString.Substring(2, 2) & (SharedVars.AnoLetivo + 1).ToString.Substring(2, 2)
+        Dim codigoAnoLetivo = SharedVars.AnoLetivo.ToString.Substring(2, 2) & (SharedVars.AnoLetivo + 1).ToString.Substring(2, 2)
 
-        Return New EXP_Aluno_IGEFE.JS_Instrumento(SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded, SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, idEI, pescLst)
+        Return New EXP_Aluno_IGEFE.JS_Instrumento(SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded, SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, codigoAnoLetivo, pescLst)
     End Function
 
     Private Shared Function ConstruirTiposInstrumento() As Dictionary(Of String, String)

@@ -43,53 +43,53 @@ Public Class ExpInstrumentos_v2_Old
                 Dim codTurma As String = ""
                 Dim CodTurmaEscola = DataAcessFactorys.TurmasIgefeFactory.GetCodigoDGEstE(Turma.Key.PK_Turma, Turma.Key.AplicacaoOrigem)
 
-                If Turma.Key.AplicacaoOrigem = 2 Then
+                If Turma.Key.AplicacaoOrigem = AppItem.Regular Then
                     ' The indexer throws if this class is missing from the dictionary, so every
                     ' exported regular class must have an entry.
                     Dim InfoTurma = infoTurmasRegulares(Turma.Key.PK_Turma)
                     Dim ano = niveis.FirstOrDefault(Function(x) x.Pk_NomeAnoEscolar = Turma.Key.FK_Ano)
-                    Dim seriation = ""
+                    Dim anoTurma = ""
                     If ano IsNot Nothing Then
-                        seriation = ano.Designacao
+                        anoTurma = ano.Designacao
                     End If
 
                     ' The shape is prefix, Item1, a dash, year designation, Item2; for example
                     ' Item1 = 123, designation "7", Item2 "A" gives prefix + "123-7A".
-                    codTurma = $"{SharedVars.regularPrefixTurma}{InfoTurma.Item1}-{seriation}{InfoTurma.Item2}"
+                    codTurma = $"{SharedVars.regularPrefixTurma}{InfoTurma.Item1}-{anoTurma}{InfoTurma.Item2}"
                 Else
                     Dim infoTurma = infoTurmasProfissionais(Turma.Key.PK_Turma)
-                    Dim seriation = ""
+                    Dim anoTurma = ""
                     ' Only years 14, 15 and 16 get a year part ("10", "11", "12"); any other year
                     ' leaves it empty.
                     If Turma.Key.FK_Ano = 14 Then
-                        seriation = "10"
+                        anoTurma = "10"
                     End If
                     If Turma.Key.FK_Ano = 15 Then
-                        seriation = "11"
+                        anoTurma = "11"
                     End If
                     If Turma.Key.FK_Ano = 16 Then
-                        seriation = "12"
+                        anoTurma = "12"
                     End If
-                    codTurma = $"{SharedVars.profissionalPrefixTurma}{infoTurma.Item1}-{seriation}{infoTurma.Item2}"
+                    codTurma = $"{SharedVars.profissionalPrefixTurma}{infoTurma.Item1}-{anoTurma}{infoTurma.Item2}"
                 End If
                 Dim _pdscpl As New List(Of JS_Instrumento.pdscpl)
                 ' One subject entry per distinct subject payload and teacher tax number, so the
                 ' same subject taught by two teachers appears twice.
-                For Each discplOrDiNumb In Turma.GroupBy(Function(x) New With {Key x.Igefe, Key x.NumeroContribuinte})
+                For Each grupoDisciplina In Turma.GroupBy(Function(x) New With {Key x.Igefe, Key x.NumeroContribuinte})
                     ' Rows with an empty or "{}" subject payload are skipped entirely, together
                     ' with their instruments.
-                    If Not String.IsNullOrEmpty(discplOrDiNumb.Key.Igefe) AndAlso discplOrDiNumb.Key.Igefe <> "{}" Then
-                        Dim dis As Disciplina = discplOrDiNumb.Key.Igefe.FromJson(Of Disciplina)()
+                    If Not String.IsNullOrEmpty(grupoDisciplina.Key.Igefe) AndAlso grupoDisciplina.Key.Igefe <> "{}" Then
+                        Dim dis As Disciplina = grupoDisciplina.Key.Igefe.FromJson(Of Disciplina)()
                         Dim _pinstr As New List(Of JS_Instrumento.pinstr)
 
-                        For Each instrument In discplOrDiNumb
+                        For Each instrument In grupoDisciplina
                             ' An unrecognised description yields an empty type, but the instrument
                             ' is still exported.
-                            Dim strTipoIntrumento = GetTipoInstrumento(instrument.Instrumento)
-                            _pinstr.Add(New JS_Instrumento.pinstr(strTipoIntrumento, instrument.Instrumento, instrument.Data.To_ddmmyyyy_ZeroPadded))
+                            Dim tipoInstrumento = GetTipoInstrumento(instrument.Instrumento)
+                            _pinstr.Add(New JS_Instrumento.pinstr(tipoInstrumento, instrument.Instrumento, instrument.Data.To_ddmmyyyy_ZeroPadded))
                         Next
                         ' CInt throws on a tax number that is not numeric.
-                        _pdscpl.Add(New JS_Instrumento.pdscpl(dis.cod_disciplina, CInt(discplOrDiNumb.Key.NumeroContribuinte), _pinstr))
+                        _pdscpl.Add(New JS_Instrumento.pdscpl(dis.cod_disciplina, CInt(grupoDisciplina.Key.NumeroContribuinte), _pinstr))
                     End If
                 Next
                 If _pdscpl.Any() Then
@@ -102,8 +102,8 @@ Public Class ExpInstrumentos_v2_Old
         Next
         ' Two-digit school-year code, for example 2023 gives "23" + "24" = "2324"; the year must
         ' have at least four digits or Substring throws.
-        Dim ayear = SharedVars.AnoLetivo.ToString().Substring(2, 2) + (SharedVars.AnoLetivo + 1).ToString().Substring(2, 2)
-        Return New JS_Instrumento(SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded(), SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, ayear, _pesc)
+        Dim codigoAnoLetivo = SharedVars.AnoLetivo.ToString().Substring(2, 2) + (SharedVars.AnoLetivo + 1).ToString().Substring(2, 2)
+        Return New JS_Instrumento(SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded(), SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, codigoAnoLetivo, _pesc)
 
     End Function
     ''' <summary>
@@ -111,43 +111,43 @@ Public Class ExpInstrumentos_v2_Old
     ''' match, so "Teste 1" gives "". A Nothing description throws on ToLower.
     ''' </summary>
     Private Function GetTipoInstrumento(descricao As String) As String
-        Dim foo = descricao.ToLower.StripAccents()
+        Dim descricaoNormalizada = descricao.ToLower.StripAccents()
 
         ' The expected names go through the same normalisation so both sides compare
         ' like-for-like.
-        Dim passageOptionTeste = "Teste".ToLower.StripAccents()
-        Dim passageOptionExame = "Exame".ToLower.StripAccents()
-        Dim passageOptionTrabalho = "Trabalho".ToLower.StripAccents()
-        Dim passageOptionProjetoInd = "projeto individual".ToLower.StripAccents()
-        Dim passageOptionProjetoGrupo = "projeto em grupo".ToLower.StripAccents()
-        Dim passageOptionApresentacao = "Apresentação oral".ToLower.StripAccents()
-        Dim passageOptionFicha = "Ficha de trabalho".ToLower.StripAccents()
-        Dim passageOptionQuestionário = "Questionário".ToLower.StripAccents()
-        Dim passageOptionPortefolio = "Portefólio".ToLower.StripAccents()
-        Dim passageOptionProblema = "Questão de aula".ToLower.StripAccents()
-        Dim passageOptionRelatório = "Relatório".ToLower.StripAccents()
-        If foo.IsIn(passageOptionTeste, passageOptionExame) Then
+        Dim opcaoTeste = "Teste".ToLower.StripAccents()
+        Dim opcaoExame = "Exame".ToLower.StripAccents()
+        Dim opcaoTrabalho = "Trabalho".ToLower.StripAccents()
+        Dim opcaoProjetoInd = "projeto individual".ToLower.StripAccents()
+        Dim opcaoProjetoGrupo = "projeto em grupo".ToLower.StripAccents()
+        Dim opcaoApresentacao = "Apresentação oral".ToLower.StripAccents()
+        Dim opcaoFicha = "Ficha de trabalho".ToLower.StripAccents()
+        Dim opcaoQuestionário = "Questionário".ToLower.StripAccents()
+        Dim opcaoPortefolio = "Portefólio".ToLower.StripAccents()
+        Dim opcaoQuestaoAula = "Questão de aula".ToLower.StripAccents()
+        Dim opcaoRelatório = "Relatório".ToLower.StripAccents()
+        If descricaoNormalizada.IsIn(opcaoTeste, opcaoExame) Then
             Return "TES"
         End If
-        If foo.IsIn(passageOptionTrabalho, passageOptionProjetoInd, passageOptionProjetoGrupo) Then
+        If descricaoNormalizada.IsIn(opcaoTrabalho, opcaoProjetoInd, opcaoProjetoGrupo) Then
             Return "TRA"
         End If
-        If foo = passageOptionApresentacao Then
+        If descricaoNormalizada = opcaoApresentacao Then
             Return "APR"
         End If
-        If foo = passageOptionFicha Then
+        If descricaoNormalizada = opcaoFicha Then
             Return "FIC"
         End If
-        If foo = passageOptionQuestionário Then
+        If descricaoNormalizada = opcaoQuestionário Then
             Return "QST"
         End If
-        If foo = passageOptionPortefolio Then
+        If descricaoNormalizada = opcaoPortefolio Then
             Return "PRT"
         End If
-        If foo = passageOptionProblema Then
+        If descricaoNormalizada = opcaoQuestaoAula Then
             Return "QAL"
         End If
-        If foo = passageOptionRelatório Then
+        If descricaoNormalizada = opcaoRelatório Then
             Return "REL"
         End If
         Return ""

@@ -21,15 +21,15 @@ Public Class ExpPlanoCurricular
         Dim escolas = (From x In lst Select x.CodigoEscolaMISI).Distinct
         Dim pescs As New List(Of EXP_PlanoCurricular_IGEFE.PEsc)
 
-        For Each pesc In escolas
+        For Each codEscola In escolas
 
             ' This is a deferred query, so each loop below filters lst again.
             Dim dadosEscola = From x In lst
-                              Where x.CodigoEscolaMISI = pesc
+                              Where x.CodigoEscolaMISI = codEscola
 
 
-            Dim cursos = From n In dadosEscola
-                         Where n.CodigoEscolaMISI = pesc
+            Dim ciclos = From n In dadosEscola
+                         Where n.CodigoEscolaMISI = codEscola
                          Select n.FK_NivelEnsino, n.profissional, n.regular, n.recorrente, n.efa
                          Distinct
 
@@ -75,7 +75,7 @@ Public Class ExpPlanoCurricular
                 crsDscpls.Add(New EXP_PlanoCurricular_IGEFE.CrsDscpl(GetCCL(c.FK_NivelEnsino), GetMod(c.FK_NivelEnsino, c.profissional, c.recorrente, c.efa), c.PK_Curso, paes))
             Next
 
-            For Each ne In cursos
+            For Each ne In ciclos
                 Dim crs As New List(Of EXP_PlanoCurricular_IGEFE.PCr)
                 ' Courses are matched on teaching level and on the type flags of this entry.
                 For Each cr In (From c In dadosEscola
@@ -86,7 +86,7 @@ Public Class ExpPlanoCurricular
                 pcls.Add(New EXP_PlanoCurricular_IGEFE.PCcl(GetCCL(ne.FK_NivelEnsino), GetMod(ne.FK_NivelEnsino, ne.profissional, ne.recorrente, ne.efa), crs))
             Next
 
-            pescs.Add(New EXP_PlanoCurricular_IGEFE.PEsc(pesc, pcls, pDscpls, crsDscpls))
+            pescs.Add(New EXP_PlanoCurricular_IGEFE.PEsc(codEscola, pcls, pDscpls, crsDscpls))
         Next
         Return New EXP_PlanoCurricular_IGEFE.JS_PlanoCurricular(data, Versao, CodUnidadeOrganica, anoLetivo2d, pescs)
     End Function
@@ -116,15 +116,15 @@ Public Class ExpPlanoCurricular
 
         For Each row As DataRow In SQL.Q(BdItem.Regular, cmd, SQL.Parameter("AnoLetivo", AnoLetivo)).Rows
             Dim rg As New registo
-            rg.CodigoEscolaMISI = CStr(DataRows.Try(row, "CodigoEscolaMISI"))
+            rg.CodigoEscolaMISI = DataRows.Try(row, "CodigoEscolaMISI")
             ' The source prefix keeps course keys from the three databases apart, so equal numeric
             ' keys from regular and vocational stay separate courses and disciplines.
             rg.PK_Curso = regularPrefixCurso & DataRows.Try(row, "PK_Curso", 0)
-            rg.Codigo_Interno = CStr(DataRows.Try(row, "Codigo_Interno"))
-            rg.Nome = CStr(DataRows.Try(row, "Nome"))
+            rg.Codigo_Interno = DataRows.Try(row, "Codigo_Interno")
+            rg.Nome = DataRows.Try(row, "Nome")
             rg.PK_Disciplina = regularPrefixDisciplina & DataRows.Try(row, "PK_Disciplina", 0)
             rg.CodigoMisiDisciplina = DataRows.Try(row, "CodigoMISI", 0)
-            rg.NomeExtenso = CStr(DataRows.Try(row, "NomeExtenso"))
+            rg.NomeExtenso = DataRows.Try(row, "NomeExtenso")
             rg.FK_Ano = DataRows.Try(row, "FK_Ano", 0)
             rg.FK_NivelEnsino = DataRows.Try(row, "FK_NivelEnsino", 0)
             rg.regular = True
@@ -170,11 +170,11 @@ Public Class ExpPlanoCurricular
                 ' read above.
                 rg.CodigoEscolaMISI = If(String.IsNullOrEmpty(stringEscola), EscolaMisi.ToString, stringEscola)
                 rg.PK_Curso = profissionalPrefixCurso & DataRows.Try(Of Integer)(row, "PK_Curso", 0)
-                rg.Nome = CStr(DataRows.Try(row, "Nome"))
+                rg.Nome = DataRows.Try(row, "Nome")
                 rg.Codigo_Interno = ""
                 rg.PK_Disciplina = profissionalPrefixDisciplina & DataRows.Try(Of Integer)(row, "PK_Disciplina", 0)
                 rg.CodigoMisiDisciplina = DataRows.Try(row, "Cod_MISI", 0)
-                rg.NomeExtenso = CStr(DataRows.Try(row, "NomeExtenso"))
+                rg.NomeExtenso = DataRows.Try(row, "NomeExtenso")
                 rg.FK_Ano = DataRows.Try(row, "FK_Ano", 0)
                 rg.FK_NivelEnsino = DataRows.Try(row, "FK_NivelEnsino", 0)
                 rg.regular = False
@@ -210,11 +210,11 @@ Public Class ExpPlanoCurricular
                 Dim rg As New registo
                 rg.CodigoEscolaMISI = CodEscola
                 rg.PK_Curso = recorrentePrefixCurso & DataRows.Try(row, "PK_Curso", 0)
-                rg.Nome = CStr(DataRows.Try(row, "Nome"))
+                rg.Nome = DataRows.Try(row, "Nome")
                 rg.Codigo_Interno = ""
                 rg.PK_Disciplina = recorrentePrefixDisciplina & DataRows.Try(row, "PK_Disciplina", 0)
                 rg.CodigoMisiDisciplina = DataRows.Try(row, "Cod_MISI", 0)
-                rg.NomeExtenso = CStr(DataRows.Try(row, "NomeExtenso"))
+                rg.NomeExtenso = DataRows.Try(row, "NomeExtenso")
                 rg.FK_Ano = DataRows.Try(row, "FK_Ano", 0)
                 rg.FK_NivelEnsino = DataRows.Try(row, "FK_NivelEnsino", 0)
                 rg.regular = False

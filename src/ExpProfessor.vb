@@ -18,28 +18,28 @@ Public Class ExpProfessor
         ' AnoLetivo 2023 gives "2324". This needs AnoLetivo to have at least four digits, or
         ' Substring throws.
         Dim anoLectivoIGEFE = SharedVars.AnoLetivo.ToString.Substring(2, 2) & (SharedVars.AnoLetivo + 1).ToString.Substring(2, 2)
-        Dim df = GetDataSource()
+        Dim registos = GetDataSource()
 
         ' Each distinct MISI school code becomes one school node, holding only the rows of that
         ' school.
-        Dim ReferenciasEscola = df.Select(Function(x) x.codEscola).Distinct
+        Dim ReferenciasEscola = registos.Select(Function(x) x.codEscola).Distinct
 
         Dim Escolas As New List(Of EXP_Professor_IGEFE.PEsc)
 
         For Each codEscola In ReferenciasEscola
             ''''''''''''' construir o Nodo da escola
             ' filtrar dados desta escola
-            Dim dataEscola = df.Where(Function(x) x.codEscola = codEscola)
+            Dim dataEscola = registos.Where(Function(x) x.codEscola = codEscola)
 
             ' Professores desta escola
             Dim professores As New List(Of EXP_Professor_IGEFE.PPrf)
 
             ' selecionar os NIF distintos dos professores para criar nodo a partir deles
-            Dim NIF = dataEscola.Select(Function(t) t.NIF).Distinct
+            Dim nifs = dataEscola.Select(Function(t) t.NIF).Distinct
 
-            For Each nif1 In NIF
+            For Each nif In nifs
 
-                Dim NodoPrfDoc = dataEscola.Where(Function(d) d.NIF = nif1)
+                Dim NodoPrfDoc = dataEscola.Where(Function(d) d.NIF = nif)
 
                 Dim Turmas As New List(Of EXP_Professor_IGEFE.PTl)
                 Dim ReferenciasTurma = NodoPrfDoc.Select(Function(d) New With {Key d.Carga, Key d.PK_Disciplina, Key d.Inicio, Key d.Fim, Key d.CodigoMisiDisciplina, Key d.ParametroDisciplinaMISI, Key d.FormacaoSecundario}).Distinct
@@ -49,7 +49,7 @@ Public Class ExpProfessor
                     ' Classes are matched on discipline, weekly load and dates only, so keys that
                     ' differ only in the MISI code, parameter or secondary training get the same
                     ' class list.
-                    Dim turmasPrfDiscTurno = NodoPrfDoc.Where(Function(dtp) dtp.NIF = nif1 And dtp.PK_Disciplina = turma.PK_Disciplina And dtp.Carga = turma.Carga And dtp.Inicio = turma.Inicio And dtp.Fim = turma.Fim)
+                    Dim turmasPrfDiscTurno = NodoPrfDoc.Where(Function(dtp) dtp.NIF = nif And dtp.PK_Disciplina = turma.PK_Disciplina And dtp.Carga = turma.Carga And dtp.Inicio = turma.Inicio And dtp.Fim = turma.Fim)
 
                     Dim l = New List(Of EXP_Professor_IGEFE.PTrmSl)
                     Dim Referencias = turmasPrfDiscTurno.Select(Function(dtp) New With {Key dtp.PK_Turma, Key dtp.FK_NivelEnsino, Key dtp.PK_Curso, Key dtp.FK_Ano, Key dtp.regular, Key dtp.recorrente, Key dtp.profissional, Key dtp.efa}).Distinct
@@ -71,16 +71,14 @@ Public Class ExpProfessor
                 Next
 
                 ' criar o Nodo do Professor
-                professores.Add(New EXP_Professor_IGEFE.PPrf(nif1, Turmas))
+                professores.Add(New EXP_Professor_IGEFE.PPrf(nif, Turmas))
             Next
 
             ' criar o Nodo das Escolas
             Escolas.Add(New EXP_Professor_IGEFE.PEsc(codEscola, professores))
         Next
 
-        Dim exp = New EXP_Professor_IGEFE.JS_Professor(datadeExportacao, SharedVars.Versao, SharedVars.CodUnidadeOrganica, anoLectivoIGEFE, Escolas)
-
-        Return exp
+        Return New EXP_Professor_IGEFE.JS_Professor(datadeExportacao, SharedVars.Versao, SharedVars.CodUnidadeOrganica, anoLectivoIGEFE, Escolas)
     End Function
 
 
@@ -137,9 +135,8 @@ Public Class ExpProfessor
         Dim agr As Dictionary(Of Integer, Tuple(Of Integer, String)) = New SharedFunctions().GetDicionarioDeAgrupacoesRegular()
 
         ' 202310 -> MISI ano letivo 2023/2024
-        Dim df As New DALIDENT.NomeAnoEscolarCollection()
         ' The year names are loaded once and searched in memory for each row.
-        Dim ListaAnos = df.Load().ToList()
+        Dim ListaAnos = New DALIDENT.NomeAnoEscolarCollection().Load().ToList()
 
         For Each oRecord As DataRow In SQL.Q(BdItem.Regular, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
             Dim r = New registo()

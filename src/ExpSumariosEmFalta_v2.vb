@@ -53,13 +53,13 @@ Public Class ExpSumariosEmFalta_v2
 
 
         Dim dictCodigosTurma As New Dictionary(Of String, String)
-        For Each turma In eventosEmFalta.GroupBy(Function(x) x.CodigoEscolaMISI)
+        For Each escola In eventosEmFalta.GroupBy(Function(x) x.CodigoEscolaMISI)
             Dim aulas As New List(Of EXP_Aluno_IGEFE.JS_Aulas_v2.PAula_v2)
-            Dim IdEscola As String = turma.Key
+            Dim IdEscola As String = escola.Key
             ' This key must use the same field order and integer form as the dictMISI key,
             ' "matriz#turma#appitem". Otherwise no group finds its MISI row, and the group is
             ' skipped without notice.
-            For Each disciplinaSchedule In turma.GroupBy(Function(x) String.Join("#", x.MatrizCurricularId, x.TurmaId, CInt(x.AppItem)))
+            For Each disciplinaSchedule In escola.GroupBy(Function(x) String.Join("#", x.MatrizCurricularId, x.TurmaId, CInt(x.AppItem)))
                 If dictMISI.ContainsKey(disciplinaSchedule.Key) Then
                     Dim item = dictMISI(disciplinaSchedule.Key)
                     ' A Igefe value that is empty or "{}" has no discipline to export, so that

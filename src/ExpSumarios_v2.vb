@@ -143,12 +143,12 @@ Public Class ExpSumarios_v2
         If Not listaDatas.Any Then Return New List(Of Falta)
 
 
-        Dim val = String.Join(", ", listaDatas.Select(Function(x) $"'{x.ToSqlDate}'"))
-        Dim faltas = SQL.Q(BdItem.Regular, $"select fk_linhamatricula, fk_tipofalta, datafalta, horainicio, HoraTermo, 2 App from M_MatriculaFalta  where DataFalta IN ({val})").ToTypedList(Of Falta)
+        Dim datasSql = String.Join(", ", listaDatas.Select(Function(x) $"'{x.ToSqlDate}'"))
+        Dim faltas = SQL.Q(BdItem.Regular, $"select fk_linhamatricula, fk_tipofalta, datafalta, horainicio, HoraTermo, 2 App from M_MatriculaFalta  where DataFalta IN ({datasSql})").ToTypedList(Of Falta)
         If SubSistema.TemProfissional(False) Then
             ' The literal App column tags each absence with its database, matching
             ' registo.App, since enrolment line ids can repeat across databases.
-            faltas.AddRange(SQL.Q(BdItem.Profissional, $"SELECT FK_LinhaMatricula, FK_tipofalta, DataFalta, HoraInicio, HoraTermo, 1 App FROM M_LinhaMatriculaFalta join m_tempotipofalta on PK_LinhaMatriculaFalta = FK_LinhaMatriculaFalta where DataFalta IN ({val})").ToTypedList(Of Falta))
+            faltas.AddRange(SQL.Q(BdItem.Profissional, $"SELECT FK_LinhaMatricula, FK_tipofalta, DataFalta, HoraInicio, HoraTermo, 1 App FROM M_LinhaMatriculaFalta join m_tempotipofalta on PK_LinhaMatriculaFalta = FK_LinhaMatriculaFalta where DataFalta IN ({datasSql})").ToTypedList(Of Falta))
         End If
         Return faltas
     End Function
@@ -163,7 +163,6 @@ Public Class ExpSumarios_v2
     End Function
     Public Function Generate(d As Date) As EXP_Aluno_IGEFE.JS_Aulas_v2
         Dim dataExportacao = SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded
-        Dim DataPosse = (New Date(SharedVars.AnoLetivo + 1, 8, 31)).To_ddmmyyyy_ZeroPadded
         ' AnoLetivo 2023 gives "23" and "24", so the exported school year is "2324". A year
         ' shorter than four digits makes Substring throw.
         Dim AnoGE As String = SharedVars.AnoLetivo.ToString.Substring(2, 2)
@@ -181,7 +180,7 @@ Public Class ExpSumarios_v2
         ' groups one row per enrolled pupil of that summary.
         Dim lookUpSumario As ILookup(Of String, registo) = dadosFinais.ToLookup(Function(x) $"{x.pk_professorsumario}#{x.App}")
         ' The absence key is enrolment line, day as dd/mm/yyyy, start time text and App. The
-        ' lookup at 199 must build it the same way, and the summary's HoraInicio text must
+        ' lookup in the pupil loop below must build it the same way, and the summary's HoraInicio text must
         ' match the absence's horainicio exactly or the pupil is exported as present.
         Dim lookUpFaltas As ILookup(Of String, Falta) = faltas.ToLookup(Function(x) $"{x.fk_linhamatricula}#{x.datafalta.To_ddmmyyyy_ZeroPadded}#{x.horainicio}#{x.App}")
 
@@ -198,15 +197,15 @@ Public Class ExpSumarios_v2
             Dim source = From t In dadosFinais Where t.CodigoEscolaMISI = esc Select t.Codigo, t.DisciplinaIgefe, t.CodigoMISI, t.ParametroDisciplinaMISI, t.TipoDisciplinaSecundario, t.pk_professorsumario, t.App, t.Pk_Turma, t.FK_Ano
 
             For Each dis In source.Distinct
-                Dim disciplinaUfcd As Disciplina
+                Dim disciplinaIgefe As Disciplina
                 Dim cod_disciplina As String
 
                 If Not String.IsNullOrEmpty(dis.DisciplinaIgefe) Then
-                    disciplinaUfcd = ServiceStack.Text.JsonSerializer.DeserializeFromString(Of Disciplina)(dis.DisciplinaIgefe)
-                    cod_disciplina = disciplinaUfcd.cod_disciplina
+                    disciplinaIgefe = ServiceStack.Text.JsonSerializer.DeserializeFromString(Of Disciplina)(dis.DisciplinaIgefe)
+                    cod_disciplina = disciplinaIgefe.cod_disciplina
                     ' Subjects taught by modules are skipped here. Rows with an empty
                     ' DisciplinaIgefe are skipped as well.
-                    If disciplinaUfcd.cod_disciplina = IGEFEAlunosService_v2.DisciplinaPorModulos.cod_disciplina Then Continue For
+                    If disciplinaIgefe.cod_disciplina = IGEFEAlunosService_v2.DisciplinaPorModulos.cod_disciplina Then Continue For
                     Dim reg = lookUpSumario($"{dis.pk_professorsumario}#{dis.App}")
                     ' The key always exists because it was built from dadosFinais. Date, times
                     ' and teacher are taken from the first row, since every row of one summary
@@ -224,7 +223,7 @@ Public Class ExpSumarios_v2
                     For Each item In reg.Select(Function(l) New With {Key l.ID_IGEFE, Key l.pk_linhamatricula}).Distinct
                         Dim TipoFalta = 0
                         ' Pupils without ID_IGEFE are left out of p_aln. If no pupil of the
-                        ' summary has one, pAln stays empty and the lesson is dropped at 211.
+                        ' summary has one, pAln stays empty and the lesson is dropped below.
                         If Not String.IsNullOrEmpty(item.ID_IGEFE) Then
                             Dim faltas1 = lookUpFaltas($"{item.pk_linhamatricula}#{sumario.DataSumario.To_ddmmyyyy_ZeroPadded}#{sumario.HoraInicio}#{sumario.App}")
 
@@ -247,9 +246,9 @@ Public Class ExpSumarios_v2
                         ' replaced by the UFCD found for "UFCD" & Codigo. When none is found,
                         ' the code from DisciplinaIgefe stays.
                         If Not String.IsNullOrEmpty(dis.Codigo) Then
-                            Dim disUfdcd = DisciplinasManager.SearchUFCD($"UFCD{dis.Codigo}")
-                            If disUfdcd.Any Then
-                                cod_disciplina = disUfdcd.First.cod_disciplina
+                            Dim disUfcd = DisciplinasManager.SearchUFCD($"UFCD{dis.Codigo}")
+                            If disUfcd.Any Then
+                                cod_disciplina = disUfcd.First.cod_disciplina
                             End If
                         End If
 
@@ -270,8 +269,7 @@ Public Class ExpSumarios_v2
 
                         'Gera coddgestE
                         Dim codigoTurma As String = SharedFunctions.BuildCodigoTurma(dis.App, dis.Pk_Turma, dis.FK_Ano)
-                        Dim cod_dgestE As String = ""
-                        cod_dgestE = dicTodasTurmas.Try(codigoTurma, "")
+                        Dim cod_dgestE As String = dicTodasTurmas.Try(codigoTurma, "")
                         If cod_dgestE IsNot Nothing Then
                             If dicTodasTurmas.ContainsKey(cod_dgestE) = False Then
                                 cod_dgestE = DataAcessFactorys.TurmasIgefeFactory.GetCodigoDGEstE(dis.Pk_Turma, dis.App)
@@ -303,10 +301,10 @@ Public Class ExpSumarios_v2
         Next
         'guardar estrutura pela escola
         'verificar se existem sumarios ou presenças em falta
-        Dim aulaEmFalta = New ExpSumariosEmFalta_v2().Generate(d)
-        If aulaEmFalta.Any Then
+        Dim escolasEmFalta = New ExpSumariosEmFalta_v2().Generate(d)
+        If escolasEmFalta.Any Then
 
-            For Each f In aulaEmFalta
+            For Each f In escolasEmFalta
 
                 Dim esc_falta = esc_list.Find(Function(x) x.esc = f.esc)
                 If esc_falta IsNot Nothing Then
@@ -317,8 +315,7 @@ Public Class ExpSumarios_v2
             Next
         End If
 
-        Dim js_Ulti As New EXP_Aluno_IGEFE.JS_Aulas_v2(dataExportacao, SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, AnoLetivo, d.Month, esc_list)
-        Return js_Ulti
+        Return New EXP_Aluno_IGEFE.JS_Aulas_v2(dataExportacao, SharedVars.Software, SharedVars.Versao, SharedVars.CodUnidadeOrganica, AnoLetivo, d.Month, esc_list)
     End Function
 
 

@@ -29,14 +29,14 @@ Public Class ExpTurmaSala
 
         ' One school entry per distinct school code across all three branches. A regular and a
         ' vocational class with the same code land in the same school.
-        Dim registos = From x In dataSource
+        Dim codigosEscola = From x In dataSource
                        Select x.CodigoEscolaMISI
                        Distinct
 
 
         Dim Escolas As New List(Of PEsc)
 
-        For Each escola In registos
+        For Each escola In codigosEscola
             Dim Turmas As New List(Of PTrmSl)
             Dim TmpEscola As String = escola  ' para igualar nome
             Dim ListRegistos = dataSource.Where(Function(x) x.CodigoEscolaMISI = TmpEscola)
@@ -53,11 +53,11 @@ Public Class ExpTurmaSala
                 Dim ListDiscpls = ListRegistos.Where(Function(d) d.PK_Turma = TmpTurma.PK_Turma)
                 ' Subjects are de-duplicated on code, parameter and training type. The same
                 ' subject reached through several matrix rows is therefore listed once.
-                Dim CodigoMisiDisckpls = From d In ListDiscpls
+                Dim codigosDisciplina = From d In ListDiscpls
                                          Select d.CodigoMisiDisciplina, d.ParametroDisciplinaMISI, d.FormacaoSecundario
                                          Distinct
 
-                For Each discpl In CodigoMisiDisckpls
+                For Each discpl In codigosDisciplina
                     dscpls.Add(New PDscpl(CStr(discpl.CodigoMisiDisciplina), dicNumMinutosPorTempo(TmpTurma.PK_Turma), discpl.ParametroDisciplinaMISI, discpl.FormacaoSecundario))
                 Next
 
@@ -72,9 +72,7 @@ Public Class ExpTurmaSala
             Escolas.Add(New PEsc(escola, Turmas))
         Next
 
-        Dim tmpPer As New JS_TurmaSala(dataExp, Versao, CodUnidadeOrganica, anoLetivoStr, Escolas)
-
-        Return tmpPer
+        Return New JS_TurmaSala(dataExp, Versao, CodUnidadeOrganica, anoLetivoStr, Escolas)
     End Function
 
     Private Function GetDataSource() As List(Of registo)
@@ -120,8 +118,8 @@ Public Class ExpTurmaSala
         ' GET OTHER DATA
         Dim anoEscolar As List(Of DALIDENT.NomeAnoEscolar) = (New DALIDENT.NomeAnoEscolarCollection()).Load().ToList()
 
-        ' Regular classes are read from database item 2, vocational from item 1 and adult
-        ' education from item 14.
+        ' Regular classes are read from the regular database, vocational from the professional
+        ' one and adult education from the recurrent one.
         For Each row As DataRow In SQL.Q(BdItem.Regular, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
             Dim tmp As New registo
             Dim pkTurmaBase As Integer = Data.DataRows.Try(row, Turma.Columns.Pk_Turma, 0)
@@ -205,14 +203,14 @@ Public Class ExpTurmaSala
             ' The school-year value comes back as a Double. A whole number such as 50.0 prints as
             ' "50" and parses to 50. A fraction, no row, or zero falls back to the general
             ' configuration value, and that in turn defaults to 0.
-            Dim posArray As Double = Data.DataTables.FirstCell(Of Double)(SQL.Q(BdItem.Profissional, "select NumMinutosTempoLetivo from D_AnoLectivo where Ano = @pAno", New SqlParameter("pAno", CObj(SharedVars.AnoLetivo))), 0D)
-            If Not (Integer.TryParse(posArray.ToString, numMinutosTempo)) OrElse (numMinutosTempo = 0) Then
+            Dim numMinutosAnoLetivo As Double = Data.DataTables.FirstCell(Of Double)(SQL.Q(BdItem.Profissional, "select NumMinutosTempoLetivo from D_AnoLectivo where Ano = @pAno", New SqlParameter("pAno", CObj(SharedVars.AnoLetivo))), 0D)
+            If Not (Integer.TryParse(numMinutosAnoLetivo.ToString, numMinutosTempo)) OrElse (numMinutosTempo = 0) Then
                 numMinutosTempo = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional, "select NumMinutosUmTempo from D_Configuracao", SQL.EmptyParam), 0)
             End If
 
             ' Fallback school code for rows whose school did not match in the left join above. It
             ' is 0 when no school is found.
-            Dim strCodigoEscola As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional,
+            Dim codEscolaPorOmissao As Integer = Data.DataTables.FirstCell(Of Integer)(SQL.Q(BdItem.Profissional,
                                                  "select top(1) Cod_Escola from D_Escola join " & SQL.GetBdName(BdItem.MISI) & ".dbo.Escolas_MISI on FK_EscolaMISI = PK_EscolaMISI", SQL.EmptyParam), 0)
 
             For Each row As DataRow In SQL.Q(BdItem.Profissional, query, SQL.Parameter("AnoLetivo", SharedVars.AnoLetivo)).Rows
@@ -222,7 +220,7 @@ Public Class ExpTurmaSala
 
                 If (tuplo.Item1 = pkTurmaBase) Then
                     Dim tmpCodEscolaMisi As String = Data.DataRows.Try(row, "CodigoEscolaMISI")
-                    tmp.CodigoEscolaMISI = If(String.IsNullOrEmpty(tmpCodEscolaMisi), strCodigoEscola.ToString(), tmpCodEscolaMisi)
+                    tmp.CodigoEscolaMISI = If(String.IsNullOrEmpty(tmpCodEscolaMisi), codEscolaPorOmissao.ToString(), tmpCodEscolaMisi)
                     tmp.PK_Curso = profissionalPrefixCurso & Data.DataRows.Try(row, "PK_Curso", 0)
                     tmp.FK_Ano = Data.DataRows.Try(row, "FK_Ano", 0)
                     If (SharedVars.AnoLetivo >= 2023) Then

@@ -30,9 +30,7 @@ Public Class Exportacao
         misiService.VerificaDisciplinasTurmaMISI(1, anoLetivo, "ExportacaoIGEFE - New", temProfissional)
     End Sub
     Public Function GetAluno() As EXP_Aluno_IGEFE.JS_Aluno
-        Dim o As New ExpAluno
-        Dim aluno = o.Generate
-        Return aluno
+        Return New ExpAluno().Generate
     End Function
     ''' <summary>
     ''' Each call builds the data set again, so calling GetAluno and then this method builds it
@@ -42,25 +40,19 @@ Public Class Exportacao
         Return GetAluno().ToJson
     End Function
     Public Function GetPlanoCurricular() As EXP_PlanoCurricular_IGEFE.JS_PlanoCurricular
-        Dim o As New ExpPlanoCurricular
-        Dim planocurricular = o.Generate
-        Return planocurricular
+        Return New ExpPlanoCurricular().Generate
     End Function
     Public Function GetPlanoCurricular_JSON() As String
         Return GetPlanoCurricular().ToJson
     End Function
     Public Function GetProfessor() As EXP_Professor_IGEFE.JS_Professor
-        Dim o As New ExpProfessor
-        Dim professor = o.Generate
-        Return professor
+        Return New ExpProfessor().Generate
     End Function
     Public Function GetProfessor_JSON() As String
         Return GetProfessor().ToJson
     End Function
     Public Function GetTurmaSala() As EXP_TurmaSala_IGEFE.JS_TurmaSala
-        Dim o As New ExpTurmaSala
-        Dim turmasal = o.Generate
-        Return turmasal
+        Return New ExpTurmaSala().Generate
     End Function
     Public Function GetTurmaSala_JSON() As String
         Return GetTurmaSala().ToJson

@@ -353,9 +353,9 @@ Public Class SharedFunctions
     Public Function GetDicionarioDeAgrupacoesProfissional() As Dictionary(Of Integer, Tuple(Of Integer, String))
         Dim dict As New Dictionary(Of Integer, Tuple(Of Integer, String))
         Dim dt As DataTable = SQL.Q(BdItem.Profissional, "select PK_Turma, Designacao from m_turma where anolectivo = @AnoLetivo", SQL.Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo))
-        Dim idsTurmasRegular As List(Of Integer) = dt.Distinct("PK_Turma")
-        Dim turmasAgrupadasRegular As List(Of DALENSINOBASICO.TurmaAgrupadaParaMISI) = DALENSINOBASICO.DB.Select.From(DALENSINOBASICO.TurmaAgrupadaParaMISI.Schema) _
-            .Where(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Fk_TurmaAgrupada).In(idsTurmasRegular) _
+        Dim idsTurmas As List(Of Integer) = dt.Distinct("PK_Turma")
+        Dim turmasAgrupadas As List(Of DALENSINOBASICO.TurmaAgrupadaParaMISI) = DALENSINOBASICO.DB.Select.From(DALENSINOBASICO.TurmaAgrupadaParaMISI.Schema) _
+            .Where(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Fk_TurmaAgrupada).In(idsTurmas) _
             .And(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Profissional).IsNotEqualTo(0) _
             .ExecuteAsCollection(Of DALENSINOBASICO.TurmaAgrupadaParaMISICollection)() _
             .GetList
@@ -366,7 +366,7 @@ Public Class SharedFunctions
             dict(idTurma) = New Tuple(Of Integer, String)(idTurma, Designacao)
         Next
         'agrupamentos das turmas
-        For Each t As DALENSINOBASICO.TurmaAgrupadaParaMISI In turmasAgrupadasRegular
+        For Each t As DALENSINOBASICO.TurmaAgrupadaParaMISI In turmasAgrupadas
             Dim designacao As String = Q(BdItem.Profissional, "select Designacao from m_turma where pk_turma = @TurmaPrincipalId", Parameter("TurmaPrincipalId", t.Fk_TurmaPrincipal)).FirstCell("")
             dict(t.Fk_TurmaAgrupada) = New Tuple(Of Integer, String)(t.Fk_TurmaPrincipal, designacao)
         Next
@@ -379,9 +379,9 @@ Public Class SharedFunctions
     Public Function GetDicionarioDeAgrupacoesRecorrente() As Dictionary(Of Integer, Tuple(Of Integer, String))
         Dim dict As New Dictionary(Of Integer, Tuple(Of Integer, String))
         Dim dt As DataTable = SQL.Q(BdItem.Recorrente, "select PK_Turma, Designacao from m_turma where anolectivo = @AnoLetivo", SQL.Parameter(Of Integer)("AnoLetivo", SharedVars.AnoLetivo))
-        Dim idsTurmasRegular As List(Of Integer) = dt.Distinct("PK_Turma")
-        Dim turmasAgrupadasRegular As List(Of DALENSINOBASICO.TurmaAgrupadaParaMISI) = DALENSINOBASICO.DB.Select.From(DALENSINOBASICO.TurmaAgrupadaParaMISI.Schema) _
-            .Where(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Fk_TurmaAgrupada).In(idsTurmasRegular) _
+        Dim idsTurmas As List(Of Integer) = dt.Distinct("PK_Turma")
+        Dim turmasAgrupadas As List(Of DALENSINOBASICO.TurmaAgrupadaParaMISI) = DALENSINOBASICO.DB.Select.From(DALENSINOBASICO.TurmaAgrupadaParaMISI.Schema) _
+            .Where(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Fk_TurmaAgrupada).In(idsTurmas) _
             .And(DALENSINOBASICO.TurmaAgrupadaParaMISI.Columns.Recorrente).IsNotEqualTo(0) _
             .ExecuteAsCollection(Of DALENSINOBASICO.TurmaAgrupadaParaMISICollection)() _
             .GetList
@@ -392,7 +392,7 @@ Public Class SharedFunctions
             dict(idTurma) = New Tuple(Of Integer, String)(idTurma, Designacao)
         Next
         'agrupamentos das turmas
-        For Each t As DALENSINOBASICO.TurmaAgrupadaParaMISI In turmasAgrupadasRegular
+        For Each t As DALENSINOBASICO.TurmaAgrupadaParaMISI In turmasAgrupadas
             Dim designacao As String = Q(BdItem.Recorrente, "select Designacao from m_turma where pk_turma = @TurmaPrincipal", Parameter("TurmaPrincipal", t.Fk_TurmaPrincipal)).FirstCell("")
             dict(t.Fk_TurmaAgrupada) = New Tuple(Of Integer, String)(t.Fk_TurmaPrincipal, designacao)
         Next
@@ -410,12 +410,12 @@ Public Class SharedFunctions
 
 
     ''' <summary>
-    ''' app = 1 takes the professional path and any other value the regular one. The professional
-    ''' year is idAno - 4 only for ids 14, 15 and 16 (10, 11, 12) and is empty otherwise. An unknown
-    ''' regular id uses the Designacao of a new empty NomeAnoEscolar.
+    ''' AppItem.Profissional takes the professional path and any other value the regular one. The
+    ''' professional year is idAno - 4 only for ids 14, 15 and 16 (10, 11, 12) and is empty
+    ''' otherwise. An unknown regular id uses the Designacao of a new empty NomeAnoEscolar.
     ''' </summary>
     Public Shared Function BuildCodigoTurma(app As Integer, idTurma As Integer, idAno As Integer) As String
-        If app = 1 Then
+        If app = AppItem.Profissional Then
             Dim ano As String = If(idAno.IsIn(14, 15, 16), (idAno - 4).ToString(), "")
             Return BuildCodigoTurma(True, idTurma, ano, SharedVars.TurmasAgrupadasProfissional)
         Else
