@@ -64,15 +64,13 @@ Public Class IGEFEAlunosService
         End If
 
         Dim Escola As New InovarDal.DALIDENT.Escola(IDEscola)
-        Dim NIF As String = Escola.Nif.ToString
         'Ver se existe Codigo Escola e Codigo Agrupamento
         If CodEscola = "" OrElse CodEscola = "0" Then
             CodEscola = Escola.CodigoEscola
         End If
 
-        Dim LogAplicacoes As New List(Of DTOExpPessoalIGEFELOG)
         ' With no export row, idExportacao stays 0 and the log list is read for key 0.
-        LogAplicacoes = DaLOGExpIGEFE(idExportacao)
+        Dim LogAplicacoes As List(Of DTOExpPessoalIGEFELOG) = DaLOGExpIGEFE(idExportacao)
 
         Return New DTOExpPessoalIGEFE(idExportacao, CodEscola, Date.Now.ToShortDateString, Ano, alt, 0, LogAplicacoes)
     End Function
@@ -191,11 +189,10 @@ Public Class IGEFEAlunosService
     Public Shared Function GerarZip(IDEscola As Integer, dataExp As Date, versaoSoftware As String, codigoEscola As Integer, anoEconomico As Integer,
                                     anoLetivoText As String, FichAlunos As Boolean, FichPlano As Boolean,
                                     FichTurmaSala As Boolean, FichProfessor As Boolean, FichAlunosFinalistas As Boolean, LogUtilizadorIP As String, SW As String) As Byte()
-        Dim v = InovarServices.GLOBAL_.UtilService.DateTo_ddmmyyyy_ComTracos(dataExp)
         Dim UploadIGEFEService As New FicheiroIGEFEService
-        Dim cont As New ExportacaoIGEFE.Exportacao(anoEconomico, codigoEscola.ToString, Now, versaoSoftware, InovarServices.SubSistema.TemProfissional(False), InovarServices.SubSistema.TemRecorrente, InovarServices.SubSistema.TemEfa, SW)
+        Dim export As New ExportacaoIGEFE.Exportacao(anoEconomico, codigoEscola.ToString, Now, versaoSoftware, InovarServices.SubSistema.TemProfissional(False), InovarServices.SubSistema.TemRecorrente, InovarServices.SubSistema.TemEfa, SW)
         If (FichAlunos Or FichPlano Or FichProfessor Or FichTurmaSala) Then
-            Dim valida As Boolean = String.IsNullOrWhiteSpace(ValidaEscolasAExportar(cont))
+            Dim valida As Boolean = String.IsNullOrWhiteSpace(ValidaEscolasAExportar(export))
         End If
         'Cria o pacote(ficheiro/ZIP)
         Using outputStream As New System.IO.MemoryStream()
@@ -208,16 +205,16 @@ Public Class IGEFEAlunosService
                 'Get Ficheiro em JSON
 
                 If (FichAlunos) Then
-                    AddAsJsonToZip(zip, cont.GetAluno_JSON, NOMEFICHEIRO_Alunos)
+                    AddAsJsonToZip(zip, export.GetAluno_JSON, NOMEFICHEIRO_Alunos)
                 End If
                 If (FichPlano) Then
-                    AddAsJsonToZip(zip, cont.GetPlanoCurricular_JSON, NOMEFICHEIRO_PlanoCurricular)
+                    AddAsJsonToZip(zip, export.GetPlanoCurricular_JSON, NOMEFICHEIRO_PlanoCurricular)
                 End If
                 If (FichProfessor) Then
-                    AddAsJsonToZip(zip, cont.GetProfessor_JSON, NOMEFICHEIRO_Professor)
+                    AddAsJsonToZip(zip, export.GetProfessor_JSON, NOMEFICHEIRO_Professor)
                 End If
                 If (FichTurmaSala) Then
-                    AddAsJsonToZip(zip, cont.GetTurmaSala_JSON, NOMEFICHEIRO_TurmaSala)
+                    AddAsJsonToZip(zip, export.GetTurmaSala_JSON, NOMEFICHEIRO_TurmaSala)
                 End If
                 If (FichAlunosFinalistas) Then
                     ' Left(anoLetivoText, 4) is the start year, e.g. "2023-24" gives 2023.
@@ -268,7 +265,6 @@ Public Class IGEFEAlunosService
         Dim Enviado As Boolean = False
         Dim Sucesso As Boolean = True
 
-        Dim v = InovarServices.GLOBAL_.UtilService.DateTo_ddmmyyyy_ComTracos(dataExp)
 
         Dim export As New Exportacao(anoEconomico, codigoEscola.ToString, Now, versaoSoftware, InovarServices.SubSistema.TemProfissional(False), InovarServices.SubSistema.TemRecorrente, InovarServices.SubSistema.TemEfa, software)
 
@@ -285,10 +281,10 @@ Public Class IGEFEAlunosService
                     Dim alunosJs As ExportacaoIGEFE.EXP_Aluno_IGEFE.JS_Aluno = export.GetAluno()
                     ' Students with no identification entry at all block the whole export before
                     ' anything is sent.
-                    Dim countAlunosSemIdent = alunosJs.p_esc.SelectMany(Function(x) x.p_alns).ToList.FindAll(Function(x) Not x.p_dis.Any)
-                    If countAlunosSemIdent.Count > 0 Then
+                    Dim alunosSemIdent = alunosJs.p_esc.SelectMany(Function(x) x.p_alns).ToList.FindAll(Function(x) Not x.p_dis.Any)
+                    If alunosSemIdent.Count > 0 Then
                         Mensagens.AppendLine("Não é possível gerar o ficheiro devido ao(s) seguinte(s) aluno(s) não terem tipo/número de identificação ou NIF preenchido:")
-                        countAlunosSemIdent.ForEach(Sub(x) Mensagens.AppendLine(x.n_proc & " - " & x.nome))
+                        alunosSemIdent.ForEach(Sub(x) Mensagens.AppendLine(x.n_proc & " - " & x.nome))
                         result = New Tuple(Of String, Boolean, Byte())(Mensagens.ToString(), False, Nothing)
                         Return result
                     End If
@@ -302,26 +298,26 @@ Public Class IGEFEAlunosService
                                                                                            dict(x.nome) = nif.n_di
                                                                                        End If
                                                                                    End Sub)
-                    Dim duplos = dict.Values.Distinct()
+                    Dim nifsDistintos = dict.Values.Distinct()
                     ' A count mismatch means at least two names share one NIF value.
-                    If dict.Count <> duplos.Count Then
+                    If dict.Count <> nifsDistintos.Count Then
                         Dim listDup As New List(Of String)
-                        Dim listDupSchools As New List(Of String)
+                        Dim alunosNifRepetido As New List(Of String)
                         ' A NIF is reported from its second occurrence onward. Each time, every
                         ' name holding it is listed.
                         For Each key In dict.Keys
                             If listDup.Contains(dict(key)) Then
-                                Dim schoolsList = dict.Where(Function(x) x.Value = dict(key)).ToList()
-                                For Each x As KeyValuePair(Of String, String) In schoolsList
-                                    listDupSchools.Add(x.Key & " » " & x.Value)
+                                Dim alunosComNif = dict.Where(Function(x) x.Value = dict(key)).ToList()
+                                For Each x As KeyValuePair(Of String, String) In alunosComNif
+                                    alunosNifRepetido.Add(x.Key & " » " & x.Value)
                                 Next
                             End If
                             listDup.Add(dict(key))
                         Next
                         Mensagens.AppendLine("Foram detetados alunos diferentes com o mesmo NIF.")
                         Mensagens.AppendLine("A lista desses alunos pode ser consultada em Validações » Validação de NIF do Aluno." + vbNewLine)
-                        If listDupSchools.Count > 0 Then
-                            Mensagens.AppendLine(String.Join(vbNewLine, listDupSchools))
+                        If alunosNifRepetido.Count > 0 Then
+                            Mensagens.AppendLine(String.Join(vbNewLine, alunosNifRepetido))
                         End If
                         result = New Tuple(Of String, Boolean, Byte())(Mensagens.ToString(), False, Nothing)
                         Return result
@@ -371,7 +367,7 @@ Public Class IGEFEAlunosService
                     ' Without FichAlunos this block is skipped silently and no message is added.
                     If (Enviado) Then
                         Dim plncrrJs As ExportacaoIGEFE.EXP_PlanoCurricular_IGEFE.JS_PlanoCurricular = export.GetPlanoCurricular()
-                        Dim predJsonToFile As String = plncrrJs.ToJson
+                        Dim planoJsonToFile As String = plncrrJs.ToJson
 
                         Try
                             Dim planCount = plncrrJs.p_esc.SelectMany(Function(esc) esc.p_ccl, Function(esc, c) New With {esc, c}).SelectMany(Function(a) a.c.p_crs, Function(a, cc) cc.cod_crs).Distinct.Count
@@ -382,12 +378,12 @@ Public Class IGEFEAlunosService
                         ' Msg is reset so the previous file's reply cannot be judged as this
                         ' one's.
                         Msg = ""
-                        igefeMngr.EnviarPlanosCurriculares(predJsonToFile, Msg)
+                        igefeMngr.EnviarPlanosCurriculares(planoJsonToFile, Msg)
                         Mensagens.AppendLine(Msg)
                         If Sucesso Then
                             Sucesso = Msg.Contains("STATUS: OK")
                         End If
-                        AddAsJsonToZip(zip, predJsonToFile, NOMEFICHEIRO_PlanoCurricular)
+                        AddAsJsonToZip(zip, planoJsonToFile, NOMEFICHEIRO_PlanoCurricular)
                     End If
                 End If
                 If (FichProfessor) Then
@@ -502,7 +498,6 @@ Public Class IGEFEAlunosService
         Return ""
     End Function
     Public Shared Function EnviarFinalistasSecundario(idEscola As Integer, codEscola As String, anoLetivo As Integer, nomeSoftware As String, versaoSoftware As String, utilizadorParaLog As String, user As String, ip As String) As InovarServices.ValidationResult
-        Dim ret As New InovarServices.ValidationResult(False, "")
 
         Dim enviou As Boolean = False
         Dim sucesso As Boolean = False
@@ -581,22 +576,20 @@ Public Class IGEFEAlunosService
 
         _log.RelatorioEnvio = bRelatorio
 
-        Dim commandLog As String = InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip, 250)
+        Dim criadoPor As String = InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, ip, 250)
         _log.Utilizador = utilizadorParaLog
         _log.IP = ip
         Using dbAlunos As IDbConnection = AlunosDataConnection.DBFactory.OpenDbConnection()
             ' A failed log insert is ignored and does not change the returned result.
             Try
-                dbAlunos.Insert(_log, commandLog)
+                dbAlunos.Insert(_log, criadoPor)
             Catch ex As Exception
             End Try
         End Using
 
         Dim sucessoParaMsg As String = $"Operação concluída com {If(Not sucesso, "erros", "sucesso")}"
         ' The result is always True. Success or failure appears only in the message text.
-        ret = New InovarServices.ValidationResult(True, sucessoParaMsg)
-
-        Return ret
+        Return New InovarServices.ValidationResult(True, sucessoParaMsg)
     End Function
 
     Public Shared Function GetFinalistasSecundario(anoLectivo As Integer) As List(Of PEsc)
@@ -612,7 +605,7 @@ Public Class IGEFEAlunosService
         For Each g In listaAlunos.GroupBy(Function(x) x.CodigoEscola)
             Dim finalistas As List(Of PAln) = New List(Of PAln)
             Dim escola As String = g.FirstOrDefault().CodigoEscola
-            Dim aprovNProcRanking As New List(Of String)
+            Dim idsConcluidos As New List(Of String)
             For Each a In g.OrderByDescending(Function(x) x.Concluiu)
                 Dim codIgefe As String = a.IdIgefe
                 ' Skips students whose IGEFE id was cleared to an empty string.
@@ -620,8 +613,8 @@ Public Class IGEFEAlunosService
                 Dim concluiu As Boolean = a.Concluiu = 1
                 ' Concluded rows come first, and only a concluded row blocks later rows for the
                 ' same id. For example, rows (X,0),(X,1),(X,0) give one concluded entry.
-                If aprovNProcRanking.Contains(codIgefe) Then Continue For
-                If concluiu Then aprovNProcRanking.Add(codIgefe)
+                If idsConcluidos.Contains(codIgefe) Then Continue For
+                If concluiu Then idsConcluidos.Add(codIgefe)
                 finalistas.Add(New PAln(codIgefe, concluiu))
             Next
             listaRet.Add(New PEsc With {.esc = escola, .p_alns = finalistas})

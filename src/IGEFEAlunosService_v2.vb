@@ -32,8 +32,6 @@ Public Class IGEFEAlunosService_v2
                                               FichAlunos As Boolean, FichMatriculas As Boolean, FichSumarios As Boolean, FichCalendario As Boolean, FichInstrumentos As Boolean,
                                               dExp As DateTime, LogUtilizadorIP As String, SW As String) As Byte()
 
-        Dim dataExp_ddMMyyyy As String = Nothing
-        dataExp_ddMMyyyy = InovarServices.GLOBAL_.UtilService.DateTo_ddmmyyyy_ComTracos(dataExp)
 
         Dim escola As New InovarDal.DALIDENT.Escola(IDEscola)
         Dim objAnoLectivo As New InovarDal.DALIDENT.AnoLectivo(AnoLectivo.Columns.Ano, anoEconomico)
@@ -41,9 +39,9 @@ Public Class IGEFEAlunosService_v2
         ' economic year is not before it. With a start year of 2020, year 2019 gives False and
         ' years 2020 and 2021 give True.
         Dim bUsaSemestres As Boolean = escola.UsaSemestres AndAlso (escola.AnoInicialSemestres > 0) AndAlso Not (anoEconomico < escola.AnoInicialSemestres)
-        Dim bPeriodosIntercalares As List(Of InovarDal.IdentOrmModel.OrganizacaoPeriodo) = InovarDal.DataAcessFactorys.OrganizacaoFactory.GetAllPeriodosOrganizacoesDisponiveis(anoEconomico)
-        ' Despite its name, the list keeps only the non-intercalary periods after this step.
-        bPeriodosIntercalares.RemoveAll(Function(x) x.Intercalar)
+        Dim momentosAvaliacao As List(Of InovarDal.IdentOrmModel.OrganizacaoPeriodo) = InovarDal.DataAcessFactorys.OrganizacaoFactory.GetAllPeriodosOrganizacoesDisponiveis(anoEconomico)
+        ' Only the non-intercalary periods are kept.
+        momentosAvaliacao.RemoveAll(Function(x) x.Intercalar)
 
         Dim pessoal As New FicheiroIGEFEService
 
@@ -52,7 +50,7 @@ Public Class IGEFEAlunosService_v2
                                             InovarServices.SubSistema.TemProfissional(False),
                                             InovarServices.SubSistema.TemRecorrente(),
                                             InovarServices.SubSistema.TemEfa(), SW,
-                                            objAnoLectivo.P1DataFim, objAnoLectivo.P2DataFim, objAnoLectivo.P3DataFim, bUsaSemestres, bPeriodosIntercalares, escola.Nif)
+                                            objAnoLectivo.P1DataFim, objAnoLectivo.P2DataFim, objAnoLectivo.P3DataFim, bUsaSemestres, momentosAvaliacao, escola.Nif)
 
 
         Dim fileCompressedBytes As Byte()
@@ -124,8 +122,6 @@ Public Class IGEFEAlunosService_v2
         STexto.AppendLine($"Exportação RCA:")
 
         Dim manager As New AlunosManager
-        Dim dataExp_ddMMyyyy As String = Nothing
-        dataExp_ddMMyyyy = InovarServices.GLOBAL_.UtilService.DateTo_ddmmyyyy_ComTracos(dataExp)
 
 
         Dim bsuccess As Boolean = True
@@ -133,14 +129,14 @@ Public Class IGEFEAlunosService_v2
         Dim escola As New InovarDal.DALIDENT.Escola(ID_Escola)
         Dim objAnoLectivo As New InovarDal.DALIDENT.AnoLectivo(AnoLectivo.Columns.Ano, anoEconomico)
         Dim bUsaSemestres As Boolean = escola.UsaSemestres AndAlso (escola.AnoInicialSemestres > 0) AndAlso Not (anoEconomico < escola.AnoInicialSemestres)
-        Dim bPeriodosIntercalares As List(Of InovarDal.IdentOrmModel.OrganizacaoPeriodo) = InovarDal.DataAcessFactorys.OrganizacaoFactory.GetAllPeriodosOrganizacoesDisponiveis(anoEconomico)
-        bPeriodosIntercalares.RemoveAll(Function(x) x.Intercalar)
+        Dim momentosAvaliacao As List(Of InovarDal.IdentOrmModel.OrganizacaoPeriodo) = InovarDal.DataAcessFactorys.OrganizacaoFactory.GetAllPeriodosOrganizacoesDisponiveis(anoEconomico)
+        momentosAvaliacao.RemoveAll(Function(x) x.Intercalar)
 
         Dim exportacao As New Exportacao_v2(anoEconomico, codigoEscola.ToString(), DateTime.Now, versaoSoftware,
                                             InovarServices.SubSistema.TemProfissional(False),
                                             InovarServices.SubSistema.TemRecorrente(),
                                             InovarServices.SubSistema.TemEfa(), software,
-                                            objAnoLectivo.P1DataFim, objAnoLectivo.P2DataFim, objAnoLectivo.P3DataFim, bUsaSemestres, bPeriodosIntercalares, escola.Nif)
+                                            objAnoLectivo.P1DataFim, objAnoLectivo.P2DataFim, objAnoLectivo.P3DataFim, bUsaSemestres, momentosAvaliacao, escola.Nif)
 
         Dim bSucess_Export As Boolean = True
 

@@ -23,8 +23,8 @@ Namespace EXP_Aluno_IGEFE_Preparacao
         Public Shared Function SendNewStudents(alunos As JS_Aluno) As ResultadoPreExp
             ' The numbers of all students across every school. They limit the first enrollment
             ' query in GetDataSource.
-            Dim _cod_al_me As List(Of String) = alunos.p_esc.SelectMany(Function(x) x.p_alns).ToList.Select(Function(t) t.num_al_ext).ToList
-            Dim ot = Generate(_cod_al_me)
+            Dim numerosProcesso As List(Of String) = alunos.p_esc.SelectMany(Function(x) x.p_alns).ToList.Select(Function(t) t.num_al_ext).ToList
+            Dim ot = Generate(numerosProcesso)
 
             Dim cliente As RestSharp.RestClient
             Dim pedido As RestSharp.RestRequest
@@ -54,7 +54,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 pedido.AddJsonBody(ot)
                 RX = cliente.Execute(pedido)
             End If
-            Dim lProcessos As New List(Of String)
+            Dim erros As New List(Of String)
             ' This is the content of whichever call ran last, either the main service or the
             ' relay.
             Dim _s As String = RX.Content
@@ -69,7 +69,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                 Dim _alunosComPB = _inClass.alunos.FindAll(Function(x) x.msg1 <> "Registo atualizado" AndAlso x.msg1 <> "Registo inserido")
                 If _alunosComPB.Any Then
                     For Each aluno In _alunosComPB
-                        lProcessos.Add(aluno.num_al_ext & " - " & aluno.nome & ": " & aluno.msg1)
+                        erros.Add(aluno.num_al_ext & " - " & aluno.nome & ": " & aluno.msg1)
                     Next
                 End If
 
@@ -174,7 +174,7 @@ Namespace EXP_Aluno_IGEFE_Preparacao
             Next
             Dim _resultado As New ResultadoPreExp
             _resultado.alunos = alunos
-            _resultado.erros = lProcessos
+            _resultado.erros = erros
             _resultado.erroNoTry = _erroNoTry
             Return _resultado
 
@@ -185,14 +185,14 @@ Namespace EXP_Aluno_IGEFE_Preparacao
         ''' given students.
         ''' </summary>
         Private Shared Function Generate(lProcessos As List(Of String)) As OutClass
-            Dim DataExportacao As String = CType(SharedVars.DataExportacao, Date).To_ddmmyyyy_ZeroPadded
+            Dim DataExportacao As String = SharedVars.DataExportacao.To_ddmmyyyy_ZeroPadded
             '***PRE EXPORTACAO DE ALUNOS***
-            Dim ano3, ano4 As String
-            ano3 = CStr(SharedVars.AnoLetivo).Substring(2, 2)
-            ano4 = CStr(SharedVars.AnoLetivo + 1).ToString.Substring(2, 2)
+            Dim anoInicio, anoFim As String
+            anoInicio = CStr(SharedVars.AnoLetivo).Substring(2, 2)
+            anoFim = CStr(SharedVars.AnoLetivo + 1).Substring(2, 2)
             ' For example, AnoLetivo 2023 gives "23" & "24" = "2324". AnoLetivo must have at least
             ' four digits, or Substring throws.
-            Dim AnoLetivo As String = ano3 & ano4
+            Dim AnoLetivo As String = anoInicio & anoFim
             Dim dataSource As List(Of registo) = GetDataSource(lProcessos)
 
             Dim Alunos As New List(Of PAln)

@@ -49,9 +49,9 @@ Namespace EXP_Aluno_IGEFE_Preparacao
 
                 Dim o2 = FromJson(Of InClass_v2)(RZ)
 
-                Dim Dos_jaExportados As List(Of Aluno_v2) = o2.alunos.FindAll(Function(x) x.msg1 <> "Registo atualizado" AndAlso x.msg1 <> "Registo inserido")
-                If Dos_jaExportados.Any Then
-                    For Each aluno In Dos_jaExportados
+                Dim alunosRejeitados As List(Of Aluno_v2) = o2.alunos.FindAll(Function(x) x.msg1 <> "Registo atualizado" AndAlso x.msg1 <> "Registo inserido")
+                If alunosRejeitados.Any Then
+                    For Each aluno In alunosRejeitados
                         Dim p = New List(Of String)
                         p.Add(aluno.msg1)
                         p.Add(aluno.msg2)
@@ -84,9 +84,9 @@ Namespace EXP_Aluno_IGEFE_Preparacao
                         Next
                     End If
                     If query.Any Then
-                        Dim cantrepliear = New UtilService().GetSplittedList(Of String)(query, 100)
-                        For Each qq In cantrepliear
-                            SQL.X(BdItem.Ident, String.Join(";", qq), SQL.EmptyParam)
+                        Dim lotes = New UtilService().GetSplittedList(Of String)(query, 100)
+                        For Each lote In lotes
+                            SQL.X(BdItem.Ident, String.Join(";", lote), SQL.EmptyParam)
                         Next
                     End If
                 End If
