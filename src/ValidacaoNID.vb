@@ -97,8 +97,6 @@ Public Class ValidacaoNID
         Return uS.VerificaCCValido(ndoc)
     End Function
     Public Shared Function ValidaBI(ndoc As String) As Boolean
-        Dim uS As New InovarServices.GLOBAL_.UtilService()
-
         Dim val = Trim(ndoc)
         ' After trimming, the value must be 8 or 9 numeric characters. For example, "12345678"
         ' passes and "1234567" fails.
@@ -192,9 +190,9 @@ Public Class ValidacaoNID
         Dim idA As New DALIDENT.IdentAluno(obj.IdAluno)
         idA.OutroDocIdent = novoDocIdent
         idA.Id_TipoDocIdent = idTipo
-        Dim [aS] As New InovarServices.GLOBAL_.AlunoService()
+        Dim alunoService As New InovarServices.GLOBAL_.AlunoService()
         ' Left keeps the user tag within 50 characters.
-        [aS].GravaAlunoBasico(idA, , , Left("Val.IGEFE" + user, 50), ip, "3CB4096078B34C06A507D1BBF58B7D90")
+        alunoService.GravaAlunoBasico(idA, , , Left("Val.IGEFE" + user, 50), ip, "3CB4096078B34C06A507D1BBF58B7D90")
     End Sub
 
     Public Shared Sub UpdateDocIdentEE(idTipo As Integer, novoDocIdent As String, obj As ObjValidacaoNID, idUtilizador As Integer, user As String, Ip As String, guid As String)
@@ -229,26 +227,26 @@ Public Class ValidacaoNID
             If tipoFiliacao = 1 OrElse tipoFiliacao = 2 Then 'Pai ou Mae
                 ' The student is looked up by process number. If nothing is found, IsNew is set
                 ' and nothing is copied.
-                Dim IdentAluno As New DALIDENT.IdentAluno(DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
+                Dim aluno As New DALIDENT.IdentAluno(DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
                 ' This is loaded separately before any change, so the logs record the previous
                 ' values.
-                Dim oldIdentAluno As New DALIDENT.IdentAluno(IdentAluno.Pk_IdentAluno)
+                Dim alunoAntes As New DALIDENT.IdentAluno(aluno.Pk_IdentAluno)
 
-                If Not IdentAluno.IsNew Then
+                If Not aluno.IsNew Then
                     If tipoFiliacao = 1 Then 'Pai
-                        IdentAluno.IdTipoDocPai = idTipo
-                        IdentAluno.DocIdent_Pai = novoDocIdent
+                        aluno.IdTipoDocPai = idTipo
+                        aluno.DocIdent_Pai = novoDocIdent
                     ElseIf tipoFiliacao = 2 Then
-                        IdentAluno.IdTipoDocMae = idTipo
-                        IdentAluno.DocIdent_Mae = novoDocIdent
+                        aluno.IdTipoDocMae = idTipo
+                        aluno.DocIdent_Mae = novoDocIdent
                     End If
 
                     ' Both logs are written before Save, so they remain even if the save fails.
                     Dim lS As New EnsinoBasico.LogService(user, Ip)
-                    lS.SetLog(guid, oldIdentAluno)
+                    lS.SetLog(guid, alunoAntes)
 
-                    LogIdentificacao.Log(oldIdentAluno, IdentAluno, , , , , idUtilizador, Ip)
-                    IdentAluno.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip))
+                    LogIdentificacao.Log(alunoAntes, aluno, , , , , idUtilizador, Ip)
+                    aluno.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip))
                 End If
             End If
         End If

@@ -180,7 +180,7 @@ Public Class ValidacaoNIFs
     Public Shared Sub UpdateNIF(novoNif As Integer, obj As ObjValidacaoNif, idUtilizador As Integer, user As String, Ip As String, guid As String)
 
         Dim tp As Integer = 0
-        Dim fIdEE As Boolean = False
+        Dim alterou As Boolean = False
         If obj.App = BdItem.Regular Then
             Dim new_ee As New EncarregadoEducacao(obj.IdEE)
             new_ee.Nif = novoNif
@@ -188,24 +188,24 @@ Public Class ValidacaoNIFs
 
             new_ee.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
             tp = new_ee.Tipo
-            fIdEE = True
+            alterou = True
         End If
         If obj.App = BdItem.Profissional Then
             SQL.X(BdItem.Profissional, "update D_EncarregadoEducacao set NIF = @novoNif where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("novoNif", novoNif), SQL.Parameter("IdEE", obj.IdEE))
 
 
             tp = SQL.Q(BdItem.Profissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
-            fIdEE = True
+            alterou = True
         End If
         If obj.App = BdItem.Recorrente Then
             SQL.X(BdItem.Recorrente, "update D_EncarregadoEducacao set NIF = @novoNif where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("novoNif", novoNif), SQL.Parameter("IdEE", obj.IdEE))
 
 
             tp = SQL.Q(BdItem.Recorrente, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
-            fIdEE = True
+            alterou = True
         End If
 
-        If fIdEE Then
+        If alterou Then
             ' Tipo 1 updates the father's NIF and Tipo 2 the mother's. Any other Tipo changes only
             ' the guardian record.
             If tp = 1 OrElse tp = 2 Then

@@ -173,7 +173,7 @@ Public Class ValidacaoNISS
                 Dim qIdent As New DALIDENT.IdentAluno(DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
                 ' Loaded separately and never modified, so the logs get the values as they were
                 ' before the edit.
-                Dim ai As New DALIDENT.IdentAluno(qIdent.Pk_IdentAluno)
+                Dim alunoAntes As New DALIDENT.IdentAluno(qIdent.Pk_IdentAluno)
                 ' If no student has this process number, only the guardian record is changed.
                 If Not qIdent.IsNew Then
                     If tipoEE = 1 Then
@@ -184,8 +184,8 @@ Public Class ValidacaoNISS
 
                     ' Both logs run before Save, comparing the unchanged copy with the edited
                     ' record.
-                    Call New LogService(user, Ip).SetLog(Of DALIDENT.IdentAluno)(guid, ai)
-                    LogIdentificacao.Log(ai, qIdent, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
+                    Call New LogService(user, Ip).SetLog(Of DALIDENT.IdentAluno)(guid, alunoAntes)
+                    LogIdentificacao.Log(alunoAntes, qIdent, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
                     qIdent.Save(UtilService.BuildBySubSonic(user, Ip, 255))
                 End If
             End If
@@ -198,11 +198,11 @@ Public Class ValidacaoNISS
     ''' </summary>
     Public Shared Sub UpdateNISSAluno(novoNiss As String, obj As ObjValidacaoNiss, idUtilizador As Integer, user As String, Ip As String, guid As String)
         Dim qIdent As New DALIDENT.IdentAluno(DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
-        Dim ai As New DALIDENT.IdentAluno(qIdent.Pk_IdentAluno)
+        Dim alunoAntes As New DALIDENT.IdentAluno(qIdent.Pk_IdentAluno)
         If Not qIdent.IsNew Then
             qIdent.SubsidioNumero = novoNiss
-            Call New LogService(user, Ip).SetLog(Of DALIDENT.IdentAluno)(guid, ai)
-            LogIdentificacao.Log(ai, qIdent, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
+            Call New LogService(user, Ip).SetLog(Of DALIDENT.IdentAluno)(guid, alunoAntes)
+            LogIdentificacao.Log(alunoAntes, qIdent, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
             qIdent.Save(UtilService.BuildBySubSonic(user, Ip, 255))
         End If
     End Sub

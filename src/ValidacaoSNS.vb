@@ -27,7 +27,7 @@ Public Class ValidacaoSNS
         Dim DtAlunos = InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.Regular, SQLString, InovarMais.Core.SQL.EmptyParam)
         ' Keeps one row per process number. The query sorts by AnoLectivo descending, so the row
         ' kept is the student's most recent year.
-        Dim ProcessosCheks As New List(Of Integer)
+        Dim processosVistos As New List(Of Integer)
         For Each row As DataRow In DtAlunos.Rows
             Dim situacao As Integer = row.Try("FK_SituacaoDaMatricula", 0)
             ' Only these enrolment situations are included. The vocational database uses its own
@@ -45,8 +45,8 @@ Public Class ValidacaoSNS
                 Obj.SNSAluno = row.Try("n_benef")
                 Obj.IdTipoId = row.Try("IdTipoDoc", 0)
                 Obj.IdTipoIdAluno = row.Try("ID_TipoDocIdent", 0)
-                If Not ProcessosCheks.Contains(Obj.Processo) Then
-                    ProcessosCheks.Add(Obj.Processo)
+                If Not processosVistos.Contains(Obj.Processo) Then
+                    processosVistos.Add(Obj.Processo)
                     result.Add(Obj)
                 End If
             End If
@@ -82,8 +82,8 @@ Public Class ValidacaoSNS
                     ' Process numbers already taken from the general database are skipped, so a
                     ' student enrolled in both keeps the general record and the regular update
                     ' path.
-                    If Not ProcessosCheks.Contains(Obj.Processo) Then
-                        ProcessosCheks.Add(Obj.Processo)
+                    If Not processosVistos.Contains(Obj.Processo) Then
+                        processosVistos.Add(Obj.Processo)
                         result.Add(Obj)
                     End If
                 End If
@@ -104,58 +104,58 @@ Public Class ValidacaoSNS
 
     Public Shared Sub UpdateSNS(ByVal novoSNS As String, ByVal obj As ObjValidacaoSNS, ByVal idUtilizador As Integer, ByVal user As String, ByVal Ip As String, ByVal guid As String)
         Dim Tipo As Integer = 0
-        Dim RunUp As Boolean = False
+        Dim alterou As Boolean = False
         If obj.App = InovarMais.Core.Shared.AppItem.Regular Then
             Dim EE As New InovarDal.DALIDENT.EncarregadoEducacao(obj.IdEE)
             EE.Sns = novoSNS
             EE.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
             Tipo = EE.Tipo
-            RunUp = True
+            alterou = True
         End If
         If obj.App = InovarMais.Core.Shared.AppItem.Profissional Then
             InovarMais.Core.SQL.X(InovarMais.Core.Shared.BdItem.Profissional, "update D_EncarregadoEducacao set Sns = @novoSNS where PK_EncarregadoEducacao = @IdEE", InovarMais.Core.SQL.Parameter("novoSNS", novoSNS), InovarMais.Core.SQL.Parameter("IdEE", obj.IdEE))
             ' If no guardian row exists, FirstCell returns 0 and the student record is not
             ' updated.
             Tipo = InovarMais.Core.SQL.Q(InovarMais.Core.Shared.BdItem.Profissional, "Select Tipo FROM D_EncarregadoEducacao where PK_EncarregadoEducacao = @IdEE", InovarMais.Core.SQL.Parameter("IdEE", obj.IdEE)).FirstCell(Of Integer)(0)
-            RunUp = True
+            alterou = True
         End If
 
-        If RunUp Then
+        If alterou Then
             ' The guardian's Tipo decides which student field also receives the number: 1 updates
             ' SnsPai and 2 updates SnsMae. Any other value leaves the student record untouched.
             If Tipo = 1 OrElse Tipo = 2 Then
-                Dim ALSearch As New InovarDal.DALIDENT.IdentAluno(InovarDal.DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
-                ' AL is loaded separately by primary key as the unchanged "before" copy for the
-                ' audit log. It must not be the same instance as ALSearch, or the log would show
+                Dim aluno As New InovarDal.DALIDENT.IdentAluno(InovarDal.DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
+                ' alunoAntes is loaded separately by primary key as the unchanged "before" copy for
+                ' the audit log. It must not be the same instance as aluno, or the log would show
                 ' no difference.
-                Dim AL As New InovarDal.DALIDENT.IdentAluno(ALSearch.Pk_IdentAluno)
+                Dim alunoAntes As New InovarDal.DALIDENT.IdentAluno(aluno.Pk_IdentAluno)
                 ' IsNew means no student has this process number, so nothing is changed or logged.
-                If Not ALSearch.IsNew Then
+                If Not aluno.IsNew Then
                     If Tipo = 1 Then
-                        ALSearch.SnsPai = novoSNS
+                        aluno.SnsPai = novoSNS
                     ElseIf Tipo = 2 Then
-                        ALSearch.SnsMae = novoSNS
+                        aluno.SnsMae = novoSNS
                     End If
                     Dim newObj = New InovarServices.EnsinoBasico.LogService(user, Ip)
-                    newObj.SetLog(guid, AL)
-                    InovarServices.LogIdentificacao.Log(AL, ALSearch, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
+                    newObj.SetLog(guid, alunoAntes)
+                    InovarServices.LogIdentificacao.Log(alunoAntes, aluno, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
                     ' Save happens after both logs so they record the values before and after the
                     ' change.
-                    ALSearch.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
+                    aluno.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
                 End If
             End If
         End If
     End Sub
 
     Public Shared Sub UpdateSNSAluno(ByVal novoSNS As String, ByVal obj As ObjValidacaoSNS, ByVal idUtilizador As Integer, ByVal user As String, ByVal Ip As String, ByVal guid As String)
-        Dim ALSearch As New InovarDal.DALIDENT.IdentAluno(InovarDal.DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
-        Dim AL As New InovarDal.DALIDENT.IdentAluno(ALSearch.Pk_IdentAluno)
-        If Not ALSearch.IsNew Then
-            ALSearch.N_Benef = novoSNS
+        Dim aluno As New InovarDal.DALIDENT.IdentAluno(InovarDal.DALIDENT.IdentAluno.Columns.NumeroProcesso, obj.Processo)
+        Dim alunoAntes As New InovarDal.DALIDENT.IdentAluno(aluno.Pk_IdentAluno)
+        If Not aluno.IsNew Then
+            aluno.N_Benef = novoSNS
             Dim newObj = New InovarServices.EnsinoBasico.LogService(user, Ip)
-            newObj.SetLog(guid, AL)
-            InovarServices.LogIdentificacao.Log(AL, ALSearch, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
-            ALSearch.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
+            newObj.SetLog(guid, alunoAntes)
+            InovarServices.LogIdentificacao.Log(alunoAntes, aluno, Nothing, Nothing, Nothing, Nothing, idUtilizador, Ip)
+            aluno.Save(InovarServices.EnsinoBasico.UtilService.BuildBySubSonic(user, Ip, 255))
         End If
     End Sub
 

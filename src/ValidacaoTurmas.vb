@@ -91,25 +91,25 @@ Public Class ValidacaoTurmas
 
         If dtProfissional.Rows.Count > 0 Then
 
-            Dim lProfTurmasForaProf As List(Of Integer) = dtProfissional.Distinct("PK_Turma").ToList
+            Dim idsTurmasProfissional As List(Of Integer) = dtProfissional.Distinct("PK_Turma").ToList
 
             Dim lProblemasProfissional As New List(Of Integer)
 
 
-            Dim queryMISI As String = "SELECT * FROM D_DisciplinaTurmaMISI WHERE (FK_Turma IN " + InovarServices.GLOBAL_.UtilService.BuildIN(lProfTurmasForaProf, "") + ") " +
+            Dim queryMISI As String = "SELECT * FROM D_DisciplinaTurmaMISI WHERE (FK_Turma IN " + InovarServices.GLOBAL_.UtilService.BuildIN(idsTurmasProfissional, "") + ") " +
                     "AND (AppItem = 1) "
 
-            Dim dtForaProfissionalProf As DataTable = SQL.Q([Shared].BdItem.Regular, queryMISI)
+            Dim dtDisciplinasMISIProfissional As DataTable = SQL.Q([Shared].BdItem.Regular, queryMISI)
 
-            For Each idTurma As Integer In lProfTurmasForaProf
+            For Each idTurma As Integer In idsTurmasProfissional
 
                 ' Uncoded vocational rows are flagged only when the same class and curriculum
                 ' matrix already has a row with a code.
-                For Each drNovoSemIgefe As DataRow In dtForaProfissionalProf.Select("FK_Turma = " & idTurma & " and isnull(igefe, '') in ('', '{}')")
+                For Each drNovoSemIgefe As DataRow In dtDisciplinasMISIProfissional.Select("FK_Turma = " & idTurma & " and isnull(igefe, '') in ('', '{}')")
 
                     Dim idMM As Integer = drNovoSemIgefe.Try("FK_MatrizCurricular", 0)
 
-                    Dim drsNovoComIgefe As DataRow() = dtForaProfissionalProf.Select("FK_Turma = " & idTurma & " and isnull(igefe, '') not in ('', '{}') AND FK_MatrizCurricular = " & idMM)
+                    Dim drsNovoComIgefe As DataRow() = dtDisciplinasMISIProfissional.Select("FK_Turma = " & idTurma & " and isnull(igefe, '') not in ('', '{}') AND FK_MatrizCurricular = " & idMM)
 
                     If drsNovoComIgefe IsNot Nothing AndAlso drsNovoComIgefe.Length > 0 Then
 
