@@ -142,7 +142,7 @@ Public Class ExpTurmaSala
 
                     ' If no year name matches FK_Ano, the year part stays empty and the ID becomes
                     ' base & "-" & suffix.
-                    If (anoDesignacao Is Nothing = False) Then ano = anoDesignacao.Designacao
+                    If anoDesignacao IsNot Nothing Then ano = anoDesignacao.Designacao
 
                     tmp.PK_Turma = Left(regularPrefixTurma & tuplo.Item1 & "-" & ano & tuplo.Item2, 32)
                 Else

@@ -22,8 +22,7 @@ Public Class PAln_v2
     Public Property p_con As List(Of PCon_v2)
 
     ''' <summary>
-    ''' Parameter order differs from property order: num_al_ext comes second and anonimiz follows
-    ''' nac. The four lists are kept by reference, not copied.
+    ''' The four lists are kept by reference, not copied.
     ''' </summary>
     Public Sub New(ByVal cod_al_me As String, ByVal num_al_ext As String, ByVal nome As String, ByVal dt_nasc As String, ByVal sexo As String,
                    ByVal pais_nasc As String, ByVal nac As String, ByVal anonimiz As String, ByVal p_dis As List(Of PDi_v2),

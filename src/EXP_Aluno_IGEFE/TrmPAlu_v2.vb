@@ -14,8 +14,8 @@ Public Class TrmPAlu_v2
     Public Property dscpls_trm As List(Of DscplsTrm_v2) ' Disciplinas de um determinado trimestre de um aluno
 
     ''' <summary>
-    ''' Argument order is not property order. trmcodcrs comes before trmae, and tptrmcrs comes last,
-    ''' after the discipline list.
+    ''' Argument order is not property order: tptrmcrs, which fills tp_trm_crs, comes last, after
+    ''' the discipline list.
     ''' </summary>
     Public Sub New(ByVal ctrmsl As String, ByVal trmccl As String, ByVal trmmdl As String, ByVal trmcodcrs As String,
                    ByVal trmae As Integer, ByVal dscplstrm As List(Of DscplsTrm_v2), ByVal tptrmcrs As String)

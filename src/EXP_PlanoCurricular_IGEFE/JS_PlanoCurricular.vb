@@ -57,8 +57,7 @@ Namespace EXP_PlanoCurricular_IGEFE
 
 
         ''' <summary>
-        ''' The arguments are not in the order the properties are declared: the last two fill
-        ''' param_misi and formacao. All four are strings, so a swapped call still compiles.
+        ''' All four are strings, so a swapped call still compiles.
         ''' </summary>
         Public Sub New(ByVal coddscpl As String, ByVal desdscpl As String, ByVal paramMISI As String, ByVal tipoFormacaoSecundario As String)
             cod_dscpl = coddscpl
